@@ -1,0 +1,10 @@
+''' <summary>
+''' Paging input with one sort field and one direction per request.
+''' </summary>
+Public Interface IPaginationParameters
+    Property PageSize As Integer
+    Property Page As Integer
+    Property OrderField As String
+    Property OrderAsc As Boolean
+
+End Interface

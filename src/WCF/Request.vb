@@ -1,0 +1,4 @@
+Namespace WCF
+
+
+End Namespace

@@ -1,0 +1,6 @@
+Imports SSTools
+
+Namespace WCF
+
+
+End Namespace
