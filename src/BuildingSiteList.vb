@@ -11,8 +11,8 @@ Public Class BuildingSiteList
 
     Property Items As List(Of BuildingSite) = New List(Of BuildingSite) Implements IPaginationList(Of BuildingSite).Items
     Property TotalItems As Integer Implements IPaginationList(Of BuildingSite).TotalItems
-    <DataMember> Public Property Page As Integer Implements IPaginationList(Of BuildingSite).Page
-    <DataMember> Public Property PageSize As Integer Implements IPaginationList(Of BuildingSite).PageSize
+    <DataMember> Public Property Page As Integer
+    <DataMember> Public Property PageSize As Integer
     ''' <summary>
     ''' Returns every site, unfiltered and unpaged. A Compile failure on any row returns at once,
     ''' with earlier rows already in Items.

@@ -10,8 +10,8 @@ Imports System.Text
     ''' </summary>
     Public Property Items As New List(Of BuildingSiteStatus) Implements IPaginationList(Of BuildingSiteStatus).Items
     Public Property TotalItems As Integer Implements IPaginationList(Of BuildingSiteStatus).TotalItems
-    <DataMember> Public Property Page As Integer Implements IPaginationList(Of BuildingSiteStatus).Page
-    <DataMember> Public Property PageSize As Integer Implements IPaginationList(Of BuildingSiteStatus).PageSize
+    <DataMember> Public Property Page As Integer
+    <DataMember> Public Property PageSize As Integer
 
 
     Public Function Load(searchParams As BuildingSiteStatusList_SearchParameters, pagination As WCF.PaginationClass) As SSTools.LogHelper.ResponseInfo

@@ -189,9 +189,9 @@ Public Class PhaseList
     <DataMember()>
     Public Property TotalItems As Integer Implements IPaginationList(Of Phase).TotalItems
     <DataMember()>
-    Public Property Page As Integer Implements IPaginationList(Of Phase).Page
+    Public Property Page As Integer
     <DataMember()>
-    Public Property PageSize As Integer Implements IPaginationList(Of Phase).PageSize
+    Public Property PageSize As Integer
 
     ''' <summary>
     ''' Lists only active phases, optionally filtered by a substring of Description. Items is

@@ -1,6 +1,7 @@
 ''' <summary>
 ''' Paging input with one sort field and one direction per request.
 ''' </summary>
+Namespace WCF
 Public Interface IPaginationParameters
     Property PageSize As Integer
     Property Page As Integer
@@ -8,3 +9,4 @@ Public Interface IPaginationParameters
     Property OrderAsc As Boolean
 
 End Interface
+End Namespace

@@ -35,7 +35,7 @@ Public Class Notify
             For Each subs In lst
                 Select Case subs.DeviceType
                     Case SSTools.PhoneSubscriptionsTypeEnum.Android
-                        Dim tRequest As WebRequest = WebRequest.Create("https://fcm.googleapis.com/fcm/send")
+                        Dim tRequest As WebRequest = WebRequest.Create(SettingsManager.PushNotificationKeys.FcmSendUrl)
                         tRequest.Method = "post"
                         tRequest.ContentType = "application/json"
                         tRequest.Headers.Add(String.Format("Authorization: key={0}", SettingsManager.PushNotificationKeys.PushApplicationId))

@@ -23,10 +23,10 @@ Public Class UserRoleList
     Property TotalItems As Integer Implements IPaginationList(Of UserRole).TotalItems
 
     <DataMember>
-    Property Page As Integer Implements IPaginationList(Of UserRole).Page
+    Property Page As Integer
 
     <DataMember>
-    Property PageSize As Integer Implements IPaginationList(Of UserRole).PageSize
+    Property PageSize As Integer
 
 #End Region
 

@@ -11,9 +11,9 @@ Public Class VehicleList
     Public Property TotalItems As Integer Implements IPaginationList(Of Vehicle).TotalItems
 
     <DataMember()>
-    Public Property Page As Integer Implements IPaginationList(Of Vehicle).Page
+    Public Property Page As Integer
     <DataMember()>
-    Public Property PageSize As Integer Implements IPaginationList(Of Vehicle).PageSize
+    Public Property PageSize As Integer
 
     ''' <summary>
     ''' Fills Items with one page of active top-level vehicles. Returns the first non-Ok response

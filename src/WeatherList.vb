@@ -12,10 +12,10 @@ Public Class WeatherList
     Public Property TotalItems As Integer Implements IPaginationList(Of Weather).TotalItems
 
     <DataMember()>
-    Public Property Page As Integer Implements IPaginationList(Of Weather).Page
+    Public Property Page As Integer
 
     <DataMember()>
-    Public Property PageSize As Integer Implements IPaginationList(Of Weather).PageSize
+    Public Property PageSize As Integer
 
 
     ''' <summary>

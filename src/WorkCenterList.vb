@@ -12,9 +12,9 @@ Public Class WorkCenterList
     Public Property TotalItems As Integer Implements IPaginationList(Of WorkCenter).TotalItems
 
     <DataMember()>
-    Public Property Page As Integer Implements IPaginationList(Of WorkCenter).Page
+    Public Property Page As Integer
     <DataMember()>
-    Public Property PageSize As Integer Implements IPaginationList(Of WorkCenter).PageSize
+    Public Property PageSize As Integer
 
 
     ''' <summary>

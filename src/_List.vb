@@ -10,8 +10,8 @@ Public Class AttachmentList
     ''' </summary>
     Public Property Items As List(Of Attachment) Implements IPaginationList(Of Attachment).Items
     Public Property TotalItems As Integer Implements IPaginationList(Of Attachment).TotalItems
-    <DataMember> Public Property Page As Integer Implements IPaginationList(Of Attachment).Page
-    <DataMember> Public Property PageSize As Integer Implements IPaginationList(Of Attachment).PageSize
+    <DataMember> Public Property Page As Integer
+    <DataMember> Public Property PageSize As Integer
     <DataMember> Public Property LanguageCode As String
 
     Public Sub New(languageCode As String)
@@ -19,7 +19,7 @@ Public Class AttachmentList
         Me.Items = New List(Of Attachment)
     End Sub
 
-    Public Function Load(searchParams As AttachmentList_SearchParameters, pagination As WCF.PaginationClass) As LogHelper.ResponseInfo Implements IPaginationList(Of Attachment).Load
+    Public Function Load(searchParams As AttachmentList_SearchParameters, pagination As WCF.PaginationClass) As LogHelper.ResponseInfo
         Dim rVal As New LogHelper.ResponseInfo
         Dim mySql As New Text.StringBuilder
         Try

@@ -35,7 +35,7 @@ Public Class CalendarDateCategoryList
   ''' <summary>
   ''' Items is not cleared here, so each call appends, and a second call duplicates the rows.
   ''' </summary>
-  Public Function Load() As LogHelper.ResponseInfo Implements IPaginationList(Of CalendarDateCategory).Load
+  Public Function Load() As LogHelper.ResponseInfo
 
     Dim resp As New LogHelper.ResponseInfo
 

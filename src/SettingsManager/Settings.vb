@@ -62,6 +62,7 @@ Namespace SettingsManager
         ''' </summary>
         Public Shared ReadOnly Property PushSenderId As String = "<PUSH_SENDER_ID>"
         Public Shared ReadOnly Property PushApplicationId As String = "<PUSH_SERVER_KEY>"
+        Public Shared Property FcmSendUrl As String = "https://fcm.googleapis.com/fcm/send"
 
     End Class
 

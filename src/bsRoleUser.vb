@@ -1,0 +1,8 @@
+''' <summary>
+''' One role held on a building site, with the users holding it (user id, "Name Surname").
+''' </summary>
+Public Class bsRoleUser
+    Public Property roleId As Integer
+    Public Property roleDescription As String
+    Public Property userR As New Dictionary(Of Integer, String)
+End Class

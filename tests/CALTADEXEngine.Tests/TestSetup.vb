@@ -1,0 +1,2 @@
+' Test classes share SettingsManager's process-wide settings, so they run one after another.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
