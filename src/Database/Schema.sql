@@ -491,10 +491,11 @@ RETURN (
 )
 GO
 
--- Part of a day a user worked on a site, from the counted (category 10) calendar entries of the user
--- starting that day. Each entry is worth 0 under 1 hour, 0.5 from 1 to 4 hours, 1 above
--- (CalendarDate.DurationEnum; an entry in progress runs to now). The total on the site is capped at 1,
--- and is 0.5 when the user also has at least half a counted day elsewhere (another site or a permit).
+-- Part of a day a user worked on a site, from the counted (category 10) site activities and the permits
+-- (either category) of the user starting that day. Each entry is worth 0 under 1 hour, 0.5 from 1 to 4
+-- whole hours elapsed, 1 above (CalendarDate.DurationEnum; an entry in progress runs to now). The total on
+-- the site is capped at 1, and is 0.5 when the user also has at least half a day elsewhere (another site
+-- or a permit), as CalendarDatesList counts a day.
 CREATE FUNCTION [dbo].[fnBuildingSite_GetDayValue](@BuildingSiteId int, @UserId int, @WorkDate date)
 RETURNS numeric(5,2)
 AS
@@ -510,11 +511,11 @@ BEGIN
             SELECT h.[BuildingSiteId],
                 CASE WHEN ISNULL(h.[Hours], 0) < 1 THEN 0 WHEN h.[Hours] <= 4 THEN 0.5 ELSE 1 END AS [Value]
             FROM (
-                SELECT [BuildingSiteId],
-                    DATEDIFF(HOUR, [DateFrom], CASE WHEN [InProgress] = 1 THEN GETDATE() ELSE [DateTo] END) AS [Hours]
+                SELECT CASE WHEN [DateTypeId] = 2 THEN [BuildingSiteId] END AS [BuildingSiteId],
+                    DATEDIFF(SECOND, [DateFrom], CASE WHEN [InProgress] = 1 THEN GETDATE() ELSE [DateTo] END) / 3600 AS [Hours]
                 FROM [dbo].[CalendarDates]
                 WHERE [UserId] = @UserId
-                    AND [DateCategoryId] = 10
+                    AND ([DateTypeId] = 2 AND [DateCategoryId] = 10 OR [DateTypeId] = 1)
                     AND CAST([DateFrom] AS date) = CAST(@WorkDate AS date)
             ) h
         ) e
