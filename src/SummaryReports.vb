@@ -71,6 +71,7 @@ Public Class SummaryReports
                     ' the parameter names distinct.
                     Dim x As Integer = 0
                     For Each u As User In operatori
+                        sqlString.Clear()
                         sqlString.AppendLine("select dbo.Users.userId,Name,Surname, roles.* ")
                         sqlString.AppendLine("FROM dbo.UsersBuildingSiteRoles INNER JOIN dbo.Roles ON dbo.UsersBuildingSiteRoles.RoleId = dbo.Roles.RoleId LEFT JOIN dbo.Users ON dbo.UsersBuildingSiteRoles.UserId = dbo.Users.UserId ")
                         sqlString.AppendLine("where BuildingSiteId = @BuildingSiteId" + x.ToString + " AND dbo.Users.UserId = @userId" + x.ToString + " ")
@@ -95,7 +96,7 @@ Public Class SummaryReports
                                 Else
                                     Dim userList As List(Of bsRoleUser) = roleList.Where(Function(y) y.userR(dtr("userId")) = role.userR(dtr("userId"))).ToList
                                     If userList.Count = 0 Then
-                                        roleList(dtr("RoleId")).userR.Add(dtr("userId"), dtr("Name") & " " & dtr("Surname"))
+                                        roleList(0).userR.Add(dtr("userId"), dtr("Name") & " " & dtr("Surname"))
                                     End If
                                 End If
 

@@ -346,6 +346,7 @@ Public Class WeeklyReport
                             DirectCast(para.AppendText(report.InspectionDescription), WTextRange)
                     setBasicFont(txtattività, 10, False, False)
                     para.ListFormat.ContinueListNumbering()
+                    para = DirectCast(section.AddParagraph(), WParagraph)
                 End If
             Next
 
