@@ -121,7 +121,7 @@ Public Class NewspaperWorksReport
                 rowIndexOnLabors = rowIndex
                 For Each vehicleItem In reportItem.Vehicles
                     Dim FullDescription = ""
-                    If vehicleItem.FatherVehicle.HasValue Then
+                    If vehicleItem.FatherVehicle > 0 Then
                         Dim v As New Vehicle
                         v.Id = vehicleItem.FatherVehicle.Value
                         v.Load(Vehicle.LoadType.OnlyCurrentvehicle)
@@ -133,13 +133,13 @@ Public Class NewspaperWorksReport
                         FullDescription = vehicleItem.Description & vbCr
                     End If
 
-                    wb.setText(rowIndexOnLabors, 4, FullDescription)
-                    wb.setText(rowIndexOnLabors, 10, vehicleItem.Quantity)
-                    rowIndexOnLabors += 1
+                    wb.setText(rowIndexOnVehicles, 4, FullDescription)
+                    wb.setText(rowIndexOnVehicles, 10, vehicleItem.Quantity)
+                    rowIndexOnVehicles += 1
                 Next
-                ' The next report starts below the longer of its two lists, and always at least
-                ' one row down. For example, a report on row 5 with 3 labours and 2 vehicles ends
-                ' at 8 and 7, so the next report starts on row 8.
+                ' The vehicles follow the labours, and the next report starts below both lists,
+                ' always at least one row down. For example, a report on row 5 with 3 labours and
+                ' 2 vehicles fills rows 5 to 9, so the next report starts on row 10.
                 rowIndex = Math.Max(Math.Max(rowIndexOnLabors, rowIndexOnVehicles), rowIndex + 1)
                 ' With no reports this stays 0, so the body style covers only the header row.
                 rowsIndexBound = rowIndex
