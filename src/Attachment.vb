@@ -75,12 +75,12 @@ Public Class Attachment
 
     ''' <summary>
     ''' Unzips the file into StreamFile and builds its preview; the row is read first when only Id
-    ''' is known.
+    ''' is known (ZipName not yet set).
     ''' </summary>
     Public Function LoadFile(fileType As loadFileType) As LogHelper.ResponseInfo
         Dim resp As New LogHelper.ResponseInfo
         Try
-            If String.IsNullOrEmpty(Me.ZipName) Then Return LoadAttachment(loadDataType.DBDataAndFile)
+            If Me.ZipName Is Nothing Then Return LoadAttachment(loadDataType.DBDataAndFile)
             Me.StreamFile = GlobalFunctions.UnZip(IO.Path.Combine(SettingsManager.CustomPaths.Attachment, Me.ZipName), Me.FileName)
             If Me.StreamFile Is Nothing Then
                 resp.StatusCode = LogHelper.EnumResponseInfo_StatusCode.InternalServerError

@@ -107,16 +107,17 @@ Public Class Report
 #Region "Compile Report Info Fields"
             ''Campi del report                
             Me.ReportDate = CDate(dr("ReportDate"))
-            ' A NULL in any of these columns except WeatherId makes the conversion throw. The
-            ' error comes back in the response instead of being raised.
+            ' A NULL in any of these columns except PhaseId and WeatherId makes the conversion
+            ' throw. The error comes back in the response instead of being raised.
             Me.InspectionDescription = CStr(dr("InspectionDescription"))
             Me.NonCompliance = CBool(dr("NonCompliance"))
             Me.NonComplianceDescription = CStr(dr("NonComplianceDescription"))
             Me.NonComplianceRestoreNote = CStr(dr("NonComplianceRestoreNote"))
             Me.VerificationCard = CBool(dr("VerificationCard"))
             Me.VerificationCardNumber = CInt(dr("VerificationCardNumber"))
-            ' Phase is never Nothing here because the constructor creates it.
-            Me.Phase.Id = CInt(dr("PhaseId"))
+            ' Phase is never Nothing here because the constructor creates it. NULL PhaseId
+            ' becomes 0, as the save writes NULL for a Phase Id of 0 or less.
+            Me.Phase.Id = CInt(If(IsDBNull(dr("PhaseId")), 0, dr("PhaseId")))
             Me.ReportStatusId = CType(CInt(dr("ReportStatusId")), ReportStatusEnum)
             ' NULL WeatherId becomes 0, matching the save, which writes NULL for values of 0 or
             ' less.
