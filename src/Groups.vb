@@ -194,7 +194,7 @@ Public Class UserGroupsPermission
         Try
             ' Uses the translated text when description_id is set, otherwise the stored
             ' description.
-            cmdText.AppendLine("SELECT p.permission_id, code, case when description_id is not null then [dbo].fnGetText(description_id, @lang) else description end as description ")
+            cmdText.AppendLine("SELECT p.permission_id AS PermissionId, code, case when description_id is not null then [dbo].fnGetText(description_id, @lang) else description end as description ")
             cmdText.AppendLine("FROM PERMISSIONS as p ")
             cmdText.AppendLine("inner join JOIN_PERMISSIONS_PERMISSIONS_GROUPS as pjoin on pjoin.Permission_Id = p.Permission_Id ")
             cmdText.AppendLine("where pjoin.Permissions_Group_Id = @pgid ")
