@@ -167,7 +167,7 @@ INSERT INTO [dbo].[CloudPaths]
            ,@Order
 );
 
-SELECT @@IDENTITY; 
+SELECT @CloudPathId; 
 ")
 
                     Else
