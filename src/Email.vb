@@ -47,6 +47,7 @@ Public Class Email
                 Dim msgCredential As New Net.NetworkCredential(eMailUsername, eMailPassword)
 
                 msg.EnableSsl = False
+                If Porta <> "" Then msg.Port = CInt(Porta)
 
                 messaggio.From = New System.Net.Mail.MailAddress(eMailFrom, eMailFrom)
 
@@ -113,6 +114,7 @@ Public Class Email
                 Dim msgCredential As New Net.NetworkCredential(username, password)
 
                 msg.EnableSsl = False
+                If Porta <> "" Then msg.Port = CInt(Porta)
 
                 messaggio.From = New System.Net.Mail.MailAddress(username, username)
 

@@ -198,7 +198,7 @@ Public Class User
             Dim dl As New DomainLogin
             Dim risDomainLogin As LogHelper.ResponseInfo
             With dl
-                .Username = Me.DomainUser
+                .Username = Me.Username
                 .Password = Me.Password
             End With
 
@@ -663,9 +663,9 @@ where UserId = @uid
                         strSQL.AppendLine("declare @p as nvarchar(200) =  @Password_Hash; ")
 
                         strSQL.AppendLine("INSERT INTO [dbo].[USERS] ")
-                        strSQL.AppendLine("([Name],[Surname],[Username],[Password],[EMail],[Phone],[Note],StatusId,EmailUsername,EmailPassword,CarsId,Profession,CloudViewMode) ")
+                        strSQL.AppendLine("([Name],[Surname],[Username],[Domain_Username],[Password],[EMail],[Phone],[Note],StatusId,EmailUsername,EmailPassword,CarsId,Profession,CloudViewMode) ")
                         strSQL.AppendLine("VALUES ")
-                        strSQL.AppendLine("(@Name,@Surname,@Username, '0x' + CONVERT(NVARCHAR(200), HashBytes('MD5', @p), 2),@EMail,@Phone,@Note,@StatusId,@EmailUsername,@EmailPassword,@car,@profes,@CloudViewMode); ")
+                        strSQL.AppendLine("(@Name,@Surname,@Username,@Domain_Username, '0x' + CONVERT(NVARCHAR(200), HashBytes('MD5', @p), 2),@EMail,@Phone,@Note,@StatusId,@EmailUsername,@EmailPassword,@car,@profes,@CloudViewMode); ")
                         strSQL.AppendLine("SELECT @@IDENTITY; ")
                     Else
                         strSQL.AppendLine("declare @p as nvarchar(200) =  @Password_Hash; ")
@@ -677,6 +677,7 @@ where UserId = @uid
                         strSQL.AppendLine(",[Phone] = @Phone ")
                         strSQL.AppendLine(",[Note] = @Note ")
                         strSQL.AppendLine(",[Username] = @Username ")
+                        strSQL.AppendLine(",[Domain_Username] = @Domain_Username ")
 
                         If Not String.IsNullOrWhiteSpace(Me.Password) Then strSQL.AppendLine(",[Password] = '0x' + CONVERT(nVARCHAR(200), HashBytes('MD5', @p), 2) ")
 
