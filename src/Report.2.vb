@@ -226,6 +226,7 @@ Public Class ReportList
                             Do While File.Exists(pdfReportPath)
                                 pdfReportName = Report.GetPdfDownloadName(rep.Id, False) & "_" & i1 & ".pdf"
                                 pdfReportPath = Path.Combine(tempDir, directoryPath, pdfReportName)
+                                i1 += 1
                             Loop
 
                             rep.PdfStream.Position = 0
