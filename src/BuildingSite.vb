@@ -100,7 +100,7 @@ Public Class BuildingSite
                 End Using
             End Using
             If resp.StatusCode = 200 AndAlso type = LoadType.Full Then
-                If Me.WorkCenter.Id > 0 Then resp = LoadWorkcenter()
+                resp = LoadWorkcenter()
                 If resp.StatusCode = 200 Then resp = LoadOperators()
             End If
         Catch ex As Exception
@@ -132,7 +132,11 @@ Public Class BuildingSite
         Return resp
     End Function
 
+    ''' <summary>
+    ''' Fills WorkCenter from its Id; a site without a work centre (Id 0) has nothing to load.
+    ''' </summary>
     Public Function LoadWorkcenter() As LogHelper.ResponseInfo
+        If Me.WorkCenter.Id <= 0 Then Return New LogHelper.ResponseInfo
         Return Me.WorkCenter.Load()
     End Function
 

@@ -57,7 +57,7 @@ Public Class BuildingSiteGeo
         Try
             ' The attachment is unzipped, and then the stream it yields is unzipped again.
             ' Each result is rewound so the next reader starts at byte 0.
-            StreamFile = GlobalFunctions.UnZipGeo(SettingsManager.CustomPaths.Attachment & "\" & Me.ZipName)
+            StreamFile = GlobalFunctions.UnZipGeo(IO.Path.Combine(SettingsManager.CustomPaths.Attachment, Me.ZipName))
             StreamFile.Position = 0
             StreamFile = GlobalFunctions.UnZipGeo(Me.StreamFile)
             StreamFile.Position = 0

@@ -39,7 +39,7 @@ Public Class BuildingSiteList
                 Case "insertdate".ToUpper : orderBy &= "insertdate"
                 Case Else : orderField = "Description" : orderBy &= "Description"
             End Select
-
+            strSQL.AppendLine(orderBy)
             Using source_connection As New SqlClient.SqlConnection(SettingsManager.ConnectionStrings.CALTADEX2_0)
                 source_connection.Open()
 
