@@ -8,11 +8,6 @@ Imports System.IO
 Public Class BuildingSiteTests
     Implements IClassFixture(Of DatabaseFixture)
 
-    Private Shared Function TokenOf(u As User) As String
-        Assert.Equal(200, u.SetNewToken("APP").StatusCode)
-        Return u.Token
-    End Function
-
     Private Shared Function Search(token As String, filter As BuildingSiteList_SearchParameters, Optional page As WCF.PaginationClass = Nothing) As List(Of String)
         Dim list As New BuildingSiteList
         Assert.Equal(200, list.Load(filter, If(page, New WCF.PaginationClass With {.OrderField = "Description", .OrderAsc = True}), token).StatusCode)

@@ -29,11 +29,6 @@ Public Class CalendarTests
         Return d
     End Function
 
-    Private Shared Function Token(u As User) As String
-        Assert.Equal(200, u.SetNewToken("APP").StatusCode)
-        Return u.Token
-    End Function
-
     Private Shared Function DayValue(siteId As Integer, userId As Integer, day As Date) As Double
         Return CDbl(DatabaseFixture.Exec("SELECT DayValue FROM BuildingSitesWorkUserTime WHERE BuildingSiteId = @p0 AND UserId = @p1 AND WorkDate = @p2", siteId, userId, day.Date))
     End Function
@@ -45,7 +40,7 @@ Public Class CalendarTests
     <Fact>
     Public Sub SetCalendarDateSavesTheEntryWithItsDayValueAndDeleteTakesThemBack()
         Dim u = TestData.NewUser("calsave", "pw")
-        Dim tk = Token(u)
+        Dim tk = TokenOf(u)
         Dim site = TestData.NewSite("Cantiere Uno", #2025-01-01#)
         Dim d = Entry(u.Id, site, SiteActivity, Counted, Now.Date.AddHours(8), 9)
         Assert.Equal(200, d.SetCalendarDate(tk).StatusCode)
@@ -110,7 +105,7 @@ Public Class CalendarTests
         Dim admin = TestData.NewUser("caladmin", "pw", "EDIT_ALL_PERIOD_CALENDARDATES")
         Dim site = TestData.NewSite("Cantiere Finestra", #2025-01-01#)
         Dim old = Entry(plain.Id, site, SiteActivity, Counted, Now.Date.AddDays(-10).AddHours(8), 9)
-        Dim ri = old.SetCalendarDate(Token(plain))
+        Dim ri = old.SetCalendarDate(TokenOf(plain))
         Assert.Equal(500, ri.StatusCode)
         Assert.Equal("Non hai i permessi per modificare un'attività più vecchia di 7 giorni.", ri.StatusDescription)
         Assert.Equal(0, old.Id)
@@ -123,14 +118,14 @@ Public Class CalendarTests
         Assert.Equal(1, CInt(DatabaseFixture.Exec("SELECT COUNT(*) FROM CalendarDates WHERE UserId = @p0", plain.Id)))
 
         Dim byAdmin = Entry(admin.Id, site, SiteActivity, Counted, Now.Date.AddDays(-10).AddHours(8), 9)
-        Assert.Equal(200, byAdmin.SetCalendarDate(Token(admin)).StatusCode)
+        Assert.Equal(200, byAdmin.SetCalendarDate(TokenOf(admin)).StatusCode)
         Assert.True(byAdmin.CanEdit)
     End Sub
 
     <Fact>
     Public Sub SetCalendarDateKeepsTheDailyLimitOfTwoCountedSites()
         Dim u = TestData.NewUser("callimit", "pw")
-        Dim tk = Token(u)
+        Dim tk = TokenOf(u)
         Dim siteA = TestData.NewSite("Cantiere A", #2025-01-01#)
         Dim siteB = TestData.NewSite("Cantiere B", #2025-01-01#)
         Dim siteC = TestData.NewSite("Cantiere C", #2025-01-01#)
@@ -229,7 +224,7 @@ Public Class CalendarTests
         Saved(u.Id, site, SiteActivity, Counted, worked.AddDays(3).AddHours(8), 9)
 
         Dim last As New UserLastWorkedDay
-        Assert.Equal(200, last.Load(Token(u)).StatusCode)
+        Assert.Equal(200, last.Load(TokenOf(u)).StatusCode)
         Assert.Equal(u.Id, last.UserId)
         Assert.Equal(worked, last.LastWorkedDay.Value)
         Assert.Equal(270, last.DailyWorkedMinutes)

@@ -26,11 +26,6 @@ Public Class ReportTests
         Return r
     End Function
 
-    Private Shared Function Token(user As User) As String
-        Assert.Equal(200, user.SetNewToken("TEST").StatusCode)
-        Return user.Token
-    End Function
-
     <Fact>
     Public Sub SetReportSavesTheReportItsRowsPhaseStatusAndLog()
         Dim user = NewUser("rep_save", "pw", "MANAGE_REPORTS_MY")
@@ -105,7 +100,7 @@ Public Class ReportTests
         Link(r.Id, NewAttachment("nc.png", PngBytes(20, 20, Color.Blue)), ReportAttachment.AttachmentPhaseEnum.NonCompliance, "Crepa")
 
         Dim loaded As New Report With {.Id = r.Id}
-        Assert.Equal(200, loaded.Load(Token(owner)).StatusCode)
+        Assert.Equal(200, loaded.Load(TokenOf(owner)).StatusCode)
         Assert.True(loaded.Editable)
         Assert.Equal((site, New Date(2025, 5, 6), 1, 2, 0), (loaded.BuildingSiteId, loaded.ReportDate, loaded.ReportNumber, loaded.WeatherId, loaded.Phase.Id))
         Dim photo = Assert.Single(loaded.InspectionAttachments)
@@ -185,7 +180,7 @@ Public Class ReportTests
         Dim list As New ReportList
         Dim page As New WCF.PaginationClass With {.Page = 1, .PageSize = 2, .OrderField = "ReportDate", .OrderAsc = True}
         Dim search As New ReportList_SearchParameters With {.BuildingSiteId = site}
-        Assert.Equal(200, list.Load(search, page, Token(owner)).StatusCode)
+        Assert.Equal(200, list.Load(search, page, TokenOf(owner)).StatusCode)
         Assert.Equal(3, list.TotalItems)
         Assert.Equal({2, 5}, list.Items.Select(Function(x) x.ReportDate.Day).ToArray())
         Assert.All(list.Items, Sub(x) Assert.True(x.Editable))
@@ -197,7 +192,7 @@ Public Class ReportTests
         search.ReportDateFrom = New Date(2025, 8, 2)
         search.ReportDateTo = New Date(2025, 8, 9)
         search.LoadAttachments = True
-        Assert.Equal(200, seen.Load(search, byDate, Token(NewUser("rep_list_my", "pw", "MANAGE_REPORTS_MY"))).StatusCode)
+        Assert.Equal(200, seen.Load(search, byDate, TokenOf(NewUser("rep_list_my", "pw", "MANAGE_REPORTS_MY"))).StatusCode)
         Assert.Equal(3, seen.TotalItems)
         Assert.Equal({2}, seen.Items.Select(Function(x) x.ReportDate.Day).ToArray())
         Assert.False(seen.Items(0).Editable)

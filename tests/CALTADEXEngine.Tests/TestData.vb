@@ -27,6 +27,14 @@ Public Module TestData
     End Function
 
     ''' <summary>
+    ''' A new token of the user, as a login gives one.
+    ''' </summary>
+    Public Function TokenOf(u As User) As String
+        Assert.Equal(200, u.SetNewToken("APP").StatusCode)
+        Return u.Token
+    End Function
+
+    ''' <summary>
     ''' A building site running from startDate for a year; returns its id.
     ''' </summary>
     Public Function NewSite(description As String, startDate As Date, Optional cloudPath As String = "") As Integer
