@@ -1,3 +1,4 @@
+' Stand-in for the in-house helper library SSTools: TransactionExecutor, written from its callers in src/.
 Imports System.Data.SqlClient
 
 Namespace DatabaseHelper

@@ -147,4 +147,35 @@ Public Class CatalogueTests
         Assert.Equal({"Lavoro eseguito", "Lavoro in corso", "Lavoro da fare", "Non applicabile"}, statuses.Items.Select(Function(s) s.Description))
     End Sub
 
+    <Fact>
+    Public Sub TimeScheduleLoadsAndSavesThePhaseStatusesAndProgress()
+        Dim site = NewSite("Crono", Today)
+        Dim walls As New Phase With {.Description = "Muri", .Order = 1}
+        Assert.Equal(200, walls.SetPhase().StatusCode)
+        Dim roof As New Phase With {.Description = "Tetto", .Order = 2}
+        Assert.Equal(200, roof.SetPhase().StatusCode)
+
+        Dim ts As New TimeScheduler
+        ts.BuildingSite.Id = site
+        Assert.Equal(200, ts.Load().StatusCode)
+        ' Other tests of the class add phases too; every active phase reaches every site.
+        ts.Phases.RemoveAll(Function(p) p.Id <> walls.Id AndAlso p.Id <> roof.Id)
+        Assert.Equal({"Muri", "Tetto"}, ts.Phases.Select(Function(p) p.Description))
+        Assert.All(ts.Phases, Sub(p) Assert.Equal(CInt(PhaseStatus.StatusEnum.NA), p.Status.Id))
+
+        ts.Phases(0).Status.Id = PhaseStatus.StatusEnum.LavoroEseguito
+        ts.Phases(1).Status.Id = PhaseStatus.StatusEnum.LavoroInCorso
+        ts.BuildingSite.Progress = 62.5
+        Assert.Equal(200, ts.SavePhasesAndProgress().StatusCode)
+        Dim reloaded As New TimeScheduler
+        reloaded.BuildingSite.Id = site
+        Assert.Equal(200, reloaded.Load().StatusCode)
+        Assert.Equal(1, reloaded.Phases.Find(Function(p) p.Id = walls.Id).Status.Id)
+        Assert.Equal(2, reloaded.Phases.Find(Function(p) p.Id = roof.Id).Status.Id)
+        Assert.Equal(62.5, reloaded.BuildingSite.Progress)
+
+        Assert.Equal("Dati non validi", New TimeScheduler With {.BuildingSite = New BuildingSite With {.Id = site}}.SavePhasesAndProgress().StatusDescription)
+        Assert.Equal("Nessun cantiere associato", New TimeScheduler().Load().StatusDescription)
+    End Sub
+
 End Class
