@@ -5,15 +5,16 @@ Imports CALTADEX.Engine
 
 ''' <summary>
 ''' Creates a database from the schema through the SQL Server stand-in, then saves a user and logs
-''' in, saves a daily report for a site and loads it back.
+''' in, saves a daily report for a site, loads it back and makes its PDF.
 ''' </summary>
 Module Program
 
     Sub Main()
+        Globalization.CultureInfo.CurrentCulture = New Globalization.CultureInfo("it-IT")
         Dim folder = Directory.CreateTempSubdirectory("caltadex-example").FullName
         SettingsManager.ConnectionStrings.CALTADEX2_0 = "Data Source=" & Path.Combine(folder, "caltadex.db")
         SettingsManager.CustomPaths.Attachment = folder
-        SettingsManager.CustomPaths.ExtraFiles = folder
+        SettingsManager.CustomPaths.ExtraFiles = Path.Combine(AppContext.BaseDirectory, "ExtraFiles")
         SettingsManager.LogSettings.LogFilePath = folder
         For Each batch In Regex.Split(File.ReadAllText(Path.Combine(AppContext.BaseDirectory, "Database", "Schema.sql")), "^\s*GO\s*$", RegexOptions.Multiline Or RegexOptions.IgnoreCase)
             If batch.Trim <> "" Then Run(batch)
@@ -41,6 +42,7 @@ Module Program
         Console.WriteLine("Load: " & Show(loaded.Load(user.Id)) & ", n. " & loaded.ReportNumber & " of " & loaded.ReportDate.ToString("yyyy-MM-dd") &
             ", """ & loaded.InspectionDescription & """, operators: " & String.Join(", ", loaded.Operators.Select(Function(o) o.Name & " (" & o.Company & ")")) &
             ", editable " & loaded.Editable)
+        Console.WriteLine("GeneratePdf: " & Show(loaded.GeneratePdf()) & ", " & loaded.PdfStream.Length & " bytes")
     End Sub
 
     Private Function Show(r As SSTools.LogHelper.ResponseInfo) As String

@@ -102,6 +102,7 @@ Public Class BuildingSite
             If resp.StatusCode = 200 AndAlso type = LoadType.Full Then
                 resp = LoadWorkcenter()
                 If resp.StatusCode = 200 Then resp = LoadOperators()
+                If resp.StatusCode = 200 Then resp = LoadSubContractors()
             End If
         Catch ex As Exception
             resp.SetFromException(ex)
@@ -145,7 +146,7 @@ Public Class BuildingSite
     End Function
 
     ''' <summary>
-    ''' Fills Operators with the users holding a role on the site, each with those roles. A userId
+    ''' Fills Operators with the users holding a role on the site, each with the codes of those roles. A userId
     ''' above 0 keeps only that user, and roleIds, when given, only those roles.
     ''' </summary>
     Public Function LoadOperators(userId As Integer, roleIds As List(Of Integer)) As LogHelper.ResponseInfo
@@ -153,7 +154,7 @@ Public Class BuildingSite
         Dim sql As New Text.StringBuilder
         Try
             Me.Operators = New List(Of User)
-            sql.AppendLine("SELECT dbo.Users.UserId, dbo.Users.Name, dbo.Users.Surname, dbo.Roles.RoleId, dbo.Roles.Code, dbo.Roles.Description, dbo.Roles.Cost ")
+            sql.AppendLine("SELECT dbo.Users.UserId, dbo.Users.Name, dbo.Users.Surname, dbo.Roles.Code ")
             sql.AppendLine("FROM dbo.UsersBuildingSiteRoles INNER JOIN dbo.Roles ON dbo.UsersBuildingSiteRoles.RoleId = dbo.Roles.RoleId INNER JOIN dbo.Users ON dbo.UsersBuildingSiteRoles.UserId = dbo.Users.UserId ")
             sql.AppendLine("WHERE dbo.UsersBuildingSiteRoles.BuildingSiteId = @bsId ")
             Using cn As New SqlClient.SqlConnection(SettingsManager.ConnectionStrings.CALTADEX2_0)
@@ -179,7 +180,7 @@ Public Class BuildingSite
                                 u = New User With {.Id = dr("UserId"), .Name = "" & dr("Name"), .Surname = "" & dr("Surname")}
                                 Me.Operators.Add(u)
                             End If
-                            u.Roles.Items.Add(New UserRole With {.Id = dr("RoleId"), .Code = "" & dr("Code"), .Description = "" & dr("Description"), .Cost = If(IsDBNull(dr("Cost")), 0, dr("Cost"))})
+                            u.Roles.Items.Add(New UserRole With {.Code = "" & dr("Code")})
                         End While
                     End Using
                 End Using

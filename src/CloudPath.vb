@@ -149,7 +149,7 @@ Public Class CloudPath
                 Using cmd As New SqlClient.SqlCommand("", c)
 
                     ' Any Id of zero or below takes the insert branch, with that Id written as
-                    ' CloudPathId. Id is then replaced by the value the batch selects.
+                    ' CloudPathId. Id is then replaced by @@IDENTITY when the batch gives one.
                     If Id <= 0 Then
                         'se id = 0 insert 
                         sql.AppendLine("
@@ -167,7 +167,7 @@ INSERT INTO [dbo].[CloudPaths]
            ,@Order
 );
 
-SELECT @CloudPathId; 
+SELECT @@IDENTITY; 
 ")
 
                     Else
@@ -198,7 +198,8 @@ where CloudPathId = @CloudPathId
                     If Id > 0 Then
                         cmd.ExecuteNonQuery()
                     Else
-                        Me.Id = cmd.ExecuteScalar
+                        Dim newId = cmd.ExecuteScalar
+                        If Not IsDBNull(newId) Then Me.Id = newId
 
                     End If
 

@@ -207,14 +207,14 @@ Public Class FileCloud
         Return ris
     End Function
 
-    ''' <summary>
-    ''' This call does not go through CheckCookies, so with no stored cookies the loop throws and
-    ''' the error is returned.
-    ''' </summary>
     Public Shared Function ExistFile(filePath As String) As SSTools.LogHelper.ResponseInfo
         Dim ris As New SSTools.LogHelper.ResponseInfo
 
         Try
+            ris = FileCloud.CheckCookies
+            If Not ris.StatusCode = SSTools.LogHelper.EnumResponseInfo_StatusCode.OK Then
+                Return ris
+            End If
             ris.StatusCode = SSTools.LogHelper.EnumResponseInfo_StatusCode.BadRequest
 
             Dim uriService As New Uri(SettingsManager.FileCloud.HostUrl & "core")
@@ -255,6 +255,10 @@ Public Class FileCloud
         Dim ris As New SSTools.LogHelper.ResponseInfo
 
         Try
+            ris = FileCloud.CheckCookies
+            If Not ris.StatusCode = SSTools.LogHelper.EnumResponseInfo_StatusCode.OK Then
+                Return ris
+            End If
             ris.StatusCode = SSTools.LogHelper.EnumResponseInfo_StatusCode.BadRequest
 
             Dim uriService As New Uri(SettingsManager.FileCloud.HostUrl & "core")

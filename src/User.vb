@@ -341,6 +341,8 @@ Public Class User
                 Me.SignatureAttachmentId = 0
             End If
             Me.CloudViewMode = dr("CloudViewMode")
+            If GlobalFunctions.isFieldInDataReader(dr, "Language") Then Me.Language = If(IsDBNull(dr("Language")), Nothing, dr("Language"))
+            If GlobalFunctions.isFieldInDataReader(dr, "Refresh_Interval") Then Me.RefreshInterval = If(IsDBNull(dr("Refresh_Interval")), 0, dr("Refresh_Interval"))
         Catch ex As Exception
             ris.SetFromException(ex)
         End Try

@@ -74,8 +74,8 @@ Public Class UserOccupation
                                     .Id = dr.Item("buildingsiteid")
                                     .Description = dr.Item("description")
                                     .DescriptionShort = dr.Item("descriptionShort")
-                                    .StartDate = dr.Item("startdate")
-                                    .EndDate = dr.Item("enddate")
+                                    .StartDate = If(IsDBNull(dr.Item("startdate")), Nothing, dr.Item("startdate"))
+                                    .EndDate = If(IsDBNull(dr.Item("enddate")), Nothing, dr.Item("enddate"))
                                 End With
 
                                 ' Rows are appended to the current list, which Load does not

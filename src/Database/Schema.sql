@@ -615,8 +615,7 @@ INSERT INTO [dbo].[CloudPaths] ([CloudPathId], [Code], [Description], [Path], [O
     (60, N'Documents', N'Documenti', N'Documenti', 4),
     (70, N'Projects', N'Progetti', N'Progetti', 5),
     (80, N'Security', N'Sicurezza', N'Sicurezza', 6),
-    (90, N'PSC', N'PSC', N'PSC', 7),
-    (-10, N'Favourites', N'Preferiti', N'Preferiti', 8)
+    (90, N'PSC', N'PSC', N'PSC', 7)
 GO
 
 INSERT INTO [dbo].[UsersStatus] ([StatusId], [Description]) VALUES
@@ -672,20 +671,80 @@ GO
 -- Ids 1-7 are UserPermissionEnum; the others are the codes User.HasPermission is asked for.
 SET IDENTITY_INSERT [dbo].[permissions] ON
 INSERT INTO [dbo].[permissions] ([permission_id], [code], [description_id], [description], [ORDER]) VALUES
-    (1, N'APP_ADMIN', NULL, N'Amministratore applicazione', 1),
-    (2, N'REPORTING_ENABLED', NULL, N'Rapportini abilitati', 2),
-    (3, N'WASTE_ENABLED', NULL, N'Rifiuti abilitati', 3),
-    (4, N'CLOSE_JOB', NULL, N'Chiusura commessa', 4),
-    (5, N'OPEN_JOB', NULL, N'Apertura commessa', 5),
-    (6, N'MERGE_JOB', NULL, N'Unione commesse', 6),
-    (7, N'REVIEW_REPORTS', NULL, N'Revisione rapportini', 7),
-    (8, N'MANAGE_REPORTS_ALL', NULL, N'Gestione di tutti i rapportini', 8),
-    (9, N'MANAGE_REPORTS_MY', NULL, N'Gestione dei propri rapportini', 9),
-    (10, N'DELETE_REPORTS_ALLTIME', NULL, N'Cancellazione rapportini in ogni momento', 10),
-    (11, N'EDIT_ALL_PERIOD_CALENDARDATES', NULL, N'Modifica attività di calendario di ogni periodo', 11),
-    (12, N'MANAGE_BUILDSITE_MY', NULL, N'Gestione dei propri cantieri', 12),
-    (13, N'MANAGE_BUILDINGSITE_ALL', NULL, N'Gestione di tutti i cantieri', 13)
+    (1, N'APP_ADMIN', 101, N'Amministratore applicazione', 1),
+    (2, N'REPORTING_ENABLED', 102, N'Rapportini abilitati', 2),
+    (3, N'WASTE_ENABLED', 103, N'Rifiuti abilitati', 3),
+    (4, N'CLOSE_JOB', 104, N'Chiusura commessa', 4),
+    (5, N'OPEN_JOB', 105, N'Apertura commessa', 5),
+    (6, N'MERGE_JOB', 106, N'Unione commesse', 6),
+    (7, N'REVIEW_REPORTS', 107, N'Revisione rapportini', 7),
+    (8, N'MANAGE_REPORTS_ALL', 108, N'Gestione di tutti i rapportini', 8),
+    (9, N'MANAGE_REPORTS_MY', 109, N'Gestione dei propri rapportini', 9),
+    (10, N'DELETE_REPORTS_ALLTIME', 110, N'Cancellazione rapportini in ogni momento', 10),
+    (11, N'EDIT_ALL_PERIOD_CALENDARDATES', 111, N'Modifica attività di calendario di ogni periodo', 11),
+    (12, N'MANAGE_BUILDSITE_MY', 112, N'Gestione dei propri cantieri', 12),
+    (13, N'MANAGE_BUILDINGSITE_ALL', 113, N'Gestione di tutti i cantieri', 13)
 SET IDENTITY_INSERT [dbo].[permissions] OFF
+GO
+
+-- Texts of the permissions (101-113) and of the permission groups (201-203).
+INSERT INTO [dbo].[TEXTS] ([Text_Id], [Language_Code], [Text]) VALUES
+    (101, N'IT', N'Amministratore applicazione'),
+    (101, N'EN', N'Application administrator'),
+    (102, N'IT', N'Rapportini abilitati'),
+    (102, N'EN', N'Reports enabled'),
+    (103, N'IT', N'Rifiuti abilitati'),
+    (103, N'EN', N'Waste enabled'),
+    (104, N'IT', N'Chiusura commessa'),
+    (104, N'EN', N'Job closing'),
+    (105, N'IT', N'Apertura commessa'),
+    (105, N'EN', N'Job opening'),
+    (106, N'IT', N'Unione commesse'),
+    (106, N'EN', N'Job merging'),
+    (107, N'IT', N'Revisione rapportini'),
+    (107, N'EN', N'Report review'),
+    (108, N'IT', N'Gestione di tutti i rapportini'),
+    (108, N'EN', N'Management of all reports'),
+    (109, N'IT', N'Gestione dei propri rapportini'),
+    (109, N'EN', N'Management of own reports'),
+    (110, N'IT', N'Cancellazione rapportini in ogni momento'),
+    (110, N'EN', N'Report deletion at any time'),
+    (111, N'IT', N'Modifica attività di calendario di ogni periodo'),
+    (111, N'EN', N'Editing calendar activities of any period'),
+    (112, N'IT', N'Gestione dei propri cantieri'),
+    (112, N'EN', N'Management of own building sites'),
+    (113, N'IT', N'Gestione di tutti i cantieri'),
+    (113, N'EN', N'Management of all building sites'),
+    (201, N'IT', N'Amministrazione'),
+    (201, N'EN', N'Administration'),
+    (202, N'IT', N'Rapportini'),
+    (202, N'EN', N'Reports'),
+    (203, N'IT', N'Commesse e cantieri'),
+    (203, N'EN', N'Jobs and building sites')
+GO
+
+SET IDENTITY_INSERT [dbo].[PERMISSIONS_GROUPS] ON
+INSERT INTO [dbo].[PERMISSIONS_GROUPS] ([Permissions_Group_Id], [description_id], [description], [order]) VALUES
+    (1, 201, N'Amministrazione', 1),
+    (2, 202, N'Rapportini', 2),
+    (3, 203, N'Commesse e cantieri', 3)
+SET IDENTITY_INSERT [dbo].[PERMISSIONS_GROUPS] OFF
+GO
+
+INSERT INTO [dbo].[JOIN_PERMISSIONS_PERMISSIONS_GROUPS] ([Permission_Id], [Permissions_Group_Id]) VALUES
+    (1, 1),
+    (2, 2),
+    (3, 2),
+    (7, 2),
+    (8, 2),
+    (9, 2),
+    (10, 2),
+    (11, 2),
+    (4, 3),
+    (5, 3),
+    (6, 3),
+    (12, 3),
+    (13, 3)
 GO
 
 SET IDENTITY_INSERT [dbo].[Groups] ON

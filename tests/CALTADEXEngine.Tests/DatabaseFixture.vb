@@ -4,7 +4,8 @@ Imports System.Text.RegularExpressions
 
 ''' <summary>
 ''' A fresh database from Database/Schema.sql, loaded through the SQL Server stand-in, and folders
-''' for attachments, extra files and logs; SettingsManager points at them while the class runs.
+''' for attachments, extra files (a copy of the shipped ones) and logs; SettingsManager points at them
+''' while the class runs.
 ''' </summary>
 Public Class DatabaseFixture
     Implements IDisposable
@@ -15,7 +16,8 @@ Public Class DatabaseFixture
         Folder = Directory.CreateTempSubdirectory("caltadex").FullName
         SettingsManager.ConnectionStrings.CALTADEX2_0 = "Data Source=" & Path.Combine(Folder, "caltadex.db")
         SettingsManager.CustomPaths.Attachment = Directory.CreateDirectory(Path.Combine(Folder, "attachments")).FullName
-        SettingsManager.CustomPaths.ExtraFiles = Directory.CreateDirectory(Path.Combine(Folder, "extra")).FullName
+        SettingsManager.CustomPaths.ExtraFiles = Path.Combine(Folder, "extra")
+        FileIO.FileSystem.CopyDirectory(Path.Combine(AppContext.BaseDirectory, "ExtraFiles"), SettingsManager.CustomPaths.ExtraFiles)
         SettingsManager.LogSettings.LogFilePath = Directory.CreateDirectory(Path.Combine(Folder, "logs")).FullName
         Dim script = File.ReadAllText(Path.Combine(AppContext.BaseDirectory, "Database", "Schema.sql"))
         For Each batch In Regex.Split(script, "^\s*GO\s*$", RegexOptions.Multiline Or RegexOptions.IgnoreCase)

@@ -24,12 +24,14 @@ Public Class DocumentTests
 
     <Fact>
     Public Sub WeeklyReportShowsTheSiteTheWeekItsPhotosAndTheSchedule()
-        SaveLogos("logo-weltelin.jpg", "logo-ixnelio.jpg")
         Dim userId = TestData.NewUser("settimana", "pw").Id
         Dim siteId = NewSite("Ponte sul fiume Adda", "Comune di Lecco", "Piazza Diaz 1")
         Dim enterprise = NewContact("Costruzioni Rossi", "Via Roma 2")
         DatabaseFixture.Exec("UPDATE BuildingSites SET EnterpriseId = @p0, Progress = 40, InsertDate = @p1, EndDate = @p2 WHERE BuildingSiteId = @p3",
                              enterprise, Now.Date.AddDays(-10), Now.Date.AddDays(-3), siteId)
+        For Each subcontractor In {"Ponteggi Bianchi", "Scavi Neri"}
+            DatabaseFixture.Exec("INSERT INTO BuildingSitesSubContractors (BuildingSiteId, ContactId) VALUES (@p0, @p1)", siteId, NewContact(subcontractor, "Lecco"))
+        Next
         ' Columns follow the phases' Order, not the order they were made in.
         Dim getti = NewPhase("Getti", 2), scavi = NewPhase("Scavi", 1), finiture = NewPhase("Finiture", 4), varie = NewPhase("Varie", 3)
         SetPhaseStatus(siteId, scavi, 1) : SetPhaseStatus(siteId, getti, 3) : SetPhaseStatus(siteId, varie, 4) : SetPhaseStatus(siteId, finiture, 3)
@@ -67,7 +69,7 @@ Public Class DocumentTests
             Dim text = body.InnerText
             For Each expected In {"Rapporto della settimana n° 2 della Direzione Lavori", "Settimana dal 10/03/2025 al 16/03/2025",
                                   "Committente:Comune di Lecco", "Sede: Piazza Diaz 1", "Ponte sul fiume Adda - Ponte sul fiume Adda",
-                                  "Impresa:Costruzioni Rossi", "Contratto:CC-1", "ODL:ODL-1", "stimato al 40%"}
+                                  "Impresa:Costruzioni Rossi", "Contratto:CC-1", "ODL:ODL-1", "Subappaltatori: Ponteggi Bianchi, Scavi Neri", "stimato al 40%"}
                 Assert.Contains(expected, text)
             Next
             Dim bullets = body.Descendants(Of W.Paragraph).Where(Function(p) p.ParagraphProperties?.NumberingProperties IsNot Nothing)
@@ -96,7 +98,6 @@ Public Class DocumentTests
 
     <Fact>
     Public Sub SummaryReportMarksTwoMonthsOfReportsWithTheSiteRoles()
-        SaveLogos("dorbelio.png")
         Dim siteId = NewSite("Scuola di Via Verdi", "Provincia di Como", "Via Roma 1")
         DatabaseFixture.Exec("UPDATE BuildingSites SET StartDate = @p0, EndDate = @p1, Amount = 1234.5, AvailableDays = 30 WHERE BuildingSiteId = @p2",
                              New Date(2025, 4, 14), New Date(2025, 5, 16), siteId)
@@ -282,13 +283,6 @@ Public Class DocumentTests
             .ReportPhaseId = ReportAttachment.AttachmentPhaseEnum.Inspection}
         ra.Attachment.Id = TestData.NewAttachment(description & ".png", TestData.PngBytes(400, 300, colour))
         Assert.Equal(200, ra.InsertReportAttachment().StatusCode)
-    End Sub
-
-    Private Shared Sub SaveLogos(ParamArray names() As String)
-        Dim folder = Directory.CreateDirectory(Path.Combine(SettingsManager.CustomPaths.ExtraFiles, "PdfFiles")).FullName
-        For Each name In names
-            File.WriteAllBytes(Path.Combine(folder, name), TestData.PngBytes(170, 50, Color.SteelBlue))
-        Next
     End Sub
 
     Private Shared Function Fill(cell As W.TableCell) As String

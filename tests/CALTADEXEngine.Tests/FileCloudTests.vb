@@ -47,7 +47,6 @@ Public Class FileCloudTests
         Assert.Equal("Rapportini", CloudPath.GetCloudPath(CloudPath.CloudSettingEnum.Documents))
 
         ' A negative id is a new row, written with that id and read back.
-        DatabaseFixture.Exec("DELETE FROM CloudPaths WHERE CloudPathId = -10")
         Dim favourites As New CloudPath With {.Id = CloudPath.CloudSettingEnum.Favourites, .Code = "Favourites", .Description = "Preferiti", .Path = "Preferiti", .Order = 8}
         Dim saved = favourites.SetCloudPath()
         Assert.Equal(200, saved.StatusCode)
@@ -98,11 +97,10 @@ Public Class FileCloudTests
 
     <Fact>
     Public Sub AMissingFileIsReportedAndEndsTheSession()
-        Assert.Equal(200, FileCloud.Login().StatusCode)
+        ' Both calls log in through CheckCookies: the first one after start, the second one after the session ended.
         Dim exist = FileCloud.ExistFile("/Cantiere 1/manca.txt")
         Assert.Equal({"400", "file not found"}, {CStr(exist.StatusCode), exist.StatusDescription})
         Assert.Null(SettingsManager.FileCloud.Cookies)
-        Assert.Equal(200, FileCloud.Login().StatusCode)
         Assert.Equal(400, FileCloud.DeleteFile("/Cantiere 1", "manca.txt").StatusCode)
         Assert.Null(SettingsManager.FileCloud.Cookies)
     End Sub
@@ -133,9 +131,6 @@ Public Class FileCloudTests
 
     <Fact>
     Public Sub SetReportUploadsThePdfToTheSiteDocuments()
-        ' The PDF header draws a logo kept with the extra files.
-        Dim logo = Directory.CreateDirectory(Path.Combine(SettingsManager.CustomPaths.ExtraFiles, "PdfFiles")).FullName
-        File.WriteAllBytes(Path.Combine(logo, "logo-ixnelio.jpg"), TestData.PngBytes(120, 40, Drawing.Color.Navy))
         Dim user = TestData.NewUser("rossi", "Password1")
         Dim site = TestData.NewSite("Scuola Verdi", New Date(2025, 3, 3), "Scuola Verdi")
         Dim saved = NewReport(site, New Date(2025, 3, 10)).SetReport(user.Id)
@@ -149,8 +144,10 @@ Public Class FileCloudTests
         saved = NewReport(site, New Date(2025, 3, 11)).SetReport(user.Id)
         Assert.Equal({"200", "Report salvato.<br />Caricamento nel CLOUD fallito per il seguente errore: invalid user or password"}, {CStr(saved.StatusCode), saved.StatusDescription})
         Dim bare = TestData.NewSite("Ponte Nord", New Date(2025, 3, 3))
-        saved = NewReport(bare, New Date(2025, 3, 10)).SetReport(user.Id)
+        Dim bareReport = NewReport(bare, New Date(2025, 3, 10))
+        saved = bareReport.SetReport(user.Id)
         Assert.EndsWith("non è stata configurata la cartella di salvataggio PDF", saved.StatusDescription)
+        Assert.Null(bareReport.PdfStream)
         Assert.Equal(3L, DatabaseFixture.Exec("SELECT COUNT(*) FROM Reports"))
         Assert.Single(Directory.GetFiles(root, "*.pdf", SearchOption.AllDirectories))
     End Sub

@@ -13,13 +13,6 @@ Public Class PdfTests
     Implements IClassFixture(Of DatabaseFixture)
 
     Private Shared ReadOnly LongText As String = String.Join(" ", Enumerable.Range(1, 700).Select(Function(i) "parola" & i))
-    Private ReadOnly LogoFolder As String
-
-    Public Sub New(fixture As DatabaseFixture)
-        LogoFolder = Directory.CreateDirectory(Path.Combine(SettingsManager.CustomPaths.ExtraFiles, "PdfFiles")).FullName
-        File.WriteAllBytes(Path.Combine(LogoFolder, "logo-weltelin.jpg"), PngBytes(300, 100, Color.SteelBlue))
-        File.WriteAllBytes(Path.Combine(LogoFolder, "logo-ixnelio.jpg"), PngBytes(200, 90, Color.OrangeRed))
-    End Sub
 
     Private Shared Function ReadPdf(pdf As MemoryStream) As PdfDocument
         Return PdfReader.Open(New MemoryStream(pdf.ToArray()), PdfDocumentOpenMode.Import)
@@ -31,8 +24,8 @@ Public Class PdfTests
     End Function
 
     ''' <summary>An unsaved active report on a new site, with a phase and a short inspection text.</summary>
-    Private Shared Function NewReport(siteName As String, day As Date, Optional cloudPath As String = "") As Report
-        Dim r As New Report With {.BuildingSiteId = NewSite(siteName, day.AddDays(-10), cloudPath), .ReportDate = day,
+    Private Shared Function NewReport(siteName As String, day As Date) As Report
+        Dim r As New Report With {.BuildingSiteId = NewSite(siteName, day.AddDays(-10)), .ReportDate = day,
             .InspectionDescription = "Getto del solaio.", .NonComplianceDescription = "", .NonComplianceRestoreNote = "",
             .ReportStatusId = Report.ReportStatusEnum.Active}
         r.Phase.Id = DatabaseFixture.Exec("INSERT INTO Phases (Description) VALUES ('Strutture'); SELECT @@IDENTITY")
@@ -117,8 +110,11 @@ Public Class PdfTests
         Assert.Equal(500, report.GeneratePdf().StatusCode)
         Assert.Null(report.PdfStream)
         Assert.Equal(200, u.UpdateSignatureAttachmentId(0).StatusCode)
-        File.Delete(Path.Combine(LogoFolder, "logo-ixnelio.jpg"))
-        Assert.Equal(500, New PdfManager().GeneratePDFReport(report).StatusCode)
+        Dim logo = Path.Combine(SettingsManager.CustomPaths.ExtraFiles, "PdfFiles", "logo-ixnelio.jpg")
+        File.Move(logo, logo & ".off")
+        Dim missingLogo = New PdfManager().GeneratePDFReport(report).StatusCode
+        File.Move(logo & ".off", logo)
+        Assert.Equal(500, missingLogo)
     End Sub
 
     <Fact>
@@ -168,24 +164,6 @@ Public Class PdfTests
         Dim empty = New ReportList().GenerateZipReportsStream()
         Assert.Equal(400, empty.StatusCode)
         Assert.Equal("Nessun file disponibile nell'intervallo di date selezionato", empty.StatusDescription)
-    End Sub
-
-    <Fact>
-    Public Sub SetReportMakesThePdfWhenTheSiteHasACloudFolder()
-        Dim u = NewUser("galli", "Pwd-galli")
-        Dim r = NewReport("Stazione centrale", New Date(2025, 7, 8), "Cantieri/Stazione")
-        Dim resp = r.SetReport(u.Id)
-
-        ' The upload fails without a file server; the save stands and the PDF carries number 1.
-        Assert.Equal(200, resp.StatusCode)
-        Assert.StartsWith("Report salvato.<br />Caricamento nel CLOUD fallito", resp.StatusDescription)
-        Assert.Equal(1, r.ReportNumber)
-        Assert.Equal(1, ReadPdf(r.PdfStream).PageCount)
-
-        Dim noCloud = NewReport("Stazione ovest", New Date(2025, 7, 8))
-        resp = noCloud.SetReport(u.Id)
-        Assert.Equal("Report salvato.<br />Caricamento nel CLOUD non possibile: nell'anagrafica cantiere non è stata configurata la cartella di salvataggio PDF", resp.StatusDescription)
-        Assert.Null(noCloud.PdfStream)
     End Sub
 
 End Class

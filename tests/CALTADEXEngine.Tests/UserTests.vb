@@ -203,9 +203,10 @@ Public Class UserTests
     Public Sub PreferencesAndAccountAreSaved()
         Dim u = NewUser("galli", "pw"), neighbour = NewUser("gallo", "pw")
         Assert.Equal(200, u.SetLanguage(" 'en' ").StatusCode)
-        Assert.Equal("EN", CStr(Db("SELECT Language FROM Users WHERE UserId = @p0", u.Id)))
         Assert.Equal(200, u.SetRefreshInterval(45).StatusCode)
-        Assert.Equal(45, Db("SELECT Refresh_Interval FROM Users WHERE UserId = @p0", u.Id))
+        Dim reloaded As New User("IT") With {.Id = u.Id}
+        Assert.Equal(200, reloaded.LoadUser().StatusCode)
+        Assert.Equal({"EN", "45"}, {reloaded.Language, CStr(reloaded.RefreshInterval)})
 
         Assert.Equal(CloudViewModeEnum.KiteBlue, User.GetCloudViewMode(u.Id))
         Db("UPDATE Users SET CloudViewMode = 20 WHERE UserId = @p0", u.Id)
@@ -231,6 +232,7 @@ Public Class UserTests
         AddSiteRole(s1, b.Id, 2)
         AddSiteRole(s1, b.Id, 4)
         AddSiteRole(s2, b.Id, 2)
+        Db("UPDATE BuildingSites SET EndDate = NULL WHERE BuildingSiteId = @p0", s2)
 
         Dim page As New PaginationClass With {.Page = 1, .PageSize = 2, .OrderField = "surname", .OrderAsc = False}
         Dim list As New UserList("IT")
@@ -242,7 +244,7 @@ Public Class UserTests
         Dim occ = list.OccupationItems(1)
         Assert.Equal(2, occ.BuildingSitesNumber)
         Assert.Equal(New Date?(New Date(2024, 3, 1)), occ.BuildingSitesMinStartDate)
-        Assert.Equal(New Date?(New Date(2025, 5, 1)), occ.BuildingSitesMaxEndDate)
+        Assert.Equal(New Date?(New Date(2025, 3, 1)), occ.BuildingSitesMaxEndDate)
         Assert.Equal(0, list.OccupationItems(0).BuildingSitesNumber)
 
         page = New PaginationClass With {.Page = 2, .PageSize = 2, .OrderField = "Mail", .OrderAsc = True}
@@ -301,21 +303,19 @@ Public Class UserTests
 
     <Fact>
     Public Sub PermissionsAndGroupsAreListedTranslatedAndSet()
-        Db("INSERT INTO TEXTS (Text_Id, Language_Code, Text) VALUES (900, 'EN', 'Close a job')")
-        Db("UPDATE permissions SET description_id = 900 WHERE code = 'CLOSE_JOB'")
         Dim perms As New UserPermissionList("EN")
         Assert.Equal(200, perms.Load().StatusCode)
         Assert.Equal(13, perms.Permissions.Count)
         Assert.Equal("APP_ADMIN", perms.Permissions(0).Code)
-        Assert.Equal("Close a job", perms.Permissions.Single(Function(p) p.Code = "CLOSE_JOB").Description)
-        Assert.Equal("Unione commesse", perms.Permissions.Single(Function(p) p.Id = 6).Description)
+        Assert.Equal("Job closing", perms.Permissions.Single(Function(p) p.Code = "CLOSE_JOB").Description)
+        Dim italian As New UserPermissionList("IT")
+        Assert.Equal(200, italian.Load().StatusCode)
+        Assert.Equal("Unione commesse", italian.Permissions.Single(Function(p) p.Id = 6).Description)
 
-        Dim pg = Db("INSERT INTO PERMISSIONS_GROUPS (description_id, description, [order]) VALUES (900, 'x', 1); SELECT @@IDENTITY")
-        Db("INSERT INTO JOIN_PERMISSIONS_PERMISSIONS_GROUPS (Permission_Id, Permissions_Group_Id) VALUES (4, @p0), (5, @p0)", pg)
         Dim groups As New UserGroupsPermissionList("EN")
         Assert.Equal(200, groups.Load().StatusCode)
-        Assert.Equal("Close a job", groups.Groups.Single().Description)
-        Assert.Equal({4, 5}, groups.Groups.Single().Permissions.Select(Function(p) p.Id).OrderBy(Function(x) x))
+        Assert.Equal({"Administration", "Reports", "Jobs and building sites"}, groups.Groups.Select(Function(g) g.Description))
+        Assert.Equal({4, 5, 6, 12, 13}, groups.Groups(2).Permissions.Select(Function(p) p.Id).OrderBy(Function(x) x))
 
         Dim u = NewUser("costa", "pw", "OPEN_JOB")
         Dim all As New UserGroup_List
