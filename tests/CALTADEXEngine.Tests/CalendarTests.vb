@@ -42,10 +42,11 @@ Public Class CalendarTests
         Dim u = TestData.NewUser("calsave", "pw")
         Dim tk = TokenOf(u)
         Dim site = TestData.NewSite("Cantiere Uno", #2025-01-01#)
-        Dim d = Entry(u.Id, site, SiteActivity, Counted, Now.Date.AddHours(8), 9)
+        Dim today = Now.Date
+        Dim d = Entry(u.Id, site, SiteActivity, Counted, today.AddHours(8), 9)
         Assert.Equal(200, d.SetCalendarDate(tk).StatusCode)
         Assert.True(d.Id > 0)
-        Assert.Equal(1.0, DayValue(site, u.Id, Now))
+        Assert.Equal(1.0, DayValue(site, u.Id, today))
         Assert.Equal(1.0, SpentDays(site))
 
         Dim loaded As New CalendarDate
@@ -60,7 +61,7 @@ Public Class CalendarTests
         loaded.DateTo = loaded.DateFrom.Value.AddHours(4)
         Assert.Equal(200, loaded.SetCalendarDate(tk).StatusCode)
         Assert.Equal(d.Id, loaded.Id)
-        Assert.Equal(0.5, DayValue(site, u.Id, Now))
+        Assert.Equal(0.5, DayValue(site, u.Id, today))
         Assert.Equal(0.5, SpentDays(site))
 
         Assert.Equal(200, loaded.DeleteCalendarDate().StatusCode)
@@ -221,7 +222,7 @@ Public Class CalendarTests
         ' Later days without counted site activity, and days still to come, are passed over.
         Saved(u.Id, site, SiteActivity, NotCounted, worked.AddDays(1).AddHours(8), 9)
         Saved(u.Id, 0, Permit, Counted, worked.AddDays(1).AddHours(8), 9)
-        Saved(u.Id, site, SiteActivity, Counted, worked.AddDays(3).AddHours(8), 9)
+        Saved(u.Id, site, SiteActivity, Counted, worked.AddDays(5).AddHours(8), 9)
 
         Dim last As New UserLastWorkedDay
         Assert.Equal(200, last.Load(TokenOf(u)).StatusCode)

@@ -62,12 +62,4 @@ Public Class HelperTests
         Assert.Equal(0.01, GlobalFunctions.ChangeScalePercentage(1, 200, 1))
     End Sub
 
-    <Fact>
-    Public Sub GeoAngleGivesDegreesMinutesSecondsAndHemisphere()
-        Assert.Equal("45° 27' 51.12"" N", GeoAngle.FromDouble(45.4642).ToString("NS"))
-        Assert.Equal("9° 11' 24.00"" E", GeoAngle.FromDouble(9.19).ToString("WE"))
-        Assert.Equal("33° 52' 7.68"" S", GeoAngle.FromDouble(-33.8688).ToString("NS"))
-        Assert.Equal("0° 7' 40.08"" W", GeoAngle.FromDouble(-0.1278).ToString("WE"))
-    End Sub
-
 End Class

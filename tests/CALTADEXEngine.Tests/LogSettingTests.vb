@@ -15,12 +15,16 @@ Public Class LogSettingTests
         Assert.Contains("EX: System.InvalidOperationException: disco pieno", errors)
         Assert.Contains("secondo errore", errors)
 
+        ' The date is written with the culture's separator: "/" under the host's it-IT.
+        Dim savedCulture = Globalization.CultureInfo.CurrentCulture
+        Globalization.CultureInfo.CurrentCulture = New Globalization.CultureInfo("it-IT")
         SettingsManager.LogSettings.PrefixLogFile = "svc"
         Try
             Log.LogOperation("inizio" & vbCrLf & "fine", 1)
             Log.LogOperation("+", addLine:=False, addDate:=False)
         Finally
             SettingsManager.LogSettings.PrefixLogFile = ""
+            Globalization.CultureInfo.CurrentCulture = savedCulture
         End Try
         Dim ops = File.ReadAllText(Path.Combine(SettingsManager.LogSettings.LogFilePath, "svc_LogOperations_" & day & ".txt"))
         Assert.Matches("^\r\n\[\d\d/\d\d/\d{4} \d\d:\d\d\] -> \tinizio\r\n\t {17}fine\+$", ops)

@@ -128,15 +128,6 @@ Public Class ReportTests
     End Sub
 
     <Fact>
-    Public Sub SetAsDeletedMarksTheReportDeletedAndLogsIt()
-        Dim user = NewUser("rep_del", "pw", "MANAGE_REPORTS_MY")
-        Dim r = Saved(NewSite("Cantiere Del", New Date(2025, 1, 1)), New Date(2025, 6, 1), user)
-        Assert.Equal(200, New Report With {.Id = r.Id}.SetAsDeleted(user.Id).StatusCode)
-        Assert.Equal(20L, DatabaseFixture.Exec("SELECT ReportStatusId FROM Reports WHERE ReportId = @p0", r.Id))
-        Assert.Equal(1L, DatabaseFixture.Exec("SELECT count(*) FROM LOGS WHERE UserId = @p0 AND Note = @p1", user.Id, "Modifica Report con ID " & r.Id & " Impostato con stato eliminato."))
-    End Sub
-
-    <Fact>
     Public Sub EditAndDeleteRights()
         Dim owner = NewUser("rep_right", "pw", "MANAGE_REPORTS_MY")
         Dim mine = NewUser("rep_right_my", "pw", "MANAGE_REPORTS_MY")
@@ -161,6 +152,7 @@ Public Class ReportTests
         Assert.EndsWith("Puoi cancellare solo i report creati nella giornata odierna.", resp.StatusDescription)
         Assert.Equal(200, New Report With {.Id = r.Id}.SetAsDeleted(always.Id).StatusCode)
         Assert.Equal(20L, DatabaseFixture.Exec("SELECT ReportStatusId FROM Reports WHERE ReportId = @p0", r.Id))
+        Assert.Equal(1L, DatabaseFixture.Exec("SELECT count(*) FROM LOGS WHERE UserId = @p0 AND Note = @p1", always.Id, "Modifica Report con ID " & r.Id & " Impostato con stato eliminato."))
 
         Dim bad = Report.CanUserEditReport(0, r.Id)
         Assert.Equal((500, "Dati non validi", False), (bad.Status.StatusCode, bad.Status.StatusDescription, bad.Boolean))
