@@ -48,6 +48,7 @@ Public Class FileCloudTests
 
         ' A negative id is a new row, written with that id and read back.
         Dim favourites As New CloudPath With {.Id = CloudPath.CloudSettingEnum.Favourites, .Code = "Favourites", .Description = "Preferiti", .Path = "Preferiti", .Order = 8}
+        Assert.Equal(200, favourites.LoadCloudPath(CloudPath.CloudSettingEnum.Favourites).StatusCode)
         Dim saved = favourites.SetCloudPath()
         Assert.Equal(200, saved.StatusCode)
         Assert.Equal(CloudPath.CloudSettingEnum.Favourites, favourites.Id)
