@@ -146,12 +146,6 @@ Namespace System.Data.SqlClient
             End Get
         End Property
 
-        Default Public ReadOnly Property Item(ordinal As Integer) As Object
-            Get
-                Return Row(ordinal)
-            End Get
-        End Property
-
         Public Function Read() As Boolean
             If Pos < Rs.Rows.Count Then Pos += 1
             Return Pos < Rs.Rows.Count
@@ -160,9 +154,6 @@ Namespace System.Data.SqlClient
         Public Function GetName(ordinal As Integer) As String
             Return Rs.Names(ordinal)
         End Function
-
-        Public Sub Close()
-        End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
         End Sub

@@ -105,14 +105,14 @@ Namespace System.Data.SqlClient
             If IsNull(v) Then Return DBNull.Value
             Dim b = TSqlTranslator.BaseType(type)
             Select Case b
-                Case "INT", "BIGINT", "SMALLINT", "TINYINT" : Return ToLong(v)
+                Case "INT", "BIGINT" : Return ToLong(v)
                 Case "BIT" : Return If(ToLong(v) <> 0, 1L, 0L)
-                Case "FLOAT", "REAL" : Return ToDouble(v)
-                Case "DECIMAL", "NUMERIC", "MONEY"
+                Case "FLOAT" : Return ToDouble(v)
+                Case "DECIMAL", "NUMERIC"
                     Dim m = Regex.Match(type, ",\s*(\d+)\)")
-                    Return Math.Round(ToDouble(v), If(m.Success, CInt(m.Groups(1).Value), If(b = "MONEY", 4, 0)))
+                    Return Math.Round(ToDouble(v), If(m.Success, CInt(m.Groups(1).Value), 0))
                 Case "DATE" : Return Fmt(ToDate(v).Date)
-                Case "DATETIME", "DATETIME2", "SMALLDATETIME" : Return Fmt(ToDate(v))
+                Case "DATETIME" : Return Fmt(ToDate(v))
                 Case "UNIQUEIDENTIFIER" : Return GuidText(v)
             End Select
             If TSqlTranslator.IsCharType(type) Then
@@ -129,13 +129,13 @@ Namespace System.Data.SqlClient
             If IsNull(v) Then Return DBNull.Value
             Select Case TSqlTranslator.BaseType(type)
                 Case "BIT" : Return ToLong(v) <> 0
-                Case "INT", "INTEGER", "SMALLINT", "TINYINT"
+                Case "INT", "INTEGER"
                     Dim l = ToLong(v)
                     Return If(l >= Integer.MinValue AndAlso l <= Integer.MaxValue, CObj(CInt(l)), CObj(l))
                 Case "BIGINT" : Return ToLong(v)
                 Case "FLOAT", "REAL", "DOUBLE" : Return ToDouble(v)
-                Case "DECIMAL", "NUMERIC", "MONEY" : Return If(TypeOf v Is Long, CDec(CLng(v)), Convert.ToDecimal(ToDouble(v)))
-                Case "DATE", "DATETIME", "DATETIME2", "SMALLDATETIME" : Return ToDate(v)
+                Case "DECIMAL", "NUMERIC" : Return If(TypeOf v Is Long, CDec(CLng(v)), Convert.ToDecimal(ToDouble(v)))
+                Case "DATE", "DATETIME" : Return ToDate(v)
                 Case "UNIQUEIDENTIFIER" : Return Guid.Parse(GuidText(v))
                 Case "BLOB", "VARBINARY", "BINARY" : Return v
                 Case "TEXT", ""
@@ -157,14 +157,8 @@ Namespace System.Data.SqlClient
         Public Sub Register(c As SqliteConnection)
             Fn(c, "getdate", False, Function(a) Fmt(Date.Now))
             Fn(c, "newid", False, Function(a) Guid.NewGuid().ToString("D").ToUpperInvariant())
-            Fn(c, "len", True, Function(a) If(IsNull(a(0)), DBNull.Value, CObj(CLng(ToText(a(0)).TrimEnd(" "c).Length))))
             Fn(c, "datediff", True, Function(a) If(IsNull(a(1)) OrElse IsNull(a(2)), DBNull.Value, CObj(Diff(Unit(a(0)), ToDate(a(1)), ToDate(a(2))))))
             Fn(c, "dateadd", True, Function(a) If(IsNull(a(1)) OrElse IsNull(a(2)), DBNull.Value, CObj(Fmt(Add(Unit(a(0)), ToLong(a(1)), ToDate(a(2)))))))
-            Fn(c, "datepart", True, Function(a) If(IsNull(a(1)), DBNull.Value, CObj(Part(Unit(a(0)), ToDate(a(1))))))
-            For Each u In {"year", "month", "day"}
-                Dim unitName = u
-                Fn(c, u, True, Function(a) If(IsNull(a(0)), DBNull.Value, CObj(Part(unitName, ToDate(a(0))))))
-            Next
             Fn(c, "hashbytes", True, AddressOf HashBytes)
             Fn(c, "tsql_add", True, Function(a) Plus(a(0), a(1)))
             Fn(c, "tsql_date", True, Function(a) Coerce(a(0), "DATE"))
@@ -176,16 +170,11 @@ Namespace System.Data.SqlClient
         Private Function Unit(u As Object) As String
             Select Case CStr(u).ToLowerInvariant()
                 Case "yy", "yyyy", "year" : Return "year"
-                Case "qq", "q", "quarter" : Return "quarter"
                 Case "mm", "m", "month" : Return "month"
-                Case "dy", "y", "dayofyear" : Return "dayofyear"
                 Case "dd", "d", "day" : Return "day"
-                Case "wk", "ww", "week" : Return "week"
-                Case "dw", "w", "weekday" : Return "weekday"
                 Case "hh", "hour" : Return "hour"
                 Case "mi", "n", "minute" : Return "minute"
                 Case "ss", "s", "second" : Return "second"
-                Case "ms", "millisecond" : Return "millisecond"
             End Select
             Throw New TSqlError(155, "'" & CStr(u) & "' is not a recognized datepart option.")
         End Function
@@ -194,13 +183,10 @@ Namespace System.Data.SqlClient
         Private Function Diff(u As String, a As Date, b As Date) As Long
             Select Case u
                 Case "year" : Return b.Year - a.Year
-                Case "quarter" : Return (b.Year * 4 + (b.Month - 1) \ 3) - (a.Year * 4 + (a.Month - 1) \ 3)
                 Case "month" : Return (b.Year * 12 + b.Month) - (a.Year * 12 + a.Month)
-                Case "week" : Return CLng((b.Date.AddDays(-CInt(b.DayOfWeek)) - a.Date.AddDays(-CInt(a.DayOfWeek))).TotalDays) \ 7
                 Case "hour" : Return b.Ticks \ TimeSpan.TicksPerHour - a.Ticks \ TimeSpan.TicksPerHour
                 Case "minute" : Return b.Ticks \ TimeSpan.TicksPerMinute - a.Ticks \ TimeSpan.TicksPerMinute
                 Case "second" : Return b.Ticks \ TimeSpan.TicksPerSecond - a.Ticks \ TimeSpan.TicksPerSecond
-                Case "millisecond" : Return b.Ticks \ TimeSpan.TicksPerMillisecond - a.Ticks \ TimeSpan.TicksPerMillisecond
             End Select
             Return CLng((b.Date - a.Date).TotalDays)
         End Function
@@ -208,30 +194,12 @@ Namespace System.Data.SqlClient
         Private Function Add(u As String, n As Long, d As Date) As Date
             Select Case u
                 Case "year" : Return d.AddYears(CInt(n))
-                Case "quarter" : Return d.AddMonths(CInt(n) * 3)
                 Case "month" : Return d.AddMonths(CInt(n))
-                Case "week" : Return d.AddDays(n * 7)
                 Case "hour" : Return d.AddHours(n)
                 Case "minute" : Return d.AddMinutes(n)
                 Case "second" : Return d.AddSeconds(n)
-                Case "millisecond" : Return d.AddMilliseconds(n)
             End Select
             Return d.AddDays(n)
-        End Function
-
-        Private Function Part(u As String, d As Date) As Long
-            Select Case u
-                Case "year" : Return d.Year
-                Case "quarter" : Return (d.Month - 1) \ 3 + 1
-                Case "month" : Return d.Month
-                Case "dayofyear" : Return d.DayOfYear
-                Case "weekday" : Return CInt(d.DayOfWeek) + 1 ' SQL Server's default DATEFIRST 7: Sunday = 1
-                Case "hour" : Return d.Hour
-                Case "minute" : Return d.Minute
-                Case "second" : Return d.Second
-                Case "millisecond" : Return d.Millisecond
-            End Select
-            Return d.Day
         End Function
 
         ' HASHBYTES(algorithm, value, unicode): nvarchar values hash their UTF-16LE bytes, varchar ones single bytes.
@@ -241,9 +209,6 @@ Namespace System.Data.SqlClient
                 If(ToLong(a(2)) = 1, Encoding.Unicode, Encoding.Latin1).GetBytes(ToText(a(1))))
             Select Case CStr(a(0)).ToUpperInvariant()
                 Case "MD5" : Return MD5.HashData(data)
-                Case "SHA", "SHA1" : Return SHA1.HashData(data)
-                Case "SHA2_256" : Return SHA256.HashData(data)
-                Case "SHA2_512" : Return SHA512.HashData(data)
             End Select
             Throw New TSqlError(8117, "HASHBYTES algorithm '" & CStr(a(0)) & "' is not supported.")
         End Function

@@ -202,7 +202,7 @@ Namespace System.Data.SqlClient
     Friend Class TSqlParser
         Private Shared ReadOnly StmtWords As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) From {
             "BEGIN", "END", "ELSE", "IF", "DECLARE", "SET", "EXEC", "EXECUTE", "RETURN", "SELECT", "INSERT",
-            "UPDATE", "DELETE", "WITH", "PRINT", "CREATE", "USE", "GO"}
+            "UPDATE", "DELETE", "WITH", "CREATE", "GO"}
         Private ReadOnly L As List(Of Tok)
         Private ReadOnly Src As String
         Private P As Integer
@@ -306,8 +306,8 @@ Namespace System.Data.SqlClient
                         If Peek().Kind <> TK.Group Then Throw Syntax(Peek())
                         s.Toks = L(P).Kids
                         P += 1
-                        ' storage clauses: ON [PRIMARY] TEXTIMAGE_ON [PRIMARY]
-                        While Peek().IsW("ON", "TEXTIMAGE_ON") : P += 2 : End While
+                        ' storage clause: ON [PRIMARY]
+                        While Peek().IsW("ON") : P += 2 : End While
                     ElseIf what.IsW("VIEW", "FUNCTION", "PROCEDURE", "PROC") Then
                         s.Toks = L.GetRange(P, L.Count - P)
                         P = L.Count
@@ -315,7 +315,7 @@ Namespace System.Data.SqlClient
                         Throw Syntax(what)
                     End If
                     Return s
-                Case "USE", "PRINT", "GO"
+                Case "GO"
                     P += 1
                     Return New Stmt With {.Kind = SK.Nop, .Toks = ReadExpr(False)}
                 Case Else
@@ -369,7 +369,7 @@ Namespace System.Data.SqlClient
                     caseDepth -= 1
                 ElseIf t.Kind = TK.Word AndAlso caseDepth = 0 Then
                     Select Case t.Text.ToUpperInvariant()
-                        Case "BEGIN", "END", "IF", "DECLARE", "EXEC", "EXECUTE", "RETURN", "ELSE", "PRINT", "CREATE", "GO"
+                        Case "BEGIN", "END", "IF", "DECLARE", "EXEC", "EXECUTE", "RETURN", "ELSE", "CREATE", "GO"
                             Exit While
                         Case "SET"
                             If main <> "UPDATE" OrElse seenSet Then Exit While
@@ -380,7 +380,7 @@ Namespace System.Data.SqlClient
                         Case "SELECT"
                             If main = "" Then
                                 main = "SELECT" : seenSelect = True
-                            ElseIf L(P - 1).IsW("UNION", "ALL", "EXCEPT", "INTERSECT") Then
+                            ElseIf L(P - 1).IsW("UNION", "ALL") Then
                             ElseIf main = "INSERT" AndAlso Not seenSelect AndAlso Not seenValues Then
                                 seenSelect = True
                             Else

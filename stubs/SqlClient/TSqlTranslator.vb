@@ -18,8 +18,8 @@ Namespace System.Data.SqlClient
             "SELECT", "FROM", "WHERE", "AND", "OR", "NOT", "LIKE", "IN", "IS", "BETWEEN", "WHEN", "THEN", "ELSE", "CASE",
             "END", "AS", "ON", "SET", "VALUES", "RETURN", "BY", "DISTINCT", "HAVING", "JOIN", "ESCAPE", "EXISTS", "LIMIT",
             "ALL", "UNION", "INTO", "TOP", "ORDER", "GROUP", "ASC", "DESC", "OVER", "INNER", "LEFT", "RIGHT", "OUTER",
-            "CROSS", "FULL", "WITH", "UPDATE", "DELETE", "INSERT", "COLLATE", "EXCEPT", "INTERSECT", "PERCENT"}
-        Private Shared ReadOnly ItemEnd As String() = {"FROM", "INTO", "WHERE", "GROUP", "ORDER", "UNION", "HAVING", "EXCEPT", "INTERSECT"}
+            "CROSS", "FULL", "WITH", "UPDATE", "DELETE", "INSERT", "COLLATE", "PERCENT"}
+        Private Shared ReadOnly ItemEnd As String() = {"FROM", "INTO", "WHERE", "GROUP", "ORDER", "UNION", "HAVING"}
         Private Shared ReadOnly CharTypes As String() = {"CHAR", "VARCHAR", "NCHAR", "NVARCHAR", "TEXT", "NTEXT", "SYSNAME"}
 
         Private ReadOnly Db As Db
@@ -45,7 +45,7 @@ Namespace System.Data.SqlClient
         Public Shared Function Normaliser(t As String) As String
             Select Case BaseType(t)
                 Case "DATE" : Return "tsql_date"
-                Case "DATETIME", "DATETIME2", "SMALLDATETIME" : Return "tsql_datetime"
+                Case "DATETIME" : Return "tsql_datetime"
                 Case "UNIQUEIDENTIFIER" : Return "tsql_guid"
             End Select
             Return Nothing
@@ -342,7 +342,7 @@ Namespace System.Data.SqlClient
             Select Case name.Text.ToUpperInvariant()
                 Case "ISNULL"
                     Return New List(Of Tok) From {W("ifnull"), Tok.Grp(Seq(g.Kids))}
-                Case "DATEDIFF", "DATEADD", "DATEPART"
+                Case "DATEDIFF", "DATEADD"
                     If args.Count > 0 AndAlso args(0).Count = 1 AndAlso args(0)(0).IsName Then args(0) = New List(Of Tok) From {New Tok(TK.Str, args(0)(0).Text)}
                     Return CallOf(name.Text.ToLowerInvariant(), args.Select(Function(a) Seq(a)).ToArray())
                 Case "HASHBYTES"
@@ -397,15 +397,15 @@ Namespace System.Data.SqlClient
             If norm IsNot Nothing Then Return CallOf(norm, expr)
             Dim asType = Function(sqliteType As String) New List(Of Tok) From {W("CAST"), Tok.Grp(expr.Concat({W("AS"), W(sqliteType)}))}
             Select Case b
-                Case "INT", "BIGINT", "SMALLINT", "TINYINT"
+                Case "INT", "BIGINT"
                     Return asType("INTEGER")
                 Case "BIT"
                     Return New List(Of Tok) From {Tok.Grp(asType("INTEGER").Concat({New Tok(TK.Op, "<>"), New Tok(TK.Num, "0")}))}
-                Case "FLOAT", "REAL"
+                Case "FLOAT"
                     Return asType("REAL")
-                Case "DECIMAL", "NUMERIC", "MONEY"
+                Case "DECIMAL", "NUMERIC"
                     Dim m = Regex.Match(type, ",\s*(\d+)\)")
-                    Dim scale = If(b = "MONEY", "4", If(m.Success, m.Groups(1).Value, "0"))
+                    Dim scale = If(m.Success, m.Groups(1).Value, "0")
                     Return CallOf("round", asType("REAL"), New List(Of Tok) From {New Tok(TK.Num, scale)})
             End Select
             If IsCharType(type) Then
@@ -485,19 +485,15 @@ Namespace System.Data.SqlClient
 
         ' ---------------- CREATE TABLE ----------------
 
-        ' Storage clauses SQLite has no use for: CLUSTERED, WITH (...), ON [PRIMARY], NOT FOR REPLICATION.
+        ' Storage clauses SQLite has no use for: WITH (...), ON [PRIMARY].
         Private Shared Function Clean(item As List(Of Tok)) As List(Of Tok)
             Dim r As New List(Of Tok), i = 0
             While i < item.Count
                 Dim t = item(i), nx = If(i + 1 < item.Count, item(i + 1), Nothing)
-                If t.IsW("CLUSTERED", "NONCLUSTERED", "PERSISTED") Then
-                    i += 1
-                ElseIf t.IsW("WITH") AndAlso nx IsNot Nothing AndAlso nx.Kind = TK.Group Then
+                If t.IsW("WITH") AndAlso nx IsNot Nothing AndAlso nx.Kind = TK.Group Then
                     i += 2
                 ElseIf t.IsW("ON") AndAlso nx IsNot Nothing AndAlso nx.IsName AndAlso nx.Text.Equals("PRIMARY", StringComparison.OrdinalIgnoreCase) Then
                     i += 2
-                ElseIf t.IsW("NOT") AndAlso nx IsNot Nothing AndAlso nx.IsW("FOR") Then
-                    i += 3
                 Else
                     r.Add(t) : i += 1
                 End If
