@@ -97,11 +97,6 @@ Public Class DomainServer
                             End If
                         Case &H42 ' UnbindRequest
                             Return
-                        Case &H50 ' AbandonRequest gets no reply
-                        Case &H63 ' SearchRequest is answered by SearchResultDone
-                            Reply(st, id, &H65, 53, "only bind is supported")
-                        Case &H4A ' DelRequest is answered by DelResponse
-                            Reply(st, id, &H6B, 53, "only bind is supported")
                         Case Else ' the other requests are answered by the next application tag
                             Reply(st, id, op + 1, 53, "only bind is supported")
                     End Select

@@ -152,17 +152,13 @@ Public Class Server
         Return Result("loginguest", True, "")
     End Function
 
-    ''' <summary>Writes the file part at offset (0 starts the file anew) into path/filename.</summary>
+    ''' <summary>Writes the whole file part into path/filename.</summary>
     Private Function SaveUpload(form As NameValueCollection, data As Byte(), partName As String) As XElement
         If data Is Nothing Then Return Result("upload", False, "no file part")
         Dim name = If(String.IsNullOrEmpty(form("filename")), partName, form("filename"))
         Dim file = Local(form("path") & "/" & name)
         Directory.CreateDirectory(Path.GetDirectoryName(file))
-        Dim offset = CLng(Val(form("offset")))
-        Using stream As New FileStream(file, If(offset = 0, FileMode.Create, FileMode.OpenOrCreate), FileAccess.Write)
-            stream.Position = offset
-            stream.Write(data, 0, data.Length)
-        End Using
+        IO.File.WriteAllBytes(file, data)
         Return Result("upload", True, "")
     End Function
 

@@ -216,9 +216,3 @@ Namespace O2S.Components.PDF4NET.Graphics
     End Class
 
 End Namespace
-
-' Imported by PdfManager, which uses nothing of it; a Friend module keeps the namespace in the assembly.
-Namespace O2S.Components.PDF4NET.Graphics.Shapes
-    Friend Module ShapesNamespace
-    End Module
-End Namespace

@@ -116,9 +116,6 @@ Public Class PushServer
             rec("page") = param.Substring(0, q)
             rec("params") = param.Substring(Math.Min(q + 1, param.Length))
             Record(rec)
-            ctx.Response.Headers("X-NotificationStatus") = "Received"
-            ctx.Response.Headers("X-SubscriptionStatus") = "Active"
-            ctx.Response.Headers("X-DeviceConnectionStatus") = "Connected"
         End If
     End Sub
 
