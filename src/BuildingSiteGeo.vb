@@ -146,9 +146,9 @@ Public Class BuildingSiteGeo
                 sb.AppendLine("where BuildingSiteId = @idsite ;")
 
 
-                ' Parsing assumes a comma decimal separator, for example "45.4642" becomes
-                ' "45,4642". Null latitude or longitude throws, so readKmlFile must run first.
-                cmd.Parameters.AddWithValue("@gstring", ConvertDegrees_v2(Double.Parse(latitude.Replace(".", ",")), "NS") & ", " & ConvertDegrees_v2(Double.Parse(longitude.Replace(".", ",")), "WE"))
+                ' The KML holds dotted coordinates such as "45.4642", read whatever the culture.
+                ' Null latitude or longitude throws, so readKmlFile must run first.
+                cmd.Parameters.AddWithValue("@gstring", ConvertDegrees_v2(Double.Parse(latitude, Globalization.CultureInfo.InvariantCulture), "NS") & ", " & ConvertDegrees_v2(Double.Parse(longitude, Globalization.CultureInfo.InvariantCulture), "WE"))
                 cmd.Parameters.AddWithValue("@idsite", Me.BuildingSiteId)
 
                 cmd.CommandText = sb.ToString

@@ -9,8 +9,8 @@ Imports SSTools
 Public Class BuildingSiteList
     Implements IPaginationList(Of BuildingSite)
 
-    Property Items As List(Of BuildingSite) = New List(Of BuildingSite) Implements IPaginationList(Of BuildingSite).Items
-    Property TotalItems As Integer Implements IPaginationList(Of BuildingSite).TotalItems
+    <DataMember> Property Items As List(Of BuildingSite) = New List(Of BuildingSite) Implements IPaginationList(Of BuildingSite).Items
+    <DataMember> Property TotalItems As Integer Implements IPaginationList(Of BuildingSite).TotalItems
     <DataMember> Public Property Page As Integer
     <DataMember> Public Property PageSize As Integer
     ''' <summary>

@@ -4,12 +4,8 @@ Imports System.Text
 <DataContract> Public Class BuildingSiteStatusList
     Implements IPaginationList(Of BuildingSiteStatus)
 
-    ''' <summary>
-    ''' Items and TotalItems carry no DataMember, so under DataContract serialization only Page and
-    ''' PageSize are sent.
-    ''' </summary>
-    Public Property Items As New List(Of BuildingSiteStatus) Implements IPaginationList(Of BuildingSiteStatus).Items
-    Public Property TotalItems As Integer Implements IPaginationList(Of BuildingSiteStatus).TotalItems
+    <DataMember> Public Property Items As New List(Of BuildingSiteStatus) Implements IPaginationList(Of BuildingSiteStatus).Items
+    <DataMember> Public Property TotalItems As Integer Implements IPaginationList(Of BuildingSiteStatus).TotalItems
     <DataMember> Public Property Page As Integer
     <DataMember> Public Property PageSize As Integer
 

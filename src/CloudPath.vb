@@ -79,10 +79,12 @@ Public Class CloudPath
 
                     Using dr As SqlClient.SqlDataReader = cmd.ExecuteReader
                         ' If several rows match, the last one wins. If no row matches, the
-                        ' properties stay unchanged and no error is reported.
+                        ' properties stay unchanged and no error is reported. A row that fails to
+                        ' compile returns its error.
                         While dr.Read
 
-                            Compile(dr)
+                            ris = Compile(dr)
+                            If ris.StatusCode <> 200 Then Return ris
 
                         End While
                     End Using

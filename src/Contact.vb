@@ -139,7 +139,7 @@ Public Class Contact
                     sqlcmd.Parameters.AddWithValue("@ContactId", Id)
 
                     Dim sqlTrans As New SSTools.DatabaseHelper.TransactionExecutor
-                    sqlTrans.StoreDataIntoSQLDB(sqlcmd, SettingsManager.ConnectionStrings.CALTADEX2_0)
+                    serviceResponse = sqlTrans.StoreDataIntoSQLDB(sqlcmd, SettingsManager.ConnectionStrings.CALTADEX2_0)
                 End Using
 
             Else
@@ -188,6 +188,8 @@ Public Class Contact
             End Using
 
         Catch ex As Exception
+            ' A failed count must not read as "no linked sites": the caller's Try reports it.
+            Throw
         End Try
 
     End Function

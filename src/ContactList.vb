@@ -9,8 +9,8 @@ Public Class ContactList
         Me.Items = New List(Of Contact)
     End Sub
 
-    Public Property Items As List(Of Contact) Implements IPaginationList(Of Contact).Items
-    Public Property TotalItems As Integer Implements IPaginationList(Of Contact).TotalItems
+    <DataMember> Public Property Items As List(Of Contact) Implements IPaginationList(Of Contact).Items
+    <DataMember> Public Property TotalItems As Integer Implements IPaginationList(Of Contact).TotalItems
 
     <DataMember>
     Public Property Page As Integer
@@ -61,7 +61,7 @@ Public Class ContactList
 
 
                     'setup query filters:
-                    If searchParams.BusinessName.Length > 0 Then
+                    If Not String.IsNullOrEmpty(searchParams.BusinessName) Then
                         query.AppendLine("and BusinessName like '%' + @BusinessName + '%' ")
                         sqlcmd.Parameters.AddWithValue("@BusinessName", searchParams.BusinessName)
                     End If

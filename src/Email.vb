@@ -46,7 +46,7 @@ Public Class Email
                 Dim msg As New System.Net.Mail.SmtpClient(SMTP)
                 Dim msgCredential As New Net.NetworkCredential(eMailUsername, eMailPassword)
 
-                msg.EnableSsl = False
+                msg.EnableSsl = True
                 If Porta <> "" Then msg.Port = CInt(Porta)
 
                 messaggio.From = New System.Net.Mail.MailAddress(eMailFrom, eMailFrom)
@@ -113,7 +113,7 @@ Public Class Email
                 Dim msg As New System.Net.Mail.SmtpClient(SMTP)
                 Dim msgCredential As New Net.NetworkCredential(username, password)
 
-                msg.EnableSsl = False
+                msg.EnableSsl = True
                 If Porta <> "" Then msg.Port = CInt(Porta)
 
                 messaggio.From = New System.Net.Mail.MailAddress(username, username)

@@ -67,7 +67,8 @@ Public Class FileCloud
     End Function
     ''' <summary>
     ''' Opens the shared session. Cookies from the reply are kept for every later request and
-    ''' cleared when the server reports failure, so CheckCookies logs in again next time.
+    ''' cleared when the server reports failure or the reply can't be read, so CheckCookies logs in
+    ''' again next time.
     ''' </summary>
     Public Shared Function Login() As SSTools.LogHelper.ResponseInfo
         Dim ris As New SSTools.LogHelper.ResponseInfo
@@ -84,8 +85,8 @@ Public Class FileCloud
             request.AddParameter("password", CloudPath.GetCloudPath(CloudPath.CloudSettingEnum.Password))
             Dim response As IRestResponse = cService.Execute(request)
 
-            ' Cookies are stored before the body is parsed, so a reply that is not XML leaves them
-            ' set.
+            ' Cookies are stored before the body is parsed; a reply that is not XML clears them in
+            ' the Catch.
             SettingsManager.FileCloud.Cookies = response.Cookies
 
             Dim xmlResult As New XmlDocument
@@ -103,6 +104,7 @@ Public Class FileCloud
             End If
 
         Catch ex As Exception
+            SettingsManager.FileCloud.Cookies = Nothing
             ris.SetFromException(ex)
         End Try
 
@@ -148,8 +150,16 @@ Public Class FileCloud
                 request.AddCookie(c.Name, c.Value)
             Next
 
-            ' The reply bytes go into the stream as received; no XML result is read for downloads.
-            Dim datas = cService.DownloadData(request)
+            ' The reply bytes go into the stream as received; an HTTP error status (no such file,
+            ' expired session) is returned with the server's reply instead, and clears the cookies.
+            Dim response As IRestResponse = cService.Execute(request)
+            If Not response.IsSuccessful Then
+                SettingsManager.FileCloud.Cookies = Nothing
+                ris.StatusCode = SSTools.LogHelper.EnumResponseInfo_StatusCode.ServerInternalError
+                ris.StatusDescription = response.Content
+                Return ris
+            End If
+            Dim datas = response.RawBytes
 
             StreamDownloadFile = New MemoryStream(datas)
             StreamDownloadFile.Position = 0
@@ -191,11 +201,13 @@ Public Class FileCloud
 
             Dim response As IRestResponse = cService.Execute(request)
 
-            ' Completed only means an HTTP reply arrived. RestSharp also reports it for error
-            ' status codes, and the body is not checked.
-            If response.ResponseStatus = ResponseStatus.Completed Then
+            ' Only a success status whose XML result is 1 means the file was stored.
+            Dim xmlResult As New XmlDocument
+            If response.IsSuccessful Then xmlResult.LoadXml(response.Content)
+            If response.IsSuccessful AndAlso xmlResult.SelectSingleNode("commands/command/result")?.InnerText = "1" Then
                 ris.StatusCode = SSTools.LogHelper.EnumResponseInfo_StatusCode.OK
             Else
+                SettingsManager.FileCloud.Cookies = Nothing
                 ris.StatusCode = SSTools.LogHelper.EnumResponseInfo_StatusCode.ServerInternalError
                 ris.StatusDescription = response.Content
             End If

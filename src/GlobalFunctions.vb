@@ -161,9 +161,9 @@ Public Module GlobalFunctions
         Else
             sbPages.Append(" * from ")
         End If
-        ' Here orderBy is inserted into OVER() unconditionally; only the page filter below
-        ' depends on it being non-blank.
-        sbPages.Append(" (select tblOriginal.*, ROW_NUMBER() OVER(").Append(orderBy).Append(") AS NumRiga from tblOriginal) as tblNumerata")
+        ' A blank orderBy numbers the rows in no set order, as OVER() needs an ORDER BY; only the
+        ' page filter below depends on it being non-blank.
+        sbPages.Append(" (select tblOriginal.*, ROW_NUMBER() OVER(").Append(If(String.IsNullOrWhiteSpace(orderBy), "ORDER BY (SELECT NULL)", orderBy)).Append(") AS NumRiga from tblOriginal) as tblNumerata")
         sbPages.Append(" cross join (select count(*) as totalRecords from tblOriginal) as tblConteggio ")
         sbPages.Append(customInnerJoin)
         If Not String.IsNullOrWhiteSpace(orderBy) AndAlso pagination.Page > 0 AndAlso pagination.PageSize > 0 Then

@@ -206,8 +206,7 @@ Public Class ReportLabor
 
 End Class
 ''' <summary>
-''' One page of labour items plus the total match count. Only Page and PageSize carry
-''' DataMember, so only they travel in the data contract.
+''' One page of labour items plus the total match count.
 ''' </summary>
 <DataContract>
 Public Class LaborList
@@ -215,8 +214,8 @@ Public Class LaborList
 
 #Region "Properties"
 
-    Property Items As New List(Of Labor) Implements IPaginationList(Of Labor).Items
-    Property TotalItems As Integer Implements IPaginationList(Of Labor).TotalItems
+    <DataMember> Property Items As New List(Of Labor) Implements IPaginationList(Of Labor).Items
+    <DataMember> Property TotalItems As Integer Implements IPaginationList(Of Labor).TotalItems
     <DataMember>
     Property Page As Integer
     <DataMember>

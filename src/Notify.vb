@@ -33,66 +33,73 @@ Public Class Notify
                 End Using
             End Using
             For Each subs In lst
-                Select Case subs.DeviceType
-                    Case SSTools.PhoneSubscriptionsTypeEnum.Android
-                        Dim tRequest As WebRequest = WebRequest.Create(SettingsManager.PushNotificationKeys.FcmSendUrl)
-                        tRequest.Method = "post"
-                        tRequest.ContentType = "application/json"
-                        tRequest.Headers.Add(String.Format("Authorization: key={0}", SettingsManager.PushNotificationKeys.PushApplicationId))
-                        tRequest.Headers.Add(String.Format("Sender: id={0}", SettingsManager.PushNotificationKeys.PushSenderId))
-                        Dim mex = New With {.to = subs.Key, .data = New With {.body = ms, .title = title, .badge = 0, .page = page, .page_params = pageParams}}
-                        Dim strNJson As String = JsonConvert.SerializeObject(mex).ToString
-                        Dim byteNArray As Byte() = Encoding.UTF8.GetBytes(strNJson)
-                        tRequest.ContentLength = byteNArray.Length
-                        Dim dataStream As IO.Stream = tRequest.GetRequestStream()
-                        dataStream.Write(byteNArray, 0, byteNArray.Length)
-                        dataStream.Close()
+                ' A device that fails is noted in the reply and the next devices are still sent to.
+                Try
+                    Select Case subs.DeviceType
+                        Case SSTools.PhoneSubscriptionsTypeEnum.Android
+                            Dim tRequest As WebRequest = WebRequest.Create(SettingsManager.PushNotificationKeys.FcmSendUrl)
+                            tRequest.Method = "post"
+                            tRequest.ContentType = "application/json"
+                            tRequest.Headers.Add(String.Format("Authorization: key={0}", SettingsManager.PushNotificationKeys.PushApplicationId))
+                            tRequest.Headers.Add(String.Format("Sender: id={0}", SettingsManager.PushNotificationKeys.PushSenderId))
+                            Dim mex = New With {.to = subs.Key, .data = New With {.body = ms, .title = title, .badge = 0, .page = page, .page_params = pageParams}}
+                            Dim strNJson As String = JsonConvert.SerializeObject(mex).ToString
+                            Dim byteNArray As Byte() = Encoding.UTF8.GetBytes(strNJson)
+                            tRequest.ContentLength = byteNArray.Length
+                            Dim dataStream As IO.Stream = tRequest.GetRequestStream()
+                            dataStream.Write(byteNArray, 0, byteNArray.Length)
+                            dataStream.Close()
 
-                        Dim tResponse As WebResponse = tRequest.GetResponse()
-                        dataStream = tResponse.GetResponseStream()
+                            Dim tResponse As WebResponse = tRequest.GetResponse()
+                            dataStream = tResponse.GetResponseStream()
 
-                        Using tReader As New IO.StreamReader(dataStream)
-                            Dim sResponseFromServer As String = tReader.ReadToEnd()
-                            ris &= sResponseFromServer & " ## "
-                        End Using
-                        dataStream.Close()
-                        tResponse.Close()
-                    Case SSTools.PhoneSubscriptionsTypeEnum.Ios
-                    Case SSTools.PhoneSubscriptionsTypeEnum.Windows
-                        Dim serviceUri As String = subs.Key
-                        Dim request As HttpWebRequest = CType(WebRequest.Create(serviceUri), HttpWebRequest)
-                        Dim Titolo As String = System.Security.SecurityElement.Escape(title)
-                        Dim NMessage As String = System.Security.SecurityElement.Escape(message)
+                            Using tReader As New IO.StreamReader(dataStream)
+                                Dim sResponseFromServer As String = tReader.ReadToEnd()
+                                ris &= sResponseFromServer & " ## "
+                            End Using
+                            dataStream.Close()
+                            tResponse.Close()
+                        Case SSTools.PhoneSubscriptionsTypeEnum.Ios
+                        Case SSTools.PhoneSubscriptionsTypeEnum.Windows
+                            Dim serviceUri As String = subs.Key
+                            Dim request As HttpWebRequest = CType(WebRequest.Create(serviceUri), HttpWebRequest)
+                            Dim Titolo As String = System.Security.SecurityElement.Escape(title)
+                            Dim NMessage As String = System.Security.SecurityElement.Escape(message)
 
-                        request.Method = "POST"
+                            request.Method = "POST"
 
-                        Dim msg As String = "<?xml version=""1.0"" encoding=""utf-8""?>" +
-                                            "<wp:Notification xmlns:wp=""WPNotification"">" +
-                                                "<wp:Toast>" +
-                                                    "<wp:Text1>" + Titolo + "</wp:Text1>" +
-                                                    "<wp:Text2>" + NMessage + "</wp:Text2>" +
-                                                    "<wp:Param>/Page2.xaml?NavigatedFrom=Toast Notification</wp:Param>" +
-                                                "</wp:Toast> " +
-                                            "</wp:Notification>"
+                            Dim msg As String = "<?xml version=""1.0"" encoding=""utf-8""?>" +
+                                                "<wp:Notification xmlns:wp=""WPNotification"">" +
+                                                    "<wp:Toast>" +
+                                                        "<wp:Text1>" + Titolo + "</wp:Text1>" +
+                                                        "<wp:Text2>" + NMessage + "</wp:Text2>" +
+                                                        "<wp:Param>/Page2.xaml?NavigatedFrom=Toast Notification</wp:Param>" +
+                                                    "</wp:Toast> " +
+                                                "</wp:Notification>"
 
-                        Dim messageBytes As Byte() = System.Text.Encoding.Default.GetBytes(msg)
-                        request.ContentLength = messageBytes.Length
-                        request.ContentType = "text/xml"
-                        request.Headers.Add("X-WindowsPhone-Target", "toast")
-                        request.Headers.Add("X-NotificationClass", "2")
+                            Dim messageBytes As Byte() = System.Text.Encoding.UTF8.GetBytes(msg)
+                            request.ContentLength = messageBytes.Length
+                            request.ContentType = "text/xml"
+                            request.Headers.Add("X-WindowsPhone-Target", "toast")
+                            request.Headers.Add("X-NotificationClass", "2")
 
-                        Using messageStream As IO.Stream = request.GetRequestStream()
-                            messageStream.Write(messageBytes, 0, messageBytes.Length)
-                        End Using
+                            Using messageStream As IO.Stream = request.GetRequestStream()
+                                messageStream.Write(messageBytes, 0, messageBytes.Length)
+                            End Using
 
-                        Dim response As HttpWebResponse = CType(request.GetResponse(), HttpWebResponse)
+                            Dim response As HttpWebResponse = CType(request.GetResponse(), HttpWebResponse)
 
-                        Dim notificationStatus As String = response.Headers("X-NotificationStatus")
-                        Dim subscriptionStatus As String = response.Headers("X-SubscriptionStatus")
-                        Dim deviceConnectionStatus As String = response.Headers("X-DeviceConnectionStatus")
-                        'Aspetto un attimo per prevenire un problema di invio in sequenza delle notifiche (testato con 3 demo account saltava a caso una delle notifiche)
-                        Thread.Sleep(1000)
-                End Select
+                            Dim notificationStatus As String = response.Headers("X-NotificationStatus")
+                            Dim subscriptionStatus As String = response.Headers("X-SubscriptionStatus")
+                            Dim deviceConnectionStatus As String = response.Headers("X-DeviceConnectionStatus")
+                            response.Close()
+                            'Aspetto un attimo per prevenire un problema di invio in sequenza delle notifiche (testato con 3 demo account saltava a caso una delle notifiche)
+                            Thread.Sleep(1000)
+                    End Select
+                Catch ex As Exception
+                    r.SetFromException(ex)
+                    ris &= ex.Message & " ## "
+                End Try
             Next
             r.StatusDescription = "Device interessati: " & lst.Count & " - Response: " & ris
         Catch ex As Exception

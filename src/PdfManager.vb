@@ -463,8 +463,8 @@ Public Class PdfManager
             obj_TextBlock = String.Join(", ", building.SubContractors.Select(Function(k) k.BusinessName).ToList())
             ' An empty list prints "-".
             If obj_TextBlock = "" Then obj_TextBlock = "-"
-            obj_TextBlock_Height = obj_CurrentPage.Canvas.GetTextBoxHeight(obj_TextBlock, Font_TextBold12, Page_DX - Horz_Row_y)
-            obj_CurrentPage.Canvas.DrawTextBox(obj_TextBlock, Font_TextBold12, Brush_Black, Horz_Row_y, Page_Y, Page_DX, obj_TextBlock_Height, TextFormat_Left)
+            obj_TextBlock_Height = obj_CurrentPage.Canvas.GetTextBoxHeight(obj_TextBlock, Font_TextBold12, Page_DX + Page_Margin - Horz_Row_y)
+            obj_CurrentPage.Canvas.DrawTextBox(obj_TextBlock, Font_TextBold12, Brush_Black, Horz_Row_y, Page_Y, Page_DX + Page_Margin - Horz_Row_y, obj_TextBlock_Height, TextFormat_Left)
             If obj_TextBlock_Height > TitleSubjectHeight Then TitleSubjectHeight = obj_TextBlock_Height
             Page_Y += obj_TextBlock_Height + Horz_Margin
             obj_CurrentPage.Canvas.DrawLine(Pen_Green_Thin, Page_Margin, Page_Y, Page_DX + Page_Margin, Page_Y)

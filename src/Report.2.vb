@@ -278,9 +278,9 @@ Public Class ReportList
     End Function
 
 #End Region
-    Public Property Items As List(Of Report) Implements IPaginationList(Of Report).Items
+    <DataMember> Public Property Items As List(Of Report) Implements IPaginationList(Of Report).Items
 
-    Public Property TotalItems As Integer Implements IPaginationList(Of Report).TotalItems
+    <DataMember> Public Property TotalItems As Integer Implements IPaginationList(Of Report).TotalItems
 
     <DataMember>
     Public Property Page As Integer
@@ -289,17 +289,13 @@ Public Class ReportList
     Public Property PageSize As Integer
 End Class
 
-''' <summary>
-''' Only BuildingSiteId is a DataMember, so the dates and LoadAttachments are not carried by the
-''' data contract serializer and arrive as default values.
-''' </summary>
 <DataContract>
 Public Class ReportList_SearchParameters
     <DataMember>
     Public Property BuildingSiteId As Integer
-    Public Property ReportDateFrom As Date
-    Public Property ReportDateTo As Date
-    Public Property LoadAttachments As Boolean
+    <DataMember> Public Property ReportDateFrom As Date
+    <DataMember> Public Property ReportDateTo As Date
+    <DataMember> Public Property LoadAttachments As Boolean
     Sub New()
         Me.ReportDateFrom = Nothing
         Me.ReportDateTo = Nothing

@@ -292,6 +292,7 @@ Public Class Report
 
 
             response = Me.LoadVehicles()
+            If response.StatusCode <> CustomLogHelper.EnumResponseCodes.Success_OK Then Return response
 
             response = Me.LoadLabors()
 
@@ -569,14 +570,10 @@ Select @@IDENTITY;
                         Else ' Aggiornamento
                             query.AppendLine("UPDATE [dbo].[Reports] ")
                             query.AppendLine("SET ")
-                            ' InsertDate and ReportNumber are not in the SET list, so an update
-                            ' keeps their original values. CanUserDeleteReport relies on
-                            ' InsertDate staying the creation time.
+                            ' InsertDate, ReportNumber and UserId are not in the SET list, so an
+                            ' update keeps their original values and the report its author.
+                            ' CanUserDeleteReport relies on InsertDate staying the creation time.
                             query.AppendLine("[BuildingSiteId]            = @BuildingSiteId")
-                            ' The update always writes the session user as UserId, so whoever
-                            ' saves last becomes the owner. A holder of MANAGE_REPORTS_MY can then
-                            ' no longer edit a report that someone else has re-saved.
-                            query.AppendLine(",[UserId]                   = @UserId")
 
                             query.AppendLine(",[ReportDate]               = @ReportDate")
                             query.AppendLine(",[InspectionDescription]    = @InspectionDescription")

@@ -93,7 +93,8 @@ Public Class Setting
                         ' Each row overwrites this instance, so with duplicate codes the last row
                         ' read wins; with no match the properties stay unchanged.
                         While dr.Read
-                            Me.Compile(dr)
+                            Response = Me.Compile(dr)
+                            If Response.StatusCode <> 200 Then Return Response
                         End While
 
                     End Using

@@ -244,7 +244,7 @@ Public Class TimeScheduler
                 If ri.StatusCode <> 200 Then
                     Return ri
                 Else
-                    List.Last.Load()
+                    ri = List.Last.Load()
                     If ri.StatusCode <> 200 Then
                         Return ri
                     End If

@@ -695,7 +695,7 @@ where UserId = @uid
                     End If
                     cmd.Parameters.AddWithValue("@Name", Me.Name)
                     cmd.Parameters.AddWithValue("@Surname", Me.Surname)
-                    cmd.Parameters.AddWithValue("@Description", If(Me.Description.Length <> 0, Me.Description, DBNull.Value))
+                    cmd.Parameters.AddWithValue("@Description", If(Not String.IsNullOrEmpty(Me.Description), Me.Description, DBNull.Value))
                     cmd.Parameters.AddWithValue("@User_Type_Id", Me.TypeId)
                     cmd.Parameters.AddWithValue("@Domain_Username", If(Me.TypeId <> UserTypeId.DomainLogin, DBNull.Value, Me.DomainUser.Trim))
                     cmd.Parameters.AddWithValue("@Username", If(Me.TypeId <> UserTypeId.DataBaseLogin, DBNull.Value, Me.Username.Trim))

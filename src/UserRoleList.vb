@@ -19,8 +19,8 @@ Public Class UserRoleList
 #End Region
 
 #Region "property"
-    Property Items As List(Of UserRole) Implements IPaginationList(Of UserRole).Items
-    Property TotalItems As Integer Implements IPaginationList(Of UserRole).TotalItems
+    <DataMember> Property Items As List(Of UserRole) Implements IPaginationList(Of UserRole).Items
+    <DataMember> Property TotalItems As Integer Implements IPaginationList(Of UserRole).TotalItems
 
     <DataMember>
     Property Page As Integer

@@ -199,6 +199,9 @@ Public Class Vehicle
     Public Function SetVehicle() As LogHelper.ResponseInfo
         Dim response As New LogHelper.ResponseInfo
         Dim mySql As New StringBuilder
+        ' Kept to undo the Ids that a rolled-back insert hands out.
+        Dim savedId = Me.Id
+        Dim newSubVehicles = Me.SubVehicles.Where(Function(x) x.Id <= 0).ToList
 
         Try
             Using ts As New TransactionScope(TransactionScopeOption.Required)
@@ -255,19 +258,18 @@ Public Class Vehicle
 
 
                         mySql.Clear()
-                        ' Only new children (Id not positive) are inserted, always as Active.
-                        ' Existing children keep their stored data. The index i keeps parameter
-                        ' names unique, for example Description0 and Description2.
-                        For Each v As Vehicle In Me.SubVehicles.Where(Function(x) x.Id <= 0)
+                        ' Only new children (Id not positive) are inserted, always as Active, each
+                        ' taking its new identity as Id so that a later save keeps it. Existing
+                        ' children keep their stored data. The index i keeps parameter names
+                        ' unique, for example Description0 and Description2.
+                        cmd.Parameters.AddWithValue("Status", StatusEnum.Active)
+                        For Each v As Vehicle In newSubVehicles
                             Dim i = Me.SubVehicles.IndexOf(v)
-                            mySql.AppendLine("INSERT INTO [dbo].[Vehicles](Description,FatherVehicle,Status) VALUES (@Description" & i & ", @FatherVehicle" & i & ",@Status); ")
+                            cmd.CommandText = "INSERT INTO [dbo].[Vehicles](Description,FatherVehicle,Status) VALUES (@Description" & i & ", @FatherVehicle" & i & ",@Status); SELECT @@Identity; "
                             cmd.Parameters.AddWithValue("Description" & i, v.Description)
                             cmd.Parameters.AddWithValue("FatherVehicle" & i, Me.Id)
+                            v.Id = cmd.ExecuteScalar
                         Next
-                        cmd.Parameters.AddWithValue("Status", StatusEnum.Active)
-                        cmd.CommandText = mySql.ToString
-                        ' Skipped when there are no new children, since the batch would be empty.
-                        If cmd.CommandText.Trim.Length > 0 Then cmd.ExecuteNonQuery()
 
 
                         ts.Complete()
@@ -277,6 +279,8 @@ Public Class Vehicle
 
 
         Catch ex As Exception
+            Me.Id = savedId
+            newSubVehicles.ForEach(Sub(v) v.Id = 0)
             response.SetFromException(ex)
         End Try
 

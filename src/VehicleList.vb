@@ -7,8 +7,8 @@ Public Class VehicleList
         Items = New List(Of Vehicle)
     End Sub
 
-    Public Property Items As List(Of Vehicle) Implements IPaginationList(Of Vehicle).Items
-    Public Property TotalItems As Integer Implements IPaginationList(Of Vehicle).TotalItems
+    <DataMember> Public Property Items As List(Of Vehicle) Implements IPaginationList(Of Vehicle).Items
+    <DataMember> Public Property TotalItems As Integer Implements IPaginationList(Of Vehicle).TotalItems
 
     <DataMember()>
     Public Property Page As Integer

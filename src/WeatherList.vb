@@ -8,8 +8,8 @@ Public Class WeatherList
         Items = New List(Of Weather)
     End Sub
 
-    Public Property Items As List(Of Weather) Implements IPaginationList(Of Weather).Items
-    Public Property TotalItems As Integer Implements IPaginationList(Of Weather).TotalItems
+    <DataMember> Public Property Items As List(Of Weather) Implements IPaginationList(Of Weather).Items
+    <DataMember> Public Property TotalItems As Integer Implements IPaginationList(Of Weather).TotalItems
 
     <DataMember()>
     Public Property Page As Integer

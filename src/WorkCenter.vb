@@ -159,7 +159,7 @@ Public Class WorkCenter
                     ' The command has no connection of its own; StoreDataIntoSQLDB receives the
                     ' connection string alongside it.
                     Dim sTransactionExecutor As New SSTools.DatabaseHelper.TransactionExecutor
-                    sTransactionExecutor.StoreDataIntoSQLDB(cmd, SettingsManager.ConnectionStrings.CALTADEX2_0)
+                    response = sTransactionExecutor.StoreDataIntoSQLDB(cmd, SettingsManager.ConnectionStrings.CALTADEX2_0)
 
                 End Using
             Else
@@ -206,6 +206,8 @@ Public Class WorkCenter
                 End Using
             End Using
         Catch ex As Exception
+            ' A failed count must not read as "no linked sites": the caller's Try reports it.
+            Throw
         End Try
     End Function
 

@@ -8,8 +8,8 @@ Public Class WorkCenterList
         Items = New List(Of WorkCenter)
     End Sub
 
-    Public Property Items As List(Of WorkCenter) Implements IPaginationList(Of WorkCenter).Items
-    Public Property TotalItems As Integer Implements IPaginationList(Of WorkCenter).TotalItems
+    <DataMember> Public Property Items As List(Of WorkCenter) Implements IPaginationList(Of WorkCenter).Items
+    <DataMember> Public Property TotalItems As Integer Implements IPaginationList(Of WorkCenter).TotalItems
 
     <DataMember()>
     Public Property Page As Integer

@@ -5,11 +5,8 @@ Imports SSTools
 Public Class AttachmentList
     Implements IPaginationList(Of Attachment)
 
-    ''' <summary>
-    ''' Items and TotalItems carry no DataMember, so WCF does not serialize them with this contract.
-    ''' </summary>
-    Public Property Items As List(Of Attachment) Implements IPaginationList(Of Attachment).Items
-    Public Property TotalItems As Integer Implements IPaginationList(Of Attachment).TotalItems
+    <DataMember> Public Property Items As List(Of Attachment) Implements IPaginationList(Of Attachment).Items
+    <DataMember> Public Property TotalItems As Integer Implements IPaginationList(Of Attachment).TotalItems
     <DataMember> Public Property Page As Integer
     <DataMember> Public Property PageSize As Integer
     <DataMember> Public Property LanguageCode As String

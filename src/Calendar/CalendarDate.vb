@@ -192,7 +192,8 @@ where buildingsiteid = @bsid
                     Dim lst = clist.Items.Where(Function(x) x.Category.Id = 10).ToList
                     Dim half As Integer = lst.Count
                     Dim full As Integer = 0
-                    Dim gg = lst.GroupBy(Function(x) x.BuildingSite.Id).ToList.Count
+                    ' Other sites booked that day: an entry for a site already booked keeps the count.
+                    Dim gg = lst.Where(Function(x) x.BuildingSite.Id <> BuildingSite.Id).GroupBy(Function(x) x.BuildingSite.Id).ToList.Count
                     If Me.Id > 0 Then
                         For Each d In lst
                             If d.Id = Me.Id Then

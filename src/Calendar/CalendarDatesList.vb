@@ -292,9 +292,8 @@ Namespace Calendar
                 End If
                 ' Must run before GenerateCubeCalendarHtml, which reads DayRepresentation.
                 res = CalculateDayRepresentation()
-                ' Both DateFrom and DateTo must have values. If either is missing, .Value throws
-                ' and the Catch returns an error after Items have already been filled.
-                res = GenerateCubeCalendarHtml(filters.DateFrom.Value, filters.DateTo.Value)
+                ' The day strip needs both DateFrom and DateTo; with a single bound it is not built.
+                If filters.DateFrom.HasValue AndAlso filters.DateTo.HasValue Then res = GenerateCubeCalendarHtml(filters.DateFrom.Value, filters.DateTo.Value)
             Catch ex As Exception
                 res.SetFromException(ex)
             End Try

@@ -9,11 +9,26 @@ Public Class CatalogueTests
         Return New WCF.PaginationClass With {.OrderField = field, .OrderAsc = asc, .Page = page, .PageSize = size}
     End Function
 
+    ''' <summary>
+    ''' What a service client receives: the value written and read back by the data contract serializer.
+    ''' </summary>
+    Public Shared Function ThroughService(Of T)(value As T) As T
+        Dim serializer As New Runtime.Serialization.DataContractSerializer(GetType(T))
+        Using ms As New IO.MemoryStream
+            serializer.WriteObject(ms, value)
+            ms.Position = 0
+            Return CType(serializer.ReadObject(ms), T)
+        End Using
+    End Function
+
     <Fact>
     Public Sub SiteStatusesAreListedByIdNewestFirst()
         Dim list As New BuildingSiteStatusList
         Assert.Equal(200, list.Load(New BuildingSiteStatusList_SearchParameters With {.Description = ""}, Sorted("id", False)).StatusCode)
         Assert.Equal({"Da confermare", "Chiuso", "Aperto"}, list.Items.Select(Function(s) s.Description))
+        Dim received = ThroughService(list)
+        Assert.Equal({"Da confermare", "Chiuso", "Aperto"}, received.Items.Select(Function(s) s.Description))
+        Assert.Equal(3, received.TotalItems)
     End Sub
 
     <Fact>
@@ -24,6 +39,9 @@ Public Class CatalogueTests
         Assert.Equal(200, list.Load(Sorted("Description", True, 2, 2)).StatusCode)
         Assert.Equal({"Pioggia", "Sereno"}, list.Items.Select(Function(w) w.Description))
         Assert.Equal((5, 2, 2), (list.TotalItems, list.Page, list.PageSize))
+        Dim received = ThroughService(list)
+        Assert.Equal({"Pioggia", "Sereno"}, received.Items.Select(Function(w) w.Description))
+        Assert.Equal((5, 2, 2), (received.TotalItems, received.Page, received.PageSize))
     End Sub
 
     <Fact>
@@ -45,6 +63,7 @@ Public Class CatalogueTests
         Dim refused = wc.DeleteWC()
         Assert.Equal((400, "Il centro di lavoro è associato ad uno o più cantieri. Impossibile eliminare."), (refused.StatusCode, refused.StatusDescription))
         DatabaseFixture.Exec("UPDATE BuildingSites SET WorkCenterId = NULL WHERE BuildingSiteId = @p0", site)
+        Assert.Equal(500, WithoutDatabase(Function() wc.DeleteWC()).StatusCode)
         Assert.Equal(200, wc.DeleteWC().StatusCode)
         Dim gone = New WorkCenter With {.Id = wc.Id}.Load()
         Assert.Equal((500, "Centro di lavoro non trovato"), (gone.StatusCode, gone.StatusDescription))
@@ -64,10 +83,16 @@ Public Class CatalogueTests
         loaded.SubVehicles.RemoveAll(Function(v) v.Description = "Gru")
         loaded.SubVehicles.Add(New Vehicle With {.Description = "Cassone"})
         Assert.Equal(200, loaded.SetVehicle().StatusCode)
+        ' Saved again as it stands: the body inserted just now is kept, not deleted and inserted anew.
+        Assert.Equal(200, loaded.SetVehicle().StatusCode)
+        Assert.Equal(3, CInt(DatabaseFixture.Exec("SELECT COUNT(*) FROM Vehicles WHERE FatherVehicle = @p0", truck.Id)))
         Dim list As New VehicleList
         Assert.Equal(200, list.Load(New VehicleList_SearchParameters With {.Description = ""}, Sorted("Description")).StatusCode)
         Assert.Equal("Autocarro", list.Items.Single().Description)
         Assert.Equal({"Cassone", "Rimorchio"}, list.Items.Single().SubVehicles.Select(Function(v) v.Description))
+        Dim received = ThroughService(list)
+        Assert.Equal("Autocarro", received.Items.Single().Description)
+        Assert.Equal(1, received.TotalItems)
 
         Assert.Equal(200, truck.DeleteVehicle().Status.StatusCode)
         Assert.Equal(200, truck.LoadSubVehicles().StatusCode)
@@ -75,6 +100,15 @@ Public Class CatalogueTests
         Dim after As New VehicleList
         after.Load(Nothing, Sorted("Description"))
         Assert.Empty(after.Items)
+
+        ' A body without a description fails and rolls the whole save back; the next save stores all.
+        Dim van As New Vehicle With {.Description = "Furgone", .Status = Vehicle.StatusEnum.Active}
+        van.SubVehicles.Add(New Vehicle)
+        Assert.Equal(500, van.SetVehicle().StatusCode)
+        van.SubVehicles(0).Description = "Sponda"
+        Assert.Equal(200, van.SetVehicle().StatusCode)
+        Assert.Equal("Furgone", CStr(DatabaseFixture.Exec("SELECT Description FROM Vehicles WHERE VehicleId = @p0", van.Id)))
+        Assert.Equal("Sponda", CStr(DatabaseFixture.Exec("SELECT Description FROM Vehicles WHERE FatherVehicle = @p0", van.Id)))
     End Sub
 
     <Fact>
@@ -91,11 +125,15 @@ Public Class CatalogueTests
         Dim list As New ContactList
         Assert.Equal(200, list.Load(New ContactList_SearchParameters With {.BusinessName = "rossi"}, Sorted("BusinessName")).StatusCode)
         Assert.Equal(c.Id, list.Items.Single().Id)
+        Dim all As New ContactList
+        Assert.Equal(200, all.Load(New ContactList_SearchParameters, Sorted("BusinessName")).StatusCode)
+        Assert.Contains(all.Items, Function(x) x.Id = c.Id)
 
         Dim site = NewSite("Cliente", Today)
         DatabaseFixture.Exec("UPDATE BuildingSites SET CustomerId = @p0 WHERE BuildingSiteId = @p1", c.Id, site)
         Assert.Equal(400, c.DeleteContact().StatusCode)
         DatabaseFixture.Exec("UPDATE BuildingSites SET CustomerId = NULL WHERE BuildingSiteId = @p0", site)
+        Assert.Equal(500, WithoutDatabase(Function() c.DeleteContact()).StatusCode)
         Assert.Equal(200, c.DeleteContact().StatusCode)
         Assert.Equal("Contatto non trovato", New Contact With {.Id = c.Id}.Load().StatusDescription)
     End Sub

@@ -1,9 +1,14 @@
+Imports System.Buffers
 Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
+Imports System.Security.Cryptography
+Imports System.Security.Cryptography.X509Certificates
 Imports System.Text
 Imports System.Text.Json
-Imports netDumbster.smtp
+Imports System.Threading
+Imports SmtpServer
+Imports SmtpServer.Protocol
 
 ''' <summary>
 ''' Mail through a served SMTP test server, push notifications through stubs/PushServer and domain
@@ -162,19 +167,44 @@ Public Class MailPushDomainTests
     End Function
 
     ''' <summary>
-    ''' Runs send against a fresh SMTP test server (SmtpClient is never disposed, so its connection stays
-    ''' open and the test server takes no other) and returns the one message it received.
+    ''' Runs send against a fresh SMTP test server that offers STARTTLS with a certificate made here,
+    ''' which only this call trusts, and returns the one message it received over a secured session.
     ''' </summary>
     Private Shared Function ReceiveOne(send As Func(Of SSTools.LogHelper.ResponseInfo)) As MimeKit.MimeMessage
-        Using smtp = Configuration.Configure().WithAddress(IPAddress.Loopback).WithRandomPort().Build()
-            SettingsManager.EmailSettings.Porta = smtp.Configuration.Port.ToString
-            Assert.Equal(200, send().StatusCode)
-            Dim until = Date.Now.AddSeconds(10)
-            Do While smtp.ReceivedEmailCount = 0 AndAlso Date.Now < until
-                Threading.Thread.Sleep(50)
-            Loop
-            Return MimeKit.MimeMessage.Load(New MemoryStream(Encoding.UTF8.GetBytes(smtp.ReceivedEmail.Single.Data)))
+        Dim inbox As New Inbox
+        Dim port = FreePort()
+        Using key = RSA.Create(2048)
+            Dim request As New CertificateRequest("CN=127.0.0.1", key, HashAlgorithmName.SHA256, RSASignaturePadding.Pkcs1)
+            Using cert = X509CertificateLoader.LoadPkcs12(request.CreateSelfSigned(Now.AddDays(-1), Now.AddDays(1)).Export(X509ContentType.Pfx), Nothing)
+                Dim options = New SmtpServerOptionsBuilder().ServerName("127.0.0.1").Endpoint(Sub(e) e.Port(port).Certificate(cert)).Build()
+                Dim services As New ComponentModel.ServiceProvider
+                services.Add(inbox)
+                Dim server As New SmtpServer.SmtpServer(options, services)
+                server.StartAsync(CancellationToken.None)
+                ServicePointManager.ServerCertificateValidationCallback = Function(s, c, chain, errors) c IsNot Nothing AndAlso c.GetCertHashString = cert.GetCertHashString
+                Try
+                    SettingsManager.EmailSettings.Porta = port.ToString
+                    Assert.Equal(200, send().StatusCode)
+                Finally
+                    ServicePointManager.ServerCertificateValidationCallback = Nothing
+                    server.Shutdown()
+                End Try
+            End Using
         End Using
+        Assert.True(inbox.Secure)
+        Return MimeKit.MimeMessage.Load(New MemoryStream(inbox.Data))
     End Function
+
+    Private Class Inbox
+        Inherits Storage.MessageStore
+        Public Data As Byte()
+        Public Secure As Boolean
+
+        Public Overrides Function SaveAsync(context As ISessionContext, transaction As IMessageTransaction, buffer As ReadOnlySequence(Of Byte), cancellationToken As CancellationToken) As Task(Of SmtpResponse)
+            Data = buffer.ToArray
+            Secure = context.Pipe.IsSecure
+            Return Task.FromResult(SmtpResponse.Ok)
+        End Function
+    End Class
 
 End Class

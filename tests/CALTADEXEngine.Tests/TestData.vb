@@ -27,6 +27,19 @@ Public Module TestData
     End Function
 
     ''' <summary>
+    ''' Runs action while the database can't be opened (its folder is missing), then points back at it.
+    ''' </summary>
+    Public Function WithoutDatabase(action As Func(Of SSTools.LogHelper.ResponseInfo)) As SSTools.LogHelper.ResponseInfo
+        Dim database = SettingsManager.ConnectionStrings.CALTADEX2_0
+        SettingsManager.ConnectionStrings.CALTADEX2_0 = "Data Source=" & Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"), "caltadex.db")
+        Try
+            Return action()
+        Finally
+            SettingsManager.ConnectionStrings.CALTADEX2_0 = database
+        End Try
+    End Function
+
+    ''' <summary>
     ''' A new token of the user, as a login gives one.
     ''' </summary>
     Public Function TokenOf(u As User) As String
