@@ -166,6 +166,10 @@ Public Class BuildingSiteTests
             Assert.Equal(200, geo.readKmlFile().StatusCode)
             Assert.Equal(200, geo.updateBSCoordString().StatusCode)
             Assert.Equal("45° 27' 51.12"" S, 9° 11' 24.00"" E", CStr(DatabaseFixture.Exec("SELECT GPSCoordString FROM BuildingSites WHERE BuildingSiteId = @p0", id)))
+            ' A host with a dotted decimal culture reads the same position.
+            CultureInfo.CurrentCulture = New CultureInfo("en-US")
+            Assert.Equal(200, geo.updateBSCoordString().StatusCode)
+            Assert.Equal("45° 27' 51.12"" S, 9° 11' 24.00"" E", CStr(DatabaseFixture.Exec("SELECT GPSCoordString FROM BuildingSites WHERE BuildingSiteId = @p0", id)))
 
             Assert.Equal(200, geo.deleteGeoFile().StatusCode)
             Assert.Equal(0L, CLng(DatabaseFixture.Exec("SELECT GPSCoord FROM BuildingSites WHERE BuildingSiteId = @p0", id)))

@@ -142,7 +142,9 @@ Public Class CalendarTests
         Assert.Equal(200, Entry(u.Id, siteC, SiteActivity, NotCounted, day.AddHours(13), 2).SetCalendarDate(tk).StatusCode)
         b.Description = "Sopralluogo"
         Assert.Equal(200, b.SetCalendarDate(tk).StatusCode)
-        Assert.Equal(3, CInt(DatabaseFixture.Exec("SELECT COUNT(*) FROM CalendarDates WHERE UserId = @p0", u.Id)))
+        ' Another counted entry on a site already booked that day keeps two sites and passes.
+        Assert.Equal(200, Entry(u.Id, siteA, SiteActivity, Counted, day.AddHours(15), 2).SetCalendarDate(tk).StatusCode)
+        Assert.Equal(4, CInt(DatabaseFixture.Exec("SELECT COUNT(*) FROM CalendarDates WHERE UserId = @p0", u.Id)))
         Assert.Equal("Sopralluogo", CStr(DatabaseFixture.Exec("SELECT Description FROM CalendarDates WHERE DateId = @p0", b.Id)))
     End Sub
 
@@ -181,6 +183,11 @@ Public Class CalendarTests
         Dim anySite As New CalendarDatesList
         Assert.Equal(200, anySite.Load(week).StatusCode)
         Assert.Equal(CalendarDayRepresentation.DisplayTypeEnum.BuildingSite_1, anySite.DayRepresentation(1).DisplayType)
+
+        ' A search from a date onwards lists the entries without drawing a strip.
+        Dim fromOnly As New CalendarDatesList
+        Assert.Equal(200, fromOnly.Load(New CalendarDatesList_SearchParameters With {.DateFrom = #2025-03-07#, .UserIds = {u.Id}.ToList}).StatusCode)
+        Assert.Equal(2, fromOnly.Items.Count)
     End Sub
 
     <Fact>

@@ -9,18 +9,6 @@ Public Class CatalogueTests
         Return New WCF.PaginationClass With {.OrderField = field, .OrderAsc = asc, .Page = page, .PageSize = size}
     End Function
 
-    ''' <summary>
-    ''' What a service client receives: the value written and read back by the data contract serializer.
-    ''' </summary>
-    Public Shared Function ThroughService(Of T)(value As T) As T
-        Dim serializer As New Runtime.Serialization.DataContractSerializer(GetType(T))
-        Using ms As New IO.MemoryStream
-            serializer.WriteObject(ms, value)
-            ms.Position = 0
-            Return CType(serializer.ReadObject(ms), T)
-        End Using
-    End Function
-
     <Fact>
     Public Sub SiteStatusesAreListedByIdNewestFirst()
         Dim list As New BuildingSiteStatusList

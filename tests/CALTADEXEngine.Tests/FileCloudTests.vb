@@ -104,6 +104,31 @@ Public Class FileCloudTests
         Assert.Null(SettingsManager.FileCloud.Cookies)
         Assert.Equal(400, FileCloud.DeleteFile("/Cantiere 1", "manca.txt").StatusCode)
         Assert.Null(SettingsManager.FileCloud.Cookies)
+        Dim download = New FileCloud().DownloadFile("/Cantiere 1", "manca.txt")
+        Assert.Equal(500, download.StatusCode)
+        Assert.Contains("file not found", download.StatusDescription)
+        Assert.Null(SettingsManager.FileCloud.Cookies)
+    End Sub
+
+    <Fact>
+    Public Sub ASessionTheServerNoLongerKnowsOrAnUnreadableLoginIsDropped()
+        ' The server restarted: the kept session is refused, the upload is not reported as stored, and
+        ' the next call logs in again.
+        Assert.Equal(200, FileCloud.Login().StatusCode)
+        Using restarted = FileCloudServer.Server.Start(0, root, "cantiere", "Segreta1")
+            SettingsManager.FileCloud.HostUrl = restarted.Url
+            Assert.Equal(500, FileCloud.PutFile("/A", "a.txt", New MemoryStream({1})).StatusCode)
+            Assert.Null(SettingsManager.FileCloud.Cookies)
+            Assert.Equal(200, FileCloud.PutFile("/A", "a.txt", New MemoryStream({1})).StatusCode)
+        End Using
+
+        ' No server answers the login: no session is kept, so the next call logs in.
+        Dim stopped = FileCloudServer.Server.Start(0, root, "cantiere", "Segreta1")
+        stopped.Dispose()
+        SettingsManager.FileCloud.HostUrl = stopped.Url
+        Assert.Equal(500, FileCloud.Login().StatusCode)
+        SettingsManager.FileCloud.HostUrl = server.Url
+        Assert.Equal(200, FileCloud.ExistFile("/A/a.txt").StatusCode)
     End Sub
 
     <Fact>

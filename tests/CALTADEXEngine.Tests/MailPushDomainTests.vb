@@ -101,6 +101,15 @@ Public Class MailPushDomainTests
             Assert.Equal("/channel/w1", win.GetProperty("path").GetString)
             Assert.Equal("Firma & invio", win.GetProperty("title").GetString)
             Assert.Equal(message, win.GetProperty("body").GetString)
+
+            ' A device that can't be reached is reported, and the next device still gets the push.
+            Dim v = TestData.NewUser("pushdead", "Pw1")
+            Notify.UpdateSubscription(v.Id, $"http://127.0.0.1:{FreePort()}/channel/gone", CInt(SSTools.PhoneSubscriptionsTypeEnum.Windows).ToString)
+            Notify.UpdateSubscription(v.Id, "fcm-token-2", CInt(SSTools.PhoneSubscriptionsTypeEnum.Android).ToString)
+            Dim partly = Notify.SendPush(v.Id, "Avviso", "Getto", "ReportDetail", "id=13")
+            Assert.Equal(500, partly.StatusCode)
+            Assert.StartsWith("Device interessati: 2", partly.StatusDescription)
+            Assert.Equal("fcm-token-2", JsonDocument.Parse(File.ReadAllLines(record).Last).RootElement.GetProperty("to").GetString)
         End Using
     End Sub
 

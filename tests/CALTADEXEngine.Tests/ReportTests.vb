@@ -146,6 +146,9 @@ Public Class ReportTests
         ' A report inserted yesterday: only DELETE_REPORTS_ALLTIME may still delete it.
         DatabaseFixture.Exec("UPDATE Reports SET InsertDate = @p0 WHERE ReportId = @p1", Now.AddDays(-1), r.Id)
         Assert.True(Report.CanUserEditReport(all.Id, r.Id).Boolean)
+        ' Saved by MANAGE_REPORTS_ALL, the report keeps its author.
+        Assert.Equal(200, r.SetReport(all.Id).StatusCode)
+        Assert.Equal(owner.Id, CInt(DatabaseFixture.Exec("SELECT UserId FROM Reports WHERE ReportId = @p0", r.Id)))
         Assert.False(Report.CanUserDeleteReport(all.Id, r.Id).Boolean)
         resp = New Report With {.Id = r.Id}.SetAsDeleted(all.Id)
         Assert.Equal(409, resp.StatusCode)
@@ -184,7 +187,7 @@ Public Class ReportTests
         search.ReportDateFrom = New Date(2025, 8, 2)
         search.ReportDateTo = New Date(2025, 8, 9)
         search.LoadAttachments = True
-        Assert.Equal(200, seen.Load(search, byDate, TokenOf(NewUser("rep_list_my", "pw", "MANAGE_REPORTS_MY"))).StatusCode)
+        Assert.Equal(200, seen.Load(ThroughService(search), byDate, TokenOf(NewUser("rep_list_my", "pw", "MANAGE_REPORTS_MY"))).StatusCode)
         Assert.Equal(3, seen.TotalItems)
         Assert.Equal({2}, seen.Items.Select(Function(x) x.ReportDate.Day).ToArray())
         Assert.False(seen.Items(0).Editable)

@@ -40,6 +40,18 @@ Public Module TestData
     End Function
 
     ''' <summary>
+    ''' What a service client receives: the value written and read back by the data contract serializer.
+    ''' </summary>
+    Public Function ThroughService(Of T)(value As T) As T
+        Dim serializer As New Runtime.Serialization.DataContractSerializer(GetType(T))
+        Using ms As New IO.MemoryStream
+            serializer.WriteObject(ms, value)
+            ms.Position = 0
+            Return CType(serializer.ReadObject(ms), T)
+        End Using
+    End Function
+
+    ''' <summary>
     ''' A new token of the user, as a login gives one.
     ''' </summary>
     Public Function TokenOf(u As User) As String

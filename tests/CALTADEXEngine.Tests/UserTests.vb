@@ -170,8 +170,9 @@ Public Class UserTests
     <Fact>
     Public Sub SetUserSavesGroupsAndRolesAndReplacesThem()
         Dim other = NewUser("sartori", "pw", "OPEN_JOB")
+        ' Description is left unset, as no load fills it.
         Dim u As New User("IT") With {.Name = "Elena", .Surname = "Conti", .Username = "conti", .Password = "pw", .Mail = "e@c.it",
-            .TypeId = UserTypeId.DataBaseLogin, .Description = "", .Phone = "", .Note = "", .Profession = "Geometra", .Roles = RoleList(2, 4)}
+            .TypeId = UserTypeId.DataBaseLogin, .Phone = "", .Note = "", .Profession = "Geometra", .Roles = RoleList(2, 4)}
         u.Status.Id = EnumUserStatus.Active
         Dim sartoriLevel As Integer = Db("SELECT GroupLevelId FROM GroupsLevels WHERE Description = 'L_sartori'")
         u.Groups.Items.Add(New UserGroup With {.Id = 1, .Levels = {New UserGroupLevel With {.Id = 1}, New UserGroupLevel With {.Id = sartoriLevel}}.ToList})
