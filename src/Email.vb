@@ -79,6 +79,7 @@ Public Class Email
                 msg.UseDefaultCredentials = False
                 msg.Credentials = CType(msgCredential, System.Net.ICredentialsByHost)
                 msg.Send(messaggio)
+                msg.Dispose()
 
                 msg = Nothing
                 messaggio = Nothing
@@ -146,6 +147,7 @@ Public Class Email
                 msg.UseDefaultCredentials = False
                 msg.Credentials = CType(msgCredential, System.Net.ICredentialsByHost)
                 msg.Send(messaggio)
+                msg.Dispose()
 
                 msg = Nothing
                 messaggio = Nothing

@@ -80,7 +80,7 @@ Public Class PdfManager
 
         Do Until Len(sbNewString.ToString) = intLength
             ' Pick a random character from the allowed characters
-            int_Character = Rnd() * (chars.Length - 1)
+            int_Character = Int(Rnd() * chars.Length)
 
             ' Add the character to the string
             sbNewString.Append(chars(int_Character))
@@ -217,6 +217,7 @@ Public Class PdfManager
             y += PdfManager.PixelToMillimeter(Header_Img.Height)
             ' The title column starts 6 mm right of the logo.
             HeaderText_DX = PdfManager.PixelToMillimeter(Header_Img.Width) + Page_Margin + PdfManager.SetDim(6)
+            Header_Img.Dispose()
         End If
 
         y += PdfManager.SetDim(6)
@@ -256,6 +257,7 @@ Public Class PdfManager
             img = ScaleImage(img, 800, 150)
         End If
         MyPage.Canvas.DrawImage(img, Page_DX + Page_Margin - Page_Margin * 2.5 + PdfManager.SetDim(6), PdfManager.SetDim(12), PdfManager.PixelToMillimeter(img.Width), PdfManager.PixelToMillimeter(img.Height))
+        img.Dispose()
 
         Return MyPage
 

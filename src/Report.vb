@@ -756,9 +756,9 @@ Select @@IDENTITY;
                     ' Reload before building the PDF, because ReportNumber is computed inside the
                     ' INSERT statement and never read back into this object. Without it the file
                     ' name and PDF would show the number held before saving, typically 0 for a new
-                    ' report.
+                    ' report. A failed reload is reported instead of an upload.
                     Dim cloudResponse As LogHelper.ResponseInfo = Load()
-                    cloudResponse = Me.GeneratePdf()
+                    If cloudResponse.StatusCode = CustomLogHelper.EnumResponseCodes.Success_OK Then cloudResponse = Me.GeneratePdf()
 
 
                     If cloudResponse.StatusCode = CustomLogHelper.EnumResponseCodes.Success_OK Then

@@ -602,7 +602,6 @@ Public Class WeeklyReport
         paragraphFooter.AppendText("Page ")
         Dim currentpage As IWField =
             paragraphFooter.AppendField("Page", FieldType.FieldPage)
-        section.HeadersFooters.Footer.Paragraphs.Add(paragraphFooter)
 
         'Insert the footer paragraph into footer of the section.
         section.HeadersFooters.Footer.Paragraphs.Add(paragraphFooter)
