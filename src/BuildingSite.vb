@@ -146,7 +146,7 @@ Public Class BuildingSite
     End Function
 
     ''' <summary>
-    ''' Fills Operators with the users holding a role on the site, each with the codes of those roles. A userId
+    ''' Fills Operators with the users holding a role on the site, each with those roles. A userId
     ''' above 0 keeps only that user, and roleIds, when given, only those roles.
     ''' </summary>
     Public Function LoadOperators(userId As Integer, roleIds As List(Of Integer)) As LogHelper.ResponseInfo
@@ -154,7 +154,7 @@ Public Class BuildingSite
         Dim sql As New Text.StringBuilder
         Try
             Me.Operators = New List(Of User)
-            sql.AppendLine("SELECT dbo.Users.UserId, dbo.Users.Name, dbo.Users.Surname, dbo.Roles.Code ")
+            sql.AppendLine("SELECT dbo.Users.UserId, dbo.Users.Name, dbo.Users.Surname, dbo.Users.CloudViewMode, dbo.Roles.* ")
             sql.AppendLine("FROM dbo.UsersBuildingSiteRoles INNER JOIN dbo.Roles ON dbo.UsersBuildingSiteRoles.RoleId = dbo.Roles.RoleId INNER JOIN dbo.Users ON dbo.UsersBuildingSiteRoles.UserId = dbo.Users.UserId ")
             sql.AppendLine("WHERE dbo.UsersBuildingSiteRoles.BuildingSiteId = @bsId ")
             Using cn As New SqlClient.SqlConnection(SettingsManager.ConnectionStrings.CALTADEX2_0)
@@ -177,10 +177,12 @@ Public Class BuildingSite
                         While dr.Read
                             Dim u As User = Me.Operators.Find(Function(x) x.Id = dr("UserId"))
                             If u Is Nothing Then
-                                u = New User With {.Id = dr("UserId"), .Name = "" & dr("Name"), .Surname = "" & dr("Surname")}
+                                u = New User With {.Id = dr("UserId"), .Name = "" & dr("Name"), .Surname = "" & dr("Surname"), .CloudViewMode = dr("CloudViewMode")}
                                 Me.Operators.Add(u)
                             End If
-                            u.Roles.Items.Add(New UserRole With {.Code = "" & dr("Code")})
+                            Dim role As New UserRole
+                            role.Compile(dr)
+                            u.Roles.Items.Add(role)
                         End While
                     End Using
                 End Using

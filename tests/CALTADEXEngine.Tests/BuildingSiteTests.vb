@@ -28,6 +28,9 @@ Public Class BuildingSiteTests
         Assert.Equal({"Cerca Alfa", "Cerca Beta"}, list.Items.Select(Function(s) s.Description))
         Assert.Equal("Aperto", list.Items(0).Status.Description)
         Assert.Equal("cerca.op", list.Items(0).Operators.Single().Surname)
+        Dim received = ThroughService(list)
+        Assert.Equal({"Cerca Alfa", "Cerca Beta"}, received.Items.Select(Function(s) s.Description))
+        Assert.Equal(2, received.TotalItems)
         Assert.Equal({"Cerca Alfa"}, Search(TokenOf(boss), New BuildingSiteList_SearchParameters With {.Operators = New List(Of Integer) From {op.Id}}))
 
         Dim all As New BuildingSiteList
