@@ -612,7 +612,6 @@ Select @@IDENTITY;
                         dbCommand.CommandText = query.ToString
 
                         If Me.Id > 0 Then
-                            dbCommand.Parameters.AddWithValue("UserId", sessionUserId)
                             dbCommand.ExecuteNonQuery()
                         Else
                             dbCommand.Parameters.AddWithValue("UserId", sessionUserId)

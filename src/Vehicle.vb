@@ -257,7 +257,6 @@ Public Class Vehicle
                         End With
 
 
-                        mySql.Clear()
                         ' Only new children (Id not positive) are inserted, always as Active, each
                         ' taking its new identity as Id so that a later save keeps it. Existing
                         ' children keep their stored data. The index i keeps parameter names
