@@ -66,7 +66,7 @@ Public Class Attachment
                     End Using
                 End Using
             End Using
-            If resp.StatusCode = 200 Then resp = LoadFile(loadFileType.Both)
+            If resp.StatusCode = LogHelper.EnumResponseInfo_StatusCode.OK Then resp = LoadFile(loadFileType.Both)
         Catch ex As Exception
             resp.SetFromException(ex)
         End Try

@@ -99,10 +99,10 @@ Public Class BuildingSite
                     End Using
                 End Using
             End Using
-            If resp.StatusCode = 200 AndAlso type = LoadType.Full Then
+            If resp.StatusCode = LogHelper.EnumResponseInfo_StatusCode.OK AndAlso type = LoadType.Full Then
                 resp = LoadWorkcenter()
-                If resp.StatusCode = 200 Then resp = LoadOperators()
-                If resp.StatusCode = 200 Then resp = LoadSubContractors()
+                If resp.StatusCode = LogHelper.EnumResponseInfo_StatusCode.OK Then resp = LoadOperators()
+                If resp.StatusCode = LogHelper.EnumResponseInfo_StatusCode.OK Then resp = LoadSubContractors()
             End If
         Catch ex As Exception
             resp.SetFromException(ex)
@@ -208,7 +208,7 @@ Public Class BuildingSite
                         While dr.Read
                             Dim c As New Contact
                             resp = c.Compile(dr)
-                            If resp.StatusCode <> 200 Then Return resp
+                            If resp.StatusCode <> LogHelper.EnumResponseInfo_StatusCode.OK Then Return resp
                             Me.SubContractors.Add(c)
                         End While
                     End Using

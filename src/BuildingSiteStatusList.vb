@@ -67,7 +67,7 @@ Imports System.Text
 
                                 ' Stops at the first bad row, leaving Items holding the rows read
                                 ' so far.
-                                If resp.StatusCode <> 200 Then Return resp
+                                If resp.StatusCode <> SSTools.LogHelper.EnumResponseInfo_StatusCode.OK Then Return resp
                                 Items.Add(l)
                                 ' The "0" prefix turns a NULL into 0; e.g. 42 gives "042",
                                 ' converted to 42. Every row repeats the total.

@@ -84,7 +84,7 @@ Public Class CloudPath
                         While dr.Read
 
                             ris = Compile(dr)
-                            If ris.StatusCode <> 200 Then Return ris
+                            If ris.StatusCode <> SSTools.LogHelper.EnumResponseInfo_StatusCode.OK Then Return ris
 
                         End While
                     End Using

@@ -31,7 +31,7 @@ Public Class Contact
         Dim response As New LogHelper.ResponseInfo
 
         If Me.Id <= 0 Then
-            response.StatusCode = 500
+            response.StatusCode = LogHelper.EnumResponseInfo_StatusCode.InternalServerError
             Return response
         End If
 
@@ -55,7 +55,7 @@ Public Class Contact
                                 response = Compile(dr)
                             End While
                         Else
-                            response.StatusCode = 500
+                            response.StatusCode = LogHelper.EnumResponseInfo_StatusCode.InternalServerError
                             response.StatusDescription = "Contatto non trovato"
                         End If
                     End Using

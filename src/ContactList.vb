@@ -81,7 +81,7 @@ Public Class ContactList
                                 Dim item As New Contact
                                 response = item.Compile(sqlReader)
 
-                                If response.StatusCode <> LogHelper.EnumResponseInfo_StatusCode.Success Then
+                                If response.StatusCode <> LogHelper.EnumResponseInfo_StatusCode.OK Then
                                     Return response
                                 End If
 

@@ -155,7 +155,7 @@ Public Class FileCloud
             Dim response As IRestResponse = cService.Execute(request)
             If Not response.IsSuccessful Then
                 SettingsManager.FileCloud.Cookies = Nothing
-                ris.StatusCode = SSTools.LogHelper.EnumResponseInfo_StatusCode.ServerInternalError
+                ris.StatusCode = SSTools.LogHelper.EnumResponseInfo_StatusCode.InternalServerError
                 ris.StatusDescription = response.Content
                 Return ris
             End If
@@ -208,7 +208,7 @@ Public Class FileCloud
                 ris.StatusCode = SSTools.LogHelper.EnumResponseInfo_StatusCode.OK
             Else
                 SettingsManager.FileCloud.Cookies = Nothing
-                ris.StatusCode = SSTools.LogHelper.EnumResponseInfo_StatusCode.ServerInternalError
+                ris.StatusCode = SSTools.LogHelper.EnumResponseInfo_StatusCode.InternalServerError
                 ris.StatusDescription = response.Content
             End If
 

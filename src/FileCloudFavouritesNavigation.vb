@@ -25,7 +25,7 @@ Public Class FileCloudFavouritesNavigation
         Try
             ri = FileCloud.CheckCookies()
 
-            If ri.StatusCode <> 200 Then
+            If ri.StatusCode <> EnumResponseInfo_StatusCode.OK Then
                 Return ri
             End If
 

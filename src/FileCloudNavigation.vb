@@ -26,7 +26,7 @@ Public Class FileCloudNavigation
             ri = FileCloud.CheckCookies()
 
             ' A failed session check returns its own status, and no request is sent.
-            If ri.StatusCode <> 200 Then
+            If ri.StatusCode <> EnumResponseInfo_StatusCode.OK Then
                 Return ri
             End If
 
@@ -69,7 +69,7 @@ Public Class FileCloudNavigation
         Try
             ri = FileCloud.CheckCookies()
 
-            If ri.StatusCode <> 200 Then
+            If ri.StatusCode <> EnumResponseInfo_StatusCode.OK Then
                 Return ri
             End If
 

@@ -106,7 +106,7 @@ Public Module GlobalFunctions
                 Dim resp As SSTools.LogHelper.ResponseInfo = exec.StoreDataIntoSQLDB(mySqlCommand, SettingsManager.ConnectionStrings.CALTADEX2_0, SSTools.DatabaseHelper.TransactionExecutor.EnumTipoEsecuzione.Scalare)
                 ' The scalar 1 or 0 is returned only on status 200. Any other status reaches
                 ' the end of the function, which in VB yields False.
-                If resp.StatusCode = 200 Then Return exec.RisultatoQueryScalare
+                If resp.StatusCode = EnumResponseInfo_StatusCode.OK Then Return exec.RisultatoQueryScalare
             End Using
         Catch ex As Exception
             Return False

@@ -185,7 +185,7 @@ Public Class UserGroupsPermission
 
         ' Skips the query for an unloaded group and returns an error status.
         If Me.Id <= 0 Then
-            rt.StatusCode = SSTools.LogHelper.EnumResponseInfo_StatusCode.Status500InternalServerError
+            rt.StatusCode = SSTools.LogHelper.EnumResponseInfo_StatusCode.InternalServerError
             rt.StatusDescription = "Id not valid"
             Return rt
         End If
@@ -212,7 +212,7 @@ Public Class UserGroupsPermission
                                 rt = x.Compile(dr)
                                 ' Stops at the first permission that fails to compile. Permissions
                                 ' keeps the ones added before it.
-                                If rt.StatusCode <> SSTools.LogHelper.EnumResponseInfo_StatusCode.Status200Ok Then
+                                If rt.StatusCode <> SSTools.LogHelper.EnumResponseInfo_StatusCode.OK Then
                                     Return rt
                                 End If
                                 Me.Permissions.Add(x)
@@ -279,13 +279,13 @@ Public Class UserGroupsPermissionList
                             While dr.Read
                                 Dim x As New UserGroupsPermission(Me.LanguageCode)
                                 rt = x.Compile(dr)
-                                If rt.StatusCode <> SSTools.LogHelper.EnumResponseInfo_StatusCode.Status200Ok Then
+                                If rt.StatusCode <> SSTools.LogHelper.EnumResponseInfo_StatusCode.OK Then
                                     Return rt
                                 End If
                                 ' Opens its own connection, so the outer reader stays open without
                                 ' needing multiple active result sets.
                                 rt = x.LoadPermissions()
-                                If rt.StatusCode <> SSTools.LogHelper.EnumResponseInfo_StatusCode.Status200Ok Then
+                                If rt.StatusCode <> SSTools.LogHelper.EnumResponseInfo_StatusCode.OK Then
                                     Return rt
                                 End If
                                 Me.Groups.Add(x)

@@ -242,7 +242,7 @@ Public Class PhaseList
                                     ri = item.Compile(dr)
                                     ' A failed row stops the load at once. Items keeps the rows
                                     ' read so far, and Page and PageSize stay unset.
-                                    If ri.StatusCode <> 200 Then Return ri
+                                    If ri.StatusCode <> SSTools.LogHelper.EnumResponseInfo_StatusCode.OK Then Return ri
                                     Me.Items.Add(item)
                                     ' The "0" prefix turns a null totalRecords into 0. A value of
                                     ' 42 becomes "042", which still converts to 42. Every row
@@ -350,7 +350,7 @@ Public Class PhaseStatusList
                             ri = item.Compile(dr)
                             ' The first failed row ends the load, and the rows read before it stay
                             ' in Items.
-                            If ri.StatusCode <> 200 Then Return ri
+                            If ri.StatusCode <> SSTools.LogHelper.EnumResponseInfo_StatusCode.OK Then Return ri
                             Me.Items.Add(item)
                         Loop
 

@@ -50,7 +50,7 @@ Public Class Labor
     Public Function Load() As ResponseInfo
         Dim Ris As New ResponseInfo
         If Me.Id <= 0 Then
-            Ris.StatusCode = 500
+            Ris.StatusCode = EnumResponseInfo_StatusCode.InternalServerError
             Return Ris
         End If
         Dim sb As New StringBuilder
@@ -70,7 +70,7 @@ Public Class Labor
 
                             End While
                         Else
-                            Ris.StatusCode = 500
+                            Ris.StatusCode = EnumResponseInfo_StatusCode.InternalServerError
                             Ris.StatusDescription = "Contatto non trovato"
                         End If
                     End Using
@@ -143,7 +143,7 @@ Public Class Labor
     Public Function DeleteLabor() As SSToolsVariable
         Dim Ris As New SSToolsVariable
         If Me.Id <= 0 Then
-            Ris.Status.StatusCode = 500
+            Ris.Status.StatusCode = EnumResponseInfo_StatusCode.InternalServerError
             Ris.Status.StatusDescription = "Id non valido"
             Return Ris
         End If
@@ -283,7 +283,7 @@ Public Class LaborList
                                 Ris = o.Compile(rdr)
                                 ' A row that fails to compile ends the load at once, leaving
                                 ' earlier rows in Items and Page and PageSize unset.
-                                If Ris.StatusCode <> 200 Then
+                                If Ris.StatusCode <> EnumResponseInfo_StatusCode.OK Then
                                     Return Ris
                                 Else
                                     Me.Items.Add(o)

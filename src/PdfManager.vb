@@ -384,7 +384,7 @@ Public Class PdfManager
             obj_CurrentPage.Canvas.DrawTextBox(obj_TextBlock, Font_TextItalic10, Brush_Black, Page_Margin, Page_Y, Page_DX - Horz_Row_y - PdfManager.SetDim(1), obj_TextBlock_Height, TextFormat_MiddleRight)
             Dim cliente = New Contact() With {.Id = building.CustomerId}
             ' The Sede line is added only when the customer loads and has a non-blank office.
-            If cliente.Load().StatusCode = LogHelper.Enums.eStatusCode.OK Then
+            If cliente.Load().StatusCode = LogHelper.EnumResponseInfo_StatusCode.OK Then
                 If Not String.IsNullOrWhiteSpace(cliente.Office) Then
                     Page_Y += obj_TextBlock_Height + Horz_Margin
                     obj_TextBlock = "Sede: "
@@ -995,7 +995,7 @@ Public Class PdfManager
             ' report.
             If report.UserId > 0 Then
                 Dim trasm As New User With {.Id = report.UserId}
-                If trasm.LoadUser().StatusCode = LogHelper.Enums.eStatusCode.OK Then
+                If trasm.LoadUser().StatusCode = LogHelper.EnumResponseInfo_StatusCode.OK Then
                     If trasm.SignatureAttachmentId > 0 Then
                         Dim attachSignatureUser As New Attachment With {.Id = trasm.SignatureAttachmentId}
                         attachSignatureUser.LoadFile(Attachment.loadFileType.Both)

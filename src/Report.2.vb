@@ -129,7 +129,7 @@ Public Class ReportList
 
                             resp = r.Compile(dr, readRecord)
 
-                            If resp.StatusCode <> 200 Then Return resp
+                            If resp.StatusCode <> LogHelper.EnumResponseInfo_StatusCode.OK Then Return resp
 
                             ' This runs three queries per report, one per phase, on one reused
                             ' instance. ToList copies each result, so the Clear in the next
@@ -139,17 +139,17 @@ Public Class ReportList
                                 o.ReportId = r.Id
                                 o.ReportPhaseId = ReportAttachment.AttachmentPhaseEnum.Inspection
                                 resp = o.LoadList
-                                If resp.StatusCode <> 200 Then Return resp
+                                If resp.StatusCode <> LogHelper.EnumResponseInfo_StatusCode.OK Then Return resp
                                 r.InspectionAttachments = o.AttachmentList.ToList
 
                                 o.ReportPhaseId = ReportAttachment.AttachmentPhaseEnum.NonCompliance
                                 resp = o.LoadList
-                                If resp.StatusCode <> 200 Then Return resp
+                                If resp.StatusCode <> LogHelper.EnumResponseInfo_StatusCode.OK Then Return resp
                                 r.NonComplianceAttachments = o.AttachmentList.ToList
 
                                 o.ReportPhaseId = ReportAttachment.AttachmentPhaseEnum.VerificationCard
                                 resp = o.LoadList
-                                If resp.StatusCode <> 200 Then Return resp
+                                If resp.StatusCode <> LogHelper.EnumResponseInfo_StatusCode.OK Then Return resp
                                 r.VerificationCardAttachments = o.AttachmentList.ToList
 
                             End If
@@ -219,7 +219,7 @@ Public Class ReportList
 
                         Dim ris1 As LogHelper.ResponseInfo = rep.GeneratePdf()
 
-                        If ris1.StatusCode = 200 Then
+                        If ris1.StatusCode = LogHelper.EnumResponseInfo_StatusCode.OK Then
                             pdfReportName = Report.GetPdfDownloadName(rep.Id, True)
                             pdfReportPath = Path.Combine(tempDir, directoryPath, pdfReportName)
                             Dim i1 As Integer = 1
@@ -249,7 +249,7 @@ Public Class ReportList
                 Me.ZipReportsStream.Position = 0
 
             Else
-                ris.StatusCode = 400
+                ris.StatusCode = LogHelper.EnumResponseInfo_StatusCode.BadRequest
                 ris.StatusDescription = "Nessun file disponibile nell'intervallo di date selezionato"
             End If
         Catch ex As Exception
@@ -365,7 +365,7 @@ Public Class ReportOperator
                             resp = oRep.Compile(dr)
                             ' Stops at the first row that fails. Operators already read stay in
                             ' the list.
-                            If resp.StatusCode <> 200 Then Return resp
+                            If resp.StatusCode <> LogHelper.EnumResponseInfo_StatusCode.OK Then Return resp
 
                             Me.OperatorList.Add(oRep)
                         Loop

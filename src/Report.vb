@@ -178,7 +178,7 @@ Public Class Report
         Try
             ' Carica il report
             response = Load()
-            If response.StatusCode <> CustomLogHelper.EnumResponseCodes.Success_OK Then Return response
+            If response.StatusCode <> LogHelper.EnumResponseInfo_StatusCode.OK Then Return response
 
             Dim u As New User With {.Id = _userId}
 
@@ -258,7 +258,7 @@ Public Class Report
                 End Using
             End Using
 
-            If response.StatusCode <> CustomLogHelper.EnumResponseCodes.Success_OK Then Return response
+            If response.StatusCode <> LogHelper.EnumResponseInfo_StatusCode.OK Then Return response
 
             ' Carica gli attachments
             Dim attachment As New ReportAttachment
@@ -269,30 +269,30 @@ Public Class Report
             ' carica gli allegati della fase di INSPECTION
             attachment.ReportPhaseId = ReportAttachment.AttachmentPhaseEnum.Inspection
             response = attachment.LoadList()
-            If response.StatusCode <> CustomLogHelper.EnumResponseCodes.Success_OK Then Return response
+            If response.StatusCode <> LogHelper.EnumResponseInfo_StatusCode.OK Then Return response
             Me.InspectionAttachments = attachment.AttachmentList.ToList
 
             ' carica gli allegati della fase di NONCOMPLIANCE
             attachment.ReportPhaseId = ReportAttachment.AttachmentPhaseEnum.NonCompliance
             response = attachment.LoadList()
-            If response.StatusCode <> CustomLogHelper.EnumResponseCodes.Success_OK Then Return response
+            If response.StatusCode <> LogHelper.EnumResponseInfo_StatusCode.OK Then Return response
             Me.NonComplianceAttachments = attachment.AttachmentList.ToList
 
             ' carica gli allegati della fase di VERIFICATIONCARD
             attachment.ReportPhaseId = ReportAttachment.AttachmentPhaseEnum.VerificationCard
             response = attachment.LoadList()
-            If response.StatusCode <> CustomLogHelper.EnumResponseCodes.Success_OK Then Return response
+            If response.StatusCode <> LogHelper.EnumResponseInfo_StatusCode.OK Then Return response
             Me.VerificationCardAttachments = attachment.AttachmentList.ToList
 
             Dim reportOp As New ReportOperator
             reportOp.ReportId = Me.Id
             response = reportOp.LoadList()
-            If response.StatusCode <> CustomLogHelper.EnumResponseCodes.Success_OK Then Return response
+            If response.StatusCode <> LogHelper.EnumResponseInfo_StatusCode.OK Then Return response
             Me.Operators = reportOp.OperatorList.ToList
 
 
             response = Me.LoadVehicles()
-            If response.StatusCode <> CustomLogHelper.EnumResponseCodes.Success_OK Then Return response
+            If response.StatusCode <> LogHelper.EnumResponseInfo_StatusCode.OK Then Return response
 
             response = Me.LoadLabors()
 
@@ -345,7 +345,7 @@ Public Class Report
                             ' Reading stops at the first row that fails to compile, leaving the
                             ' earlier rows in Vehicles.
                             response = reportVehicle.Compile(dbReader)
-                            If response.StatusCode = CustomLogHelper.EnumResponseCodes.Success_OK Then
+                            If response.StatusCode = LogHelper.EnumResponseInfo_StatusCode.OK Then
                                 Me.Vehicles.Add(reportVehicle)
                             Else
                                 Return response
@@ -402,7 +402,7 @@ Public Class Report
 
                             response = reportLabor.Compile(dbReader)
 
-                            If response.StatusCode = CustomLogHelper.EnumResponseCodes.Success_OK Then
+                            If response.StatusCode = LogHelper.EnumResponseInfo_StatusCode.OK Then
                                 Me.Labors.Add(reportLabor)
                             Else
                                 Return response
@@ -496,7 +496,7 @@ where
             ' transaction opens.
             Dim result As SSToolsVariable = CanUserEditReport(sessionUserId, Me.Id)
 
-            If Not result.Status.StatusCode = CustomLogHelper.EnumResponseCodes.Success_OK Then
+            If Not result.Status.StatusCode = LogHelper.EnumResponseInfo_StatusCode.OK Then
                 response = result.Status
                 Return response
             Else
@@ -736,7 +736,7 @@ Select @@IDENTITY;
 
             ' Everything from here on runs after the commit. A failed log, PDF or upload never
             ' undoes the save; a cloud error only changes StatusDescription.
-            If response.StatusCode = CustomLogHelper.EnumResponseCodes.Success_OK Then
+            If response.StatusCode = LogHelper.EnumResponseInfo_StatusCode.OK Then
 
                 Dim log As New Log
                 log.Description = "Inserimento/Modifica Report con ID " & Id
@@ -757,10 +757,10 @@ Select @@IDENTITY;
                     ' name and PDF would show the number held before saving, typically 0 for a new
                     ' report. A failed reload is reported instead of an upload.
                     Dim cloudResponse As LogHelper.ResponseInfo = Load()
-                    If cloudResponse.StatusCode = CustomLogHelper.EnumResponseCodes.Success_OK Then cloudResponse = Me.GeneratePdf()
+                    If cloudResponse.StatusCode = LogHelper.EnumResponseInfo_StatusCode.OK Then cloudResponse = Me.GeneratePdf()
 
 
-                    If cloudResponse.StatusCode = CustomLogHelper.EnumResponseCodes.Success_OK Then
+                    If cloudResponse.StatusCode = LogHelper.EnumResponseInfo_StatusCode.OK Then
 
                         ' This name must match the rule in GetPdfDownloadName. Numbers below 10
                         ' get a leading zero, so 7 gives "-RVC-07-" and 12 gives "-RVC-12-".
@@ -771,7 +771,7 @@ Select @@IDENTITY;
                         cloudResponse = FileCloud.PutFile(System.IO.Path.Combine(CloudPath.GetCloudPath(CloudPath.CloudSettingEnum.BasePath), bs.CloudBSPath, CloudPath.GetCloudPath(CloudPath.CloudSettingEnum.Documents)).Replace("\", "/"), fileName, Me.PdfStream)
                     End If
 
-                    If cloudResponse.StatusCode = CustomLogHelper.EnumResponseCodes.Success_OK Then
+                    If cloudResponse.StatusCode = LogHelper.EnumResponseInfo_StatusCode.OK Then
                         response.StatusDescription = "Rapportino salvato e caricato nel cloud."
                     Else
                         response.StatusDescription = "Report salvato.<br />Caricamento nel CLOUD fallito per il seguente errore: " & cloudResponse.StatusDescription
@@ -806,7 +806,7 @@ Select @@IDENTITY;
         ' Deleting needs both the edit permission and the delete permission.
         Dim result As SSToolsVariable = CanUserEditReport(sessionUserId, Me.Id)
 
-        If Not result.Status.StatusCode = CustomLogHelper.EnumResponseCodes.Success_OK Then
+        If Not result.Status.StatusCode = LogHelper.EnumResponseInfo_StatusCode.OK Then
             response = result.Status
             Return response
         Else
@@ -818,7 +818,7 @@ Select @@IDENTITY;
         End If
 
         result = CanUserDeleteReport(sessionUserId, Me.Id)
-        If Not result.Status.StatusCode = CustomLogHelper.EnumResponseCodes.Success_OK Then
+        If Not result.Status.StatusCode = LogHelper.EnumResponseInfo_StatusCode.OK Then
             response = result.Status
             Return response
         Else
@@ -858,7 +858,7 @@ Select @@IDENTITY;
 
             End Using
 
-            If response.StatusCode = CustomLogHelper.EnumResponseCodes.Success_OK Then
+            If response.StatusCode = LogHelper.EnumResponseInfo_StatusCode.OK Then
                 Dim log As New Log
                 log.Description = "Modifica Report con ID " & Me.Id & " Impostato con stato eliminato."
                 log.Type = LogTypeEnum.Report
@@ -899,7 +899,7 @@ Select @@IDENTITY;
 
             response.Status = u.LoadPermissions
 
-            If response.Status.StatusCode <> CustomLogHelper.EnumResponseCodes.Success_OK Then
+            If response.Status.StatusCode <> LogHelper.EnumResponseInfo_StatusCode.OK Then
                 response.Boolean = False
                 Return response
             End If
@@ -929,7 +929,7 @@ Select @@IDENTITY;
             ' Only a denial reached with a successful status is logged; errors during the check
             ' are not logged as attempts.
             If Not response.Boolean Then
-                If response.Status.StatusCode = CustomLogHelper.EnumResponseCodes.Success_OK Then
+                If response.Status.StatusCode = LogHelper.EnumResponseInfo_StatusCode.OK Then
 
                     Dim log As New Log
                     log.Description = "L'utente ha provato a modificare un report non suo, con reportId " & reportId
@@ -965,7 +965,7 @@ Select @@IDENTITY;
 
             response.Status = u.LoadPermissions
 
-            If response.Status.StatusCode <> CustomLogHelper.EnumResponseCodes.Success_OK Then
+            If response.Status.StatusCode <> LogHelper.EnumResponseInfo_StatusCode.OK Then
                 response.Boolean = False
                 Return response
             End If
@@ -1013,7 +1013,7 @@ WHERE [ReportId] = @id
 
             ' As in CanUserEditReport, only denials reached with a successful status are logged.
             If Not response.Boolean Then
-                If response.Status.StatusCode = CustomLogHelper.EnumResponseCodes.Success_OK Then
+                If response.Status.StatusCode = LogHelper.EnumResponseInfo_StatusCode.OK Then
 
                     Dim log As New Log
                     log.Description = "L'utente ha provato a cancellare un report ma non aveva i permessi, con reportId " & reportId
@@ -1075,7 +1075,7 @@ WHERE [ReportId] = @id
         Try
             Dim pm As New PdfManager
             response = pm.GeneratePDFReport(Me)
-            If response.StatusCode = CustomLogHelper.EnumResponseCodes.Success_OK Then
+            If response.StatusCode = LogHelper.EnumResponseInfo_StatusCode.OK Then
                 ' A fresh stream is filled and rewound to 0, so readers such as FileCloud.PutFile
                 ' start at the first byte. On failure the previous PdfStream is kept.
                 Me.PdfStream = New IO.MemoryStream()

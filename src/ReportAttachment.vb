@@ -76,7 +76,7 @@ Public Class ReportAttachment
                             resp = oRep.Compile(dr)
                             ' Stops at the first row that fails to compile. Rows added before it
                             ' stay in AttachmentList.
-                            If resp.StatusCode <> 200 Then Return resp
+                            If resp.StatusCode <> LogHelper.EnumResponseInfo_StatusCode.OK Then Return resp
 
                             resp = oRep.Attachment.LoadAttachment(Attachment.loadDataType.DBDataAndFile)
                             oRep.Attachment.LoadPreviewImage()
@@ -154,7 +154,7 @@ Public Class ReportAttachment
                         oAtt.Id = attachmentId
                         resp = oAtt.DeleteFullAttachment()
 
-                        If resp.StatusCode = 200 Then
+                        If resp.StatusCode = LogHelper.EnumResponseInfo_StatusCode.OK Then
                             scope.Complete()
                         End If
                     End Using

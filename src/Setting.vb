@@ -94,7 +94,7 @@ Public Class Setting
                         ' read wins; with no match the properties stay unchanged.
                         While dr.Read
                             Response = Me.Compile(dr)
-                            If Response.StatusCode <> 200 Then Return Response
+                            If Response.StatusCode <> SSTools.LogHelper.EnumResponseInfo_StatusCode.OK Then Return Response
                         End While
 
                     End Using

@@ -44,10 +44,10 @@ Public Class SummaryReports
         Dim rv As New SSTools.LogHelper.ResponseInfo
 
         bs.Id = bsId : rv = bs.LoadBuildingSite(BuildingSite.LoadType.Full)
-        If rv.StatusCode = 200 Then
+        If rv.StatusCode = SSTools.LogHelper.EnumResponseInfo_StatusCode.OK Then
             rv = loadUserRole(bs.Operators)
-            If rv.StatusCode = 200 Then rv = loadBsClient(bs.CustomerId)
-            If rv.StatusCode = 200 Then rv = loadBsReports()
+            If rv.StatusCode = SSTools.LogHelper.EnumResponseInfo_StatusCode.OK Then rv = loadBsClient(bs.CustomerId)
+            If rv.StatusCode = SSTools.LogHelper.EnumResponseInfo_StatusCode.OK Then rv = loadBsReports()
         End If
 
         Return rv

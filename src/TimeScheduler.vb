@@ -25,7 +25,7 @@ Public Class TimeScheduler
             ' Without a positive Id there is nothing to query, so this returns before opening a
             ' connection.
             If Me.BuildingSite.Id <= 0 Then
-                ri.StatusCode = 500
+                ri.StatusCode = SSTools.LogHelper.EnumResponseInfo_StatusCode.InternalServerError
                 ri.StatusDescription = "Nessun cantiere associato"
                 Return ri
             End If
@@ -57,7 +57,7 @@ Public Class TimeScheduler
                             Me.BuildingSite.Progress = CDbl(oDR.Item("Progress"))
                             ' The first row that fails to compile stops the load. Phases added
                             ' before it stay in the list.
-                            If ri.StatusCode = 200 Then
+                            If ri.StatusCode = SSTools.LogHelper.EnumResponseInfo_StatusCode.OK Then
                                 Me.Phases.Add(ph)
                             Else
                                 Return ri
@@ -91,14 +91,14 @@ Public Class TimeScheduler
             oPhaseList = New PhaseList
             ri = oPhaseList.Load(New PhaseList_SearchParameters, New CALTADEX.Engine.WCF.PaginationClass)
 
-            If ri.StatusCode <> 200 Then
+            If ri.StatusCode <> SSTools.LogHelper.EnumResponseInfo_StatusCode.OK Then
                 Return ri
             End If
 
             oBuildingSiteList = New BuildingSiteList
             ri = oBuildingSiteList.LoadAllBS("id")
 
-            If ri.StatusCode <> 200 Then
+            If ri.StatusCode <> SSTools.LogHelper.EnumResponseInfo_StatusCode.OK Then
                 Return ri
             End If
 
@@ -177,7 +177,7 @@ Public Class TimeScheduler
 
             ' An empty phase list is rejected as well, so progress is never saved without phases.
             If Me.BuildingSite.Id <= 0 OrElse Me.Phases.Count = 0 Then
-                ri.StatusCode = 500
+                ri.StatusCode = SSTools.LogHelper.EnumResponseInfo_StatusCode.InternalServerError
                 ri.StatusDescription = "Dati non validi"
                 Return ri
             End If
@@ -241,11 +241,11 @@ Public Class TimeScheduler
                 List.Add(New TimeScheduler)
                 List.Last.BuildingSite.Id = bsId
                 ri = List.Last.BuildingSite.LoadBuildingSite(BuildingSite.LoadType.Full)
-                If ri.StatusCode <> 200 Then
+                If ri.StatusCode <> SSTools.LogHelper.EnumResponseInfo_StatusCode.OK Then
                     Return ri
                 Else
                     ri = List.Last.Load()
-                    If ri.StatusCode <> 200 Then
+                    If ri.StatusCode <> SSTools.LogHelper.EnumResponseInfo_StatusCode.OK Then
                         Return ri
                     End If
                 End If

@@ -34,7 +34,7 @@ Public Class UserLastWorkedDay
         Dim rt As New ResponseInfo
         ' Returns an error without querying when no user is known.
         If Me.UserId <= 0 Then
-            rt.StatusCode = EnumResponseInfo_StatusCode.Status500InternalServerError
+            rt.StatusCode = EnumResponseInfo_StatusCode.InternalServerError
             Return rt
         End If
         Dim cmdText As New Text.StringBuilder

@@ -194,7 +194,7 @@ Public Class UserList
 									' On failure the method returns at once, leaving Items
 									' with the users read so far.
 									result = u.CompileBaseData(rdr)
-									If result.StatusCode <> 200 Then
+									If result.StatusCode <> LogHelper.EnumResponseInfo_StatusCode.OK Then
 										Return result
 									End If
 									Items.Add(u)
@@ -225,7 +225,7 @@ Public Class UserList
 			End Using
 
 			' Occupation is loaded only after a successful list load and only when asked for.
-			If (result.StatusCode = 200 AndAlso userParams IsNot Nothing AndAlso userParams.LoadAlsoUserOccupation) Then
+			If (result.StatusCode = LogHelper.EnumResponseInfo_StatusCode.OK AndAlso userParams IsNot Nothing AndAlso userParams.LoadAlsoUserOccupation) Then
 				result = LoadOccupation()
 			End If
 
@@ -249,7 +249,7 @@ Public Class UserList
 				item = New UserOccupation
 				item.User = u
 				response = item.Load()
-				If response.StatusCode <> 200 Then
+				If response.StatusCode <> LogHelper.EnumResponseInfo_StatusCode.OK Then
 					Return response
 				End If
 

@@ -46,7 +46,7 @@ Public Class UserPermissionList
                                 ' one from the last row read, or a fresh ResponseInfo when
                                 ' there are no rows.
                                 r = u.Compile(dr)
-                                If r.StatusCode <> SSTools.LogHelper.EnumResponseInfo_StatusCode.NET_200_OK Then
+                                If r.StatusCode <> SSTools.LogHelper.EnumResponseInfo_StatusCode.OK Then
                                     ' The first row that fails stops the load. Permissions
                                     ' added before it stay in the list.
                                     Return r

@@ -53,7 +53,7 @@ Public Class UserRole
         Dim r As New ResponseInfo
         ' Without a positive Id the method fails before opening a connection.
         If Me.Id <= 0 Then
-            r.StatusCode = EnumResponseInfo_StatusCode.NET_500_InternalServerError
+            r.StatusCode = EnumResponseInfo_StatusCode.InternalServerError
             Return r
         End If
 
@@ -78,7 +78,7 @@ Public Class UserRole
                                 r = Compile(dr)
                             End While
                         Else
-                            r.StatusCode = EnumResponseInfo_StatusCode.NET_500_InternalServerError
+                            r.StatusCode = EnumResponseInfo_StatusCode.InternalServerError
                             r.StatusDescription = "Ruolo non trovato"
                             Return r
 
@@ -158,7 +158,7 @@ Public Class UserRole
     Public Function DeleteRole() As SSToolsVariable
         Dim result As New SSToolsVariable
         If Me.Id <= 0 Then
-            result.Status.StatusCode = EnumResponseInfo_StatusCode.NET_500_InternalServerError
+            result.Status.StatusCode = EnumResponseInfo_StatusCode.InternalServerError
             result.Status.StatusDescription = "Id non valido"
             Return result
         End If
@@ -182,7 +182,7 @@ Public Class UserRole
             ' SQL Server error 547 is a constraint conflict: the role is still referenced by
             ' other rows, so the user gets an explanation instead of the raw error.
             If ex.Number = 547 Then
-                result.Status.StatusCode = EnumResponseInfo_StatusCode.NET_500_InternalServerError
+                result.Status.StatusCode = EnumResponseInfo_StatusCode.InternalServerError
                 result.Status.StatusDescription = "Per poter rimuovere questo ruolo utente, prima bisogna disassociarlo da tutti gli utenti che lo possiedono nell'anagrafica utenti."
             Else
                 result.Status.SetFromException(ex)

@@ -118,7 +118,7 @@ Public Class UserRoleList
                                 response = m.Compile(dr)
                                 ' Stops at the first row that fails to compile, and Items keeps
                                 ' the rows added before it.
-                                If response.StatusCode <> 200 Then Return response
+                                If response.StatusCode <> LogHelper.EnumResponseInfo_StatusCode.OK Then Return response
                                 Items.Add(m)
 
                                 ' totalRecords is read on every row and the last value wins. A

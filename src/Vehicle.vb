@@ -175,7 +175,7 @@ Public Class Vehicle
                             Do While dr.Read
                                 Dim f As New Vehicle
                                 response = f.Compile(dr)
-                                If response.StatusCode <> 200 Then Return response
+                                If response.StatusCode <> LogHelper.EnumResponseInfo_StatusCode.OK Then Return response
 
                                 Me.SubVehicles.Add(f)
                             Loop

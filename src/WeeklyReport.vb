@@ -198,7 +198,7 @@ Public Class WeeklyReport
             ' return 200, or Office is blank, "Sede:" is printed with no value.
             Dim clienteSede As New Contact
             clienteSede.Id = bs.CustomerId
-            If (clienteSede.Load().StatusCode = 200) Then
+            If (clienteSede.Load().StatusCode = LogHelper.EnumResponseInfo_StatusCode.OK) Then
                 If Not String.IsNullOrWhiteSpace(clienteSede.Office) Then
                     Dim textIndirizzoSede As WTextRange = DirectCast(para.AppendText(clienteSede.Office), WTextRange)
                     setBasicFont(textIndirizzoSede, 12, True, False)

@@ -88,7 +88,7 @@ Public Class AttachmentList
                                 rVal = o.Compile(dr)
                                 ' Stops at the first row that fails; rows already added stay in
                                 ' Items.
-                                If rVal.StatusCode <> 200 Then Return rVal
+                                If rVal.StatusCode <> LogHelper.EnumResponseInfo_StatusCode.OK Then Return rVal
 
                                 Me.Items.Add(o)
                                 ' The "0" prefix keeps an empty count readable as a number: 57

@@ -77,7 +77,7 @@ Namespace Calendar
         Dim ri As New LogHelper.ResponseInfo
         Try
             If Id <= 0 Then
-                ri.StatusCode = 500
+                ri.StatusCode = LogHelper.EnumResponseInfo_StatusCode.InternalServerError
                 ri.StatusDescription = "Id non valido"
                 Return ri
             End If
@@ -100,7 +100,7 @@ Namespace Calendar
                                 ri = CompileDateAndType(dr)
                             End While
                         Else
-                            ri.StatusCode = 500
+                            ri.StatusCode = LogHelper.EnumResponseInfo_StatusCode.InternalServerError
                             ri.StatusDescription = "Attività non trovata"
                         End If
                     End Using
@@ -125,7 +125,7 @@ where buildingsiteid = @bsid
                                     BuildingSite.SpentDays = CDbl(dr("SpentDays"))
                                 End While
                             Else
-                                ri.StatusCode = 500
+                                ri.StatusCode = LogHelper.EnumResponseInfo_StatusCode.InternalServerError
                                 ri.StatusDescription = "Attività non trovata"
                             End If
                         End Using
@@ -179,7 +179,7 @@ where buildingsiteid = @bsid
     Public Function SetCalendarDate(ByVal token As String) As LogHelper.ResponseInfo
         Dim ri As New LogHelper.ResponseInfo
         Dim svar As SSToolsVariable = CheckEditDate(token)
-        If svar.Status.StatusCode = 200 Then
+        If svar.Status.StatusCode = LogHelper.EnumResponseInfo_StatusCode.OK Then
             If Me.CanEdit Then
                 If Category.Id = 10 Then 'conta nel limite di 2 attività per volta.
                     Dim clist As New CalendarDatesList
@@ -202,7 +202,7 @@ where buildingsiteid = @bsid
                         Next
                         'nuova data da inserire
                         If gg >= 2 Or full >= 8 Then
-                            ri.StatusCode = 500
+                            ri.StatusCode = LogHelper.EnumResponseInfo_StatusCode.InternalServerError
                             ri.StatusDescription = "In questa giornata è stato raggiunto il limite di attività conteggiate"
                         Else
                             Return SetCalendarDate()
@@ -211,7 +211,7 @@ where buildingsiteid = @bsid
                     Else 'nuova data da inserire
                         If gg >= 2 Or full >= 8 Then 'max 2 commesse in giornata
 
-                            ri.StatusCode = 500
+                            ri.StatusCode = LogHelper.EnumResponseInfo_StatusCode.InternalServerError
                             ri.StatusDescription = "In questa giornata è stato raggiunto il limite di attività conteggiate"
                         Else
                             Return SetCalendarDate()
@@ -221,7 +221,7 @@ where buildingsiteid = @bsid
                     Return SetCalendarDate()
                 End If
             Else
-                ri.StatusCode = 500
+                ri.StatusCode = LogHelper.EnumResponseInfo_StatusCode.InternalServerError
                 ri.StatusDescription = svar.Text
             End If
         Else
@@ -295,7 +295,7 @@ where buildingsiteid = @bsid
     Public Function DeleteCalendarDate() As LogHelper.ResponseInfo
         Dim ri As New LogHelper.ResponseInfo
         If Id <= 0 Then
-            ri.StatusCode = 500
+            ri.StatusCode = LogHelper.EnumResponseInfo_StatusCode.InternalServerError
             ri.StatusDescription = "Id non valido"
             Return ri
         End If
@@ -363,7 +363,7 @@ SELECT	'ReturnValue' = @return_value;
                                 ri.StatusDescription = "" & dr("ReturnValue")
                             End While
                         Else
-                            ri.StatusCode = 500
+                            ri.StatusCode = LogHelper.EnumResponseInfo_StatusCode.InternalServerError
                             ri.StatusDescription = "no rows executing sp"
                         End If
                     End Using
