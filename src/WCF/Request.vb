@@ -1,4 +1,0 @@
-Namespace WCF
-
-
-End Namespace

@@ -1,6 +1,0 @@
-Imports SSTools
-
-Namespace WCF
-
-
-End Namespace
