@@ -151,7 +151,7 @@ Public Class UserList
 					End If
 
 					If (Not userParams.Status Is Nothing AndAlso userParams.Status.Count > 0) Then
-						strSQL.AppendLine("and fnUsers_GetUsers_1.StatusId IN (" & String.Join(",", userParams.Status.Select(Function(x) CInt(x.Id)).ToArray) & ") ")
+						strSQL.AppendLine("and fnUsers_GetUsers_1.StatusId IN (" & String.Join(",", userParams.Status.Select(Function(x) x.Id).ToArray) & ") ")
 					End If
 
 					If (Not userParams.Roles Is Nothing AndAlso userParams.Roles.Items.Count > 0) Then
