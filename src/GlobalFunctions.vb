@@ -279,7 +279,6 @@ Public Module GlobalFunctions
             outStream.Position = 0
             Return outStream
         Catch ex As Exception
-            Dim err As String = ex.Message
         End Try
     End Function
 
@@ -292,7 +291,6 @@ Public Module GlobalFunctions
         Dim s As New ZipInputStream(New System.IO.FileStream(filepath, IO.FileMode.Open))
         Try
             Dim oMemoryStream As New System.IO.MemoryStream
-            Dim oStringBuilder As New System.Text.StringBuilder
             Dim oZipEntry As ZipEntry
             Dim size As Integer = 2048
             oZipEntry = s.GetNextEntry()
@@ -330,7 +328,6 @@ Public Module GlobalFunctions
         Dim s As New ZipInputStream(New System.IO.FileStream(filepath, IO.FileMode.Open))
         Try
             Dim oMemoryStream As New System.IO.MemoryStream
-            Dim oStringBuilder As New System.Text.StringBuilder
             Dim oZipEntry As ZipEntry
             Dim size As Integer = 2048
             oZipEntry = s.GetNextEntry()
@@ -366,7 +363,6 @@ Public Module GlobalFunctions
         Dim s As New ZipInputStream(fileStr)
         Try
             Dim oMemoryStream As New System.IO.MemoryStream
-            Dim oStringBuilder As New System.Text.StringBuilder
             Dim oZipEntry As ZipEntry
             Dim size As Integer = 2048
             oZipEntry = s.GetNextEntry()
@@ -401,9 +397,7 @@ Public Module GlobalFunctions
         Try
             Using ms As New MemoryStream()
                 image.Save(ms, format)
-                Dim imageBytes As Byte() = ms.ToArray()
-                Dim base64String As String = Convert.ToBase64String(imageBytes)
-                Return base64String
+                Return Convert.ToBase64String(ms.ToArray())
             End Using
         Catch ex As Exception
             Return ""

@@ -36,8 +36,7 @@ Public Class UserGroup_List
                                     ' Concatenating with "" turns a null column into an empty
                                     ' string. TryParse then leaves the Id at 0 instead of
                                     ' throwing.
-                                    Dim idasstring As String = "" & reader.Item("GroupId")
-                                    Integer.TryParse(idasstring, .Id)
+                                    Integer.TryParse("" & reader.Item("GroupId"), .Id)
                                     .Code = "" & reader.Item("Code")
                                     .Description = "" & reader.Item("GroupDescription")
                                 End With
@@ -47,10 +46,8 @@ Public Class UserGroup_List
                             With level
                                 .Description = "" & reader.Item("ProfileDescription")
                                 .GroupId = u.Id
-                                Dim idAsString As String = "" & reader.Item("GroupLevelId")
-                                Integer.TryParse(idAsString, .Id)
-                                Dim levelnumberAsString As String = "" & reader.Item("ProfileLevel")
-                                Integer.TryParse(levelnumberAsString, .LevelNumber)
+                                Integer.TryParse("" & reader.Item("GroupLevelId"), .Id)
+                                Integer.TryParse("" & reader.Item("ProfileLevel"), .LevelNumber)
                                 .Visible = True
                             End With
                             u.Levels.Add(level)

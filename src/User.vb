@@ -642,15 +642,13 @@ where UserId = @uid
         Try
 
             If TypeId = UserTypeId.DataBaseLogin Then
-                Dim u = Me.IsUsernameAlreadyUsed(Id, Username)
-                If u = True Then
+                If Me.IsUsernameAlreadyUsed(Id, Username) Then
                     ris.StatusCode = LogHelper.EnumResponseInfo_StatusCode.BadRequest
                     ris.StatusDescription = "Username già in uso."
                     Return ris
                 End If
             Else
-                Dim u = Me.IsDomainUsernameAlreadyUsed(Id, DomainUser.Trim)
-                If u = True Then
+                If Me.IsDomainUsernameAlreadyUsed(Id, DomainUser.Trim) Then
                     ris.StatusCode = LogHelper.EnumResponseInfo_StatusCode.InternalServerError
                     ris.StatusDescription = "Username già in uso."
                     Return ris
@@ -725,8 +723,8 @@ where UserId = @uid
 
                     If Me.Status.Id = EnumUserStatus.Active Then
                         ''elimino i log che tengono conto dei tentativi di accesso al sito
-                        Dim res = Log.DeleteLogAttempts(Me.Username)
-                        res = Log.DeleteLogAttempts(Me.DomainUser)
+                        Log.DeleteLogAttempts(Me.Username)
+                        Log.DeleteLogAttempts(Me.DomainUser)
                     End If
 
                 End Using

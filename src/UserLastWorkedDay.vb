@@ -20,7 +20,6 @@ Public Class UserLastWorkedDay
             ' A null token is read as empty. A token that fails to parse leaves tokenGuid at its
             ' default value, which is still passed on.
             Guid.TryParse(If(token, ""), tokenGuid)
-            Dim x As New User
             Me.UserId = GlobalFunctions.GetUserId(tokenGuid)
             Return Load()
         Catch ex As Exception

@@ -242,7 +242,6 @@ Public Class UserList
 	''' </summary>
 	Private Function LoadOccupation() As LogHelper.ResponseInfo
 		Dim response As New LogHelper.ResponseInfo
-		Dim strSQL As New System.Text.StringBuilder
 		Try
 			Dim item As UserOccupation
 			For Each u As User In Me.Items

@@ -63,10 +63,6 @@ Public Class UserOccupation
 
                         If dr.HasRows Then
 
-                            Dim users As Dictionary(Of Integer, User)
-
-                            users = New Dictionary(Of Integer, User)
-
                             While dr.Read
 
                                 Dim s As New BuildingSite

@@ -99,7 +99,6 @@ Public Class UserRoleList
                                 Dim ut As Guid = Nothing
                                 Guid.TryParse(searchParams.Token.Trim, ut)
 
-                                Dim u As New User
                                 searchParams.UserId = GetUserId(ut)
                             End If
 
