@@ -24,15 +24,15 @@ Public Class UserGroup_List
                     Using reader = command.ExecuteReader
                         ' Groups rows by GroupId so each group is added to Items once, in order of
                         ' first appearance, and later rows only add levels to it.
-                        Dim DicUser As New Dictionary(Of Integer, CALTADEX.Engine.UserGroup)
+                        Dim dicGroup As New Dictionary(Of Integer, CALTADEX.Engine.UserGroup)
                         While reader.Read
-                            Dim u As UserGroup
-                            If DicUser.ContainsKey(reader.Item("GroupId")) Then
-                                u = DicUser.Item(reader.Item("GroupId"))
+                            Dim g As UserGroup
+                            If dicGroup.ContainsKey(reader.Item("GroupId")) Then
+                                g = dicGroup.Item(reader.Item("GroupId"))
                             Else
-                                u = New UserGroup
-                                Items.Add(u)
-                                With u
+                                g = New UserGroup
+                                Items.Add(g)
+                                With g
                                     ' Concatenating with "" turns a null column into an empty
                                     ' string. TryParse then leaves the Id at 0 instead of
                                     ' throwing.
@@ -40,17 +40,17 @@ Public Class UserGroup_List
                                     .Code = "" & reader.Item("Code")
                                     .Description = "" & reader.Item("GroupDescription")
                                 End With
-                                DicUser.Add(u.Id, u)
+                                dicGroup.Add(g.Id, g)
                             End If
                             Dim level As New UserGroupLevel
                             With level
                                 .Description = "" & reader.Item("ProfileDescription")
-                                .GroupId = u.Id
+                                .GroupId = g.Id
                                 Integer.TryParse("" & reader.Item("GroupLevelId"), .Id)
                                 Integer.TryParse("" & reader.Item("ProfileLevel"), .LevelNumber)
                                 .Visible = True
                             End With
-                            u.Levels.Add(level)
+                            g.Levels.Add(level)
                         End While
                     End Using
                 End Using
@@ -71,15 +71,15 @@ Public Class UserGroup_List
         Try
             Dim idslevels As New List(Of Integer)
             Dim sbinserts As New Text.StringBuilder
-            For Each guser In Items
-                For Each levels In guser.Levels
+            For Each g In Items
+                For Each level In g.Levels
                     ' Each level Id names its own parameter, so an Id must appear only once across
                     ' Items. A repeat would add a second parameter with the same name.
-                    sbinserts.Append(" IF NOT EXISTS(SELECT UserId FROM UsersGroupsLevels WHERE UserId = @UserId and GroupLevelId = @LevelId_" & levels.Id & ") begin ")
-                    sbinserts.Append("    insert into UsersGroupsLevels (UserId, GroupLevelId) values (@UserId, @LevelId_" & levels.Id & ") ")
+                    sbinserts.Append(" IF NOT EXISTS(SELECT UserId FROM UsersGroupsLevels WHERE UserId = @UserId and GroupLevelId = @LevelId_" & level.Id & ") begin ")
+                    sbinserts.Append("    insert into UsersGroupsLevels (UserId, GroupLevelId) values (@UserId, @LevelId_" & level.Id & ") ")
                     sbinserts.Append(" end; ")
-                    cmd.Parameters.AddWithValue("@LevelId_" & levels.Id, levels.Id)
-                    idslevels.Add(levels.Id)
+                    cmd.Parameters.AddWithValue("@LevelId_" & level.Id, level.Id)
+                    idslevels.Add(level.Id)
                 Next
             Next
             ' The inserts run before the delete, and everything goes through one command text.

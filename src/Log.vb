@@ -22,8 +22,8 @@ Public Class Log
                     c += 1
                     Try
                         If IO.Directory.Exists(SettingsManager.LogSettings.LogFilePath) Then
-                            Dim s As String = IO.Path.Combine(SettingsManager.LogSettings.LogFilePath, "LogErrors_" & Date.Now.ToString("dd_MM_yyyy") & ".txt")
-                            Using sw As New IO.StreamWriter(s, True)
+                            Dim filePath As String = IO.Path.Combine(SettingsManager.LogSettings.LogFilePath, "LogErrors_" & Date.Now.ToString("dd_MM_yyyy") & ".txt")
+                            Using sw As New IO.StreamWriter(filePath, True)
                                 sw.Write(String.Format("{0}{1}{2}{3}{4}", vbCrLf, Date.Now.ToString("dd/MM/yyyy HH:mm"), vbCrLf, err, vbCrLf))
                             End Using
                             Exit Sub
@@ -45,12 +45,12 @@ Public Class Log
                     c += 1
                     Try
                         If IO.Directory.Exists(SettingsManager.LogSettings.LogFilePath) Then
-                            Dim s As String = String.Format("{0}LogOperations_{1}.txt", If(String.IsNullOrWhiteSpace(SettingsManager.LogSettings.PrefixLogFile), "", SettingsManager.LogSettings.PrefixLogFile & "_"), Date.Now.ToString("dd_MM_yyyy"))
-                            Dim s2 As String = IO.Path.Combine(SettingsManager.LogSettings.LogFilePath, s)
-                            Using sw As New IO.StreamWriter(s2, True)
-                                Dim s3 As String = "".PadRight(numTab, vbTab)
-                                Dim s4 As String = If(addDate, s3 & text.Replace(vbCrLf, vbCrLf & s3 & "                 "), s3 & text)
-                                sw.Write(String.Format("{0}{1}{2}", If(addLine, vbCrLf, ""), If(addDate, String.Format("[{0}] -> ", Date.Now.ToString("dd/MM/yyyy HH:mm")), ""), s4))
+                            Dim fileName As String = String.Format("{0}LogOperations_{1}.txt", If(String.IsNullOrWhiteSpace(SettingsManager.LogSettings.PrefixLogFile), "", SettingsManager.LogSettings.PrefixLogFile & "_"), Date.Now.ToString("dd_MM_yyyy"))
+                            Dim filePath As String = IO.Path.Combine(SettingsManager.LogSettings.LogFilePath, fileName)
+                            Using sw As New IO.StreamWriter(filePath, True)
+                                Dim indent As String = "".PadRight(numTab, vbTab)
+                                Dim indentedText As String = If(addDate, indent & text.Replace(vbCrLf, vbCrLf & indent & "                 "), indent & text)
+                                sw.Write(String.Format("{0}{1}{2}", If(addLine, vbCrLf, ""), If(addDate, String.Format("[{0}] -> ", Date.Now.ToString("dd/MM/yyyy HH:mm")), ""), indentedText))
                             End Using
                             Exit Sub
                         End If
