@@ -706,7 +706,7 @@ where UserId = @uid
                     cmd.Parameters.AddWithValue("@EmailPassword", If(Not String.IsNullOrWhiteSpace(Me.EmailPassword), Me.EmailPassword, DBNull.Value))
                     cmd.Parameters.AddWithValue("@car", Me.Car.Id)
                     cmd.Parameters.AddWithValue("@profes", Me.Profession)
-                    cmd.Parameters.AddWithValue("@CloudViewMode", 10)
+                    cmd.Parameters.AddWithValue("@CloudViewMode", CloudViewModeEnum.KiteBlue)
                     cmd.CommandText = strSQL.ToString
 
                     If Me.Id > 0 Then
