@@ -334,16 +334,16 @@ Public Class PhaseStatusList
         Dim ri As New SSTools.LogHelper.ResponseInfo
 
         Try
-            Using connGEA20 As New SqlClient.SqlConnection(SettingsManager.ConnectionStrings.CALTADEX2_0)
+            Using conn As New SqlClient.SqlConnection(SettingsManager.ConnectionStrings.CALTADEX2_0)
 
                 Using cmd As New SqlClient.SqlCommand()
-                    cmd.Connection = connGEA20
+                    cmd.Connection = conn
                     Dim sql As New System.Text.StringBuilder
                     sql.AppendLine("SELECT ")
                     sql.AppendLine("* ")
                     sql.AppendLine("FROM phasesStatus ")
                     cmd.CommandText = sql.ToString & " order by [order] asc"
-                    connGEA20.Open()
+                    conn.Open()
                     Using dr As SqlClient.SqlDataReader = cmd.ExecuteReader
                         Do While dr.Read
                             Dim item As New PhaseStatus

@@ -155,9 +155,9 @@ Public Class Report
 
         Try
 
-            Dim userId As Guid = New Guid()
-            Guid.TryParse(token, userId)
-            response = Load(GlobalFunctions.GetUserId(userId))
+            Dim tokenGuid As Guid = New Guid()
+            Guid.TryParse(token, tokenGuid)
+            response = Load(GlobalFunctions.GetUserId(tokenGuid))
 
         Catch ex As Exception
             response.SetFromException(ex)
@@ -978,23 +978,23 @@ Select @@IDENTITY;
 
                 ' If the report is not found, this fallback date stays in place and the same-day
                 ' comparison fails.
-                Dim iDate As Date = New Date(2000, 1, 1)
+                Dim reportInsertDate As Date = New Date(2000, 1, 1)
 
-                Using dbManagerReaser As New SqlClient.SqlConnection(SettingsManager.ConnectionStrings.CALTADEX2_0)
-                    dbManagerReaser.Open()
-                    Using dbCommandReader As SqlClient.SqlCommand = New SqlClient.SqlCommand("
+                Using dbManager As New SqlClient.SqlConnection(SettingsManager.ConnectionStrings.CALTADEX2_0)
+                    dbManager.Open()
+                    Using dbCommand As SqlClient.SqlCommand = New SqlClient.SqlCommand("
 SELECT 
       [InsertDate]
 FROM [dbo].[Reports]
 WHERE [ReportId] = @id
-", dbManagerReaser)
-                        dbCommandReader.Parameters.AddWithValue("id", reportId)
+", dbManager)
+                        dbCommand.Parameters.AddWithValue("id", reportId)
 
-                        Using dbReaderReader As SqlClient.SqlDataReader = dbCommandReader.ExecuteReader()
-                            If dbReaderReader.HasRows Then
-                                While dbReaderReader.Read()
+                        Using dbReader As SqlClient.SqlDataReader = dbCommand.ExecuteReader()
+                            If dbReader.HasRows Then
+                                While dbReader.Read()
 
-                                    iDate = CDate(dbReaderReader("InsertDate"))
+                                    reportInsertDate = CDate(dbReader("InsertDate"))
 
                                 End While
                             End If
@@ -1002,7 +1002,7 @@ WHERE [ReportId] = @id
                     End Using
                 End Using
 
-                If DateTime.Compare(iDate.Date, Now.Date) = 0 Then ' Controllo che la data corrisponda a quella odierna
+                If DateTime.Compare(reportInsertDate.Date, Now.Date) = 0 Then ' Controllo che la data corrisponda a quella odierna
                     response.Boolean = True
                 Else
                     response.Boolean = False

@@ -35,11 +35,11 @@ Public Class ReportList
         Try
             Me.Page = pagination.Page
             Me.PageSize = pagination.PageSize
-            Dim t As New Guid
-            Guid.TryParse(token, t)
+            Dim tokenGuid As New Guid
+            Guid.TryParse(token, tokenGuid)
             Dim u As New User
-            Dim userId As Integer = GlobalFunctions.GetUserId(t)
-            resp = u.GetUserId(t.ToString)
+            Dim userId As Integer = GlobalFunctions.GetUserId(tokenGuid)
+            resp = u.GetUserId(tokenGuid.ToString)
 
             resp = u.LoadPermissions
 
@@ -213,8 +213,8 @@ Public Class ReportList
                 Dim pdfReportPath As String = ""
                 Dim directoryPath As String = "" 'cartella con distinzione per data
                 Dim pdfReportName As String = ""
-                For Each r In reportGroups
-                    For Each rep In r.Group
+                For Each dateGroup In reportGroups
+                    For Each rep In dateGroup.Group
                         rep.Load()
 
                         Dim ris1 As LogHelper.ResponseInfo = rep.GeneratePdf()
@@ -222,11 +222,11 @@ Public Class ReportList
                         If ris1.StatusCode = LogHelper.EnumResponseInfo_StatusCode.OK Then
                             pdfReportName = Report.GetPdfDownloadName(rep.Id, True)
                             pdfReportPath = Path.Combine(tempDir, directoryPath, pdfReportName)
-                            Dim i1 As Integer = 1
+                            Dim copyNumber As Integer = 1
                             Do While File.Exists(pdfReportPath)
-                                pdfReportName = Report.GetPdfDownloadName(rep.Id, False) & "_" & i1 & ".pdf"
+                                pdfReportName = Report.GetPdfDownloadName(rep.Id, False) & "_" & copyNumber & ".pdf"
                                 pdfReportPath = Path.Combine(tempDir, directoryPath, pdfReportName)
-                                i1 += 1
+                                copyNumber += 1
                             Loop
 
                             rep.PdfStream.Position = 0

@@ -119,7 +119,7 @@ Public Class TimeScheduler
 
                         Dim ii As Integer = 0
                         For Each bs In oBuildingSiteList.Items
-                            For Each dr In oPhaseList.Items
+                            For Each ph In oPhaseList.Items
                                 oSB.AppendLine("IF NOT EXISTS(SELECT PhaseStatusId FROM BuildingSitesPhases WHERE BuildingSiteId = @BuildingSiteId" & CStr(ii) & " AND PhaseId = @PhaseId" & CStr(ii) & ") ")
                                 oSB.AppendLine("BEGIN ")
                                 oSB.AppendLine("INSERT INTO [dbo].[BuildingSitesPhases] ([BuildingSiteId],[PhaseId],[PhaseStatusId]) ")
@@ -127,7 +127,7 @@ Public Class TimeScheduler
                                 oSB.AppendLine("end ")
 
                                 oComm.Parameters.AddWithValue("BuildingSiteId" & CStr(ii), bs.Id)
-                                oComm.Parameters.AddWithValue("PhaseId" & CStr(ii), dr.Id)
+                                oComm.Parameters.AddWithValue("PhaseId" & CStr(ii), ph.Id)
 
                                 ii += 1
                                 ' Flushes once 201 pairs are queued, which is 402 per-pair
@@ -236,15 +236,15 @@ Public Class TimeScheduler
             ' A new stream is created on every call. After a failure it holds no finished
             ' workbook.
             Me.ExcelStream = New MemoryStream
-            Dim List As New List(Of TimeScheduler)
+            Dim timeSchedulers As New List(Of TimeScheduler)
             For Each bsId In BuildingSitesIds
-                List.Add(New TimeScheduler)
-                List.Last.BuildingSite.Id = bsId
-                ri = List.Last.BuildingSite.LoadBuildingSite(BuildingSite.LoadType.Full)
+                timeSchedulers.Add(New TimeScheduler)
+                timeSchedulers.Last.BuildingSite.Id = bsId
+                ri = timeSchedulers.Last.BuildingSite.LoadBuildingSite(BuildingSite.LoadType.Full)
                 If ri.StatusCode <> SSTools.LogHelper.EnumResponseInfo_StatusCode.OK Then
                     Return ri
                 Else
-                    ri = List.Last.Load()
+                    ri = timeSchedulers.Last.Load()
                     If ri.StatusCode <> SSTools.LogHelper.EnumResponseInfo_StatusCode.OK Then
                         Return ri
                     End If
@@ -289,8 +289,8 @@ Public Class TimeScheduler
             numColX += 1
             ' Phase headers come from the first site only. The rows below write each site's own
             ' phases in Order, so columns line up only when every site has the same phases.
-            If List.Any AndAlso List.First.Phases.Any Then
-                For Each ph In List.First.Phases.OrderBy(Function(x) x.Order)
+            If timeSchedulers.Any AndAlso timeSchedulers.First.Phases.Any Then
+                For Each ph In timeSchedulers.First.Phases.OrderBy(Function(x) x.Order)
                     Book.setText(numRowX, numColX, ph.Description)
                     numColX += 1
                 Next
@@ -317,13 +317,13 @@ Public Class TimeScheduler
             FunzioniExcel.SetOrientation(Book, numRowX, 4, numRowX, 4, 90)
             ' After the header loop, numColX is the S.L. column. With 10 phases that is column 22,
             ' so columns 8 to 19 are rotated: the phases plus the two progress columns.
-            If List.Any AndAlso List.First.Phases.Any Then FunzioniExcel.SetOrientation(Book, numRowX, 8, numRowX, numColX - 3, 90)
+            If timeSchedulers.Any AndAlso timeSchedulers.First.Phases.Any Then FunzioniExcel.SetOrientation(Book, numRowX, 8, numRowX, numColX - 3, 90)
 
             numColX = 0
             numRowX += 1
-            Dim iix As Integer = 1
-            For Each ts In List
-                Book.setNumber(numRowX, numColX, iix)
+            Dim siteNumber As Integer = 1
+            For Each ts In timeSchedulers
+                Book.setNumber(numRowX, numColX, siteNumber)
                 FunzioniExcel.unisciCelle(Book, numRowX, numColX, numRowX + 1, numColX, True)
                 numColX += 1
                 Book.setText(numRowX, numColX, Contact.GetBusinessNameOrEmpty(ts.BuildingSite.EnterpriseId))
@@ -380,7 +380,7 @@ Public Class TimeScheduler
                 FunzioniExcel.bordiEsterniInterni(Book, numRowX, numColX, numRowX + 1, numColX, True, True, True, 1, 4)
                 numColX += 1
 
-                If List.Any AndAlso List.First.Phases.Any Then
+                If timeSchedulers.Any AndAlso timeSchedulers.First.Phases.Any Then
                     For Each ph In ts.Phases.OrderBy(Function(x) x.Order)
                         ' Status 4 is shown as "X" here and in the legend. Both places must use
                         ' the same Id.
@@ -429,7 +429,7 @@ Public Class TimeScheduler
 
                 numRowX += 2
                 numColX = 0
-                iix += 1
+                siteNumber += 1
 
             Next
 
@@ -458,8 +458,8 @@ Public Class TimeScheduler
             numColX += 1
             Book.setColWidth(numColX, 2400)
             numColX += 1
-            If List.Any AndAlso List.First.Phases.Any Then
-                For Each ph In List.First.Phases.OrderBy(Function(x) x.Order)
+            If timeSchedulers.Any AndAlso timeSchedulers.First.Phases.Any Then
+                For Each ph In timeSchedulers.First.Phases.OrderBy(Function(x) x.Order)
                     Book.setColWidth(numColX, 1100)
                     numColX += 1
                 Next
