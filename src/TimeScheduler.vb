@@ -382,9 +382,9 @@ Public Class TimeScheduler
 
                 If timeSchedulers.Any AndAlso timeSchedulers.First.Phases.Any Then
                     For Each ph In ts.Phases.OrderBy(Function(x) x.Order)
-                        ' Status 4 is shown as "X" here and in the legend. Both places must use
+                        ' Status NA is shown as "X" here and in the legend. Both places must use
                         ' the same Id.
-                        If ph.Status.Id = 4 Then Book.setText(numRowX, numColX, "X")
+                        If ph.Status.Id = PhaseStatus.StatusEnum.NA Then Book.setText(numRowX, numColX, "X")
                         FunzioniExcel.unisciCelle(Book, numRowX, numColX, numRowX + 1, numColX, True)
                         ' An unparsable Color string throws here and ends the whole export through
                         ' the outer Catch.
@@ -502,7 +502,7 @@ Public Class TimeScheduler
             Dim oStatusList As New PhaseStatusList
             oStatusList.Load(New PhaseStatusList_SearchParameters)
             For Each stato As PhaseStatus In oStatusList.Items
-                If stato.Id = 4 Then
+                If stato.Id = PhaseStatus.StatusEnum.NA Then
                     FunzioniExcel.colora(Book, numRowX, numColX, numRowX, numColX, Drawing.ColorTranslator.FromHtml(stato.Color).ToArgb)
 
                     Book.setText(numRowX, numColX, "X")
