@@ -262,7 +262,7 @@ Public Class LaborList
                     ' The command was built from the earlier text; these filter lines count
                     ' only because CommandText is reassigned from sb before execution.
                     sb.AppendLine("and status = @s ")
-                    mySQLCommand.Parameters.AddWithValue("s", Vehicle.StatusEnum.Active)
+                    mySQLCommand.Parameters.AddWithValue("s", Labor.StatusEnum.Active)
                     If Not IsNothing(searchParams) Then
                         ' When searchParams is given, its Description must not be Nothing; an
                         ' empty string applies no filter.
