@@ -132,10 +132,9 @@ Public Class Phase
                         ' now on Id > 0, so a second SetPhase call updates this row instead of
                         ' inserting again.
                         Me.Id = cmd.ExecuteScalar
-                        Dim timeScheduler As New TimeScheduler
                         ' Only an insert runs AddNewPhasesToBuildingSite, and its response
                         ' replaces ri. An update returns the default response.
-                        ri = timeScheduler.AddNewPhasesToBuildingSite()
+                        ri = New TimeScheduler().AddNewPhasesToBuildingSite()
                     End If
                 End Using
             End Using

@@ -217,9 +217,7 @@ Public Class ReportList
                     For Each rep In dateGroup.Group
                         rep.Load()
 
-                        Dim ris1 As LogHelper.ResponseInfo = rep.GeneratePdf()
-
-                        If ris1.StatusCode = LogHelper.EnumResponseInfo_StatusCode.OK Then
+                        If rep.GeneratePdf().StatusCode = LogHelper.EnumResponseInfo_StatusCode.OK Then
                             pdfReportName = Report.GetPdfDownloadName(rep.Id, True)
                             pdfReportPath = Path.Combine(tempDir, directoryPath, pdfReportName)
                             Dim copyNumber As Integer = 1
