@@ -1006,8 +1006,8 @@ Public Class PdfManager
                         If writeFirmaTrasm Then
                             Dim imgMaxWidth As Double = Page_DX / 2
                             Dim imgMaxHeight As Double = PdfManager.SetDim(14)
-                            Dim ratioX As Double = CDbl(imgMaxWidth) / attachSignatureUserImg.Width
-                            Dim ratioY As Double = CDbl(imgMaxHeight) / attachSignatureUserImg.Height
+                            Dim ratioX As Double = imgMaxWidth / attachSignatureUserImg.Width
+                            Dim ratioY As Double = imgMaxHeight / attachSignatureUserImg.Height
                             Dim ratio As Double = Math.Min(ratioX, ratioY)
                             attachSignatureUserImg_X = CInt(attachSignatureUserImg.Width * ratio)
                             attachSignatureUserImg_Y = CInt(attachSignatureUserImg.Height * ratio)
@@ -1019,8 +1019,8 @@ Public Class PdfManager
                             Dim imgMaxHeight As Double = PdfManager.SetDim(14)
                             ' Fits the signature in a 200 by 200 point box, keeping the ratio.
                             ' Example: 400 by 100 gives ratio min(0.5, 2) = 0.5, so 200 by 50.
-                            Dim ratioX As Double = CDbl(200) / attachSignatureUserImg.Width
-                            Dim ratioY As Double = CDbl(200) / attachSignatureUserImg.Height
+                            Dim ratioX As Double = 200 / attachSignatureUserImg.Width
+                            Dim ratioY As Double = 200 / attachSignatureUserImg.Height
                             Dim ratio As Double = Math.Min(ratioX, ratioY)
                             attachSignatureUserImg_X = CInt(attachSignatureUserImg.Width * ratio)
                             attachSignatureUserImg_Y = CInt(attachSignatureUserImg.Height * ratio)
@@ -1086,8 +1086,8 @@ Public Class PdfManager
         ' Fits the image inside maxWidth by maxHeight, keeping its aspect ratio, and enlarges
         ' smaller images. Example: 1600 by 400 into 800 by 200 gives ratio 0.5, so 800 by 200. A
         ' size that rounds to 0 makes the Bitmap constructor throw.
-        Dim ratioX As Double = CDbl(maxWidth) / image.Width
-        Dim ratioY As Double = CDbl(maxHeight) / image.Height
+        Dim ratioX As Double = maxWidth / image.Width
+        Dim ratioY As Double = maxHeight / image.Height
         Dim ratio As Double = Math.Min(ratioX, ratioY)
         Dim newWidth As Integer = CInt(image.Width * ratio)
         Dim newHeight As Integer = CInt(image.Height * ratio)

@@ -119,7 +119,7 @@ Public Class WeeklyReport
             celDates.CellFormat.SamePaddingsAsTable = False
             celDates.CellFormat.Paddings.Left = 0
             celDates.CellFormat.Paddings.Bottom = 5
-            Dim paraTitleDate As IWParagraph = (CType(celDates, WTableCell)).AddParagraph()
+            Dim paraTitleDate As IWParagraph = celDates.AddParagraph()
             Dim titleDate As WTextRange = DirectCast(paraTitleDate.AppendText("Rapporto della settimana n° " & weekNumber), WTextRange)
             setBasicFont(titleDate, 14, True, False)
             Dim titleDate1 As WTextRange = DirectCast(paraTitleDate.AppendText(" della "), WTextRange)
@@ -1007,8 +1007,8 @@ Public Class WeeklyReport
     ''' changed.
     ''' </summary>
     Private Function ScaleImage(ByVal image As Image, ByVal maxWidth As Integer, ByVal maxHeight As Integer) As Image
-        Dim ratioX = CDbl(maxWidth) / image.Width
-        Dim ratioY = CDbl(maxHeight) / image.Height
+        Dim ratioX = maxWidth / image.Width
+        Dim ratioY = maxHeight / image.Height
         Dim ratio = Math.Min(ratioX, ratioY)
 
         Dim newWidth = CInt(image.Width * ratio)
