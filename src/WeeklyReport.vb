@@ -843,7 +843,7 @@ Public Class WeeklyReport
 
             ' Status 4 is drawn as an uncoloured cell with an X, which the legend's last pair
             ' labels "N.A.". Every other status is filled with its own Color.
-            If (phase.Status.Id = 4) Then
+            If (phase.Status.Id = PhaseStatus.StatusEnum.NA) Then
 
                 Dim paraState As WParagraph = DirectCast(cellStateScheduler.AddParagraph(), WParagraph)
                 Dim txtState As WTextRange = DirectCast(paraState.AppendText("X"), WTextRange)
