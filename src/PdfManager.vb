@@ -139,7 +139,7 @@ Public Class PdfManager
             For Each performed In testi
                 ' Nothing entries are skipped.
                 If performed IsNot Nothing Then
-                    Dim Item_MaxHeight As Double = PdfManager.SetDim(44)
+                    Dim Item_MaxWidth As Double = PdfManager.SetDim(44)
 
                     Dim Dim_TextHeight As Single
                     Dim Item_TextBlock As String = ""
@@ -153,12 +153,12 @@ Public Class PdfManager
                     Item_TextBlock = Item_TextBlock.Replace("</h1>", "")
                     Dim Item_Bottom As Double = PdfManager.SetDim(topMargin + 40)
                     Dim_TextHeight = PdfManager.SetDim(55)
-                    Dim Item_Row As String = Left(Item_TextBlock, obj_NewPage.Canvas.FitText(Item_TextBlock, Font_TextSmall, Item_MaxHeight, Dim_TextHeight, TextFormat_Left))
+                    Dim Item_Row As String = Left(Item_TextBlock, obj_NewPage.Canvas.FitText(Item_TextBlock, Font_TextSmall, Item_MaxWidth, Dim_TextHeight, TextFormat_Left))
                     ' Trimming after each cut keeps the next box from starting with whitespace.
                     Item_TextBlock = Item_TextBlock.Remove(0, Len(Item_Row)).Trim
-                    Dim Item_Row_2 = Left(Item_TextBlock, obj_NewPage.Canvas.FitText(Item_TextBlock, Font_TextSmall, Item_MaxHeight, Dim_TextHeight, TextFormat_Left))
+                    Dim Item_Row_2 = Left(Item_TextBlock, obj_NewPage.Canvas.FitText(Item_TextBlock, Font_TextSmall, Item_MaxWidth, Dim_TextHeight, TextFormat_Left))
                     Item_TextBlock = Item_TextBlock.Remove(0, Len(Item_Row_2)).Trim
-                    Dim Item_Row_3 As String = Left(Item_TextBlock, obj_NewPage.Canvas.FitText(Item_TextBlock, Font_TextSmall, Item_MaxHeight, Dim_TextHeight, TextFormat_Left))
+                    Dim Item_Row_3 As String = Left(Item_TextBlock, obj_NewPage.Canvas.FitText(Item_TextBlock, Font_TextSmall, Item_MaxWidth, Dim_TextHeight, TextFormat_Left))
                     Dim Item_TextBlock_Remaining = Item_TextBlock.Remove(0, Len(Item_Row_3)).Trim
                     If Item_TextBlock_Remaining.Length > 0 Then
                         ' IndexOf returns the first equal entry, so duplicate texts report the
@@ -184,10 +184,10 @@ Public Class PdfManager
         Dim Page_Pen As New PDFPen(New PDFRgbColor(0, 0, 0), 0.5)
         Dim Page_Margin As Double = PdfManager.SetDim(12)
         Dim Page_SX As Double = Page_Margin
-        Dim Page_Height As Double = PdfManager.SetDim(210)
-        ' Page_Height is SetDim(210), the A4 width, so Page_DX is the inner width 527 and the
+        Dim Page_Width As Double = PdfManager.SetDim(210)
+        ' Page_Width is SetDim(210), the A4 width, so Page_DX is the inner width 527 and the
         ' right border sits at 561.
-        Dim Page_DX As Double = Page_Height - Page_Margin * 2
+        Dim Page_DX As Double = Page_Width - Page_Margin * 2
 
         CurPage += 1
         CurrentItemPerPage = 1
@@ -291,7 +291,7 @@ Public Class PdfManager
 
             Dim obj_TextBlock As String = ""
             Dim obj_TextBlock_Height As Double
-            Dim Horz_Row_y As Double
+            Dim Horz_Row_x As Double
             Dim obj_CurrentPage As PDFPage
 
             Dim Pen_Blue_1 As New PDFPen(New PDFRgbColor(0, 81, 146), 1)
@@ -325,9 +325,8 @@ Public Class PdfManager
             ''Rapporto giornaliero della Direzione Lavori
             obj_TextBlock = "Rapporto giornaliero n° "
             obj_TextBlock_Height = obj_CurrentPage.Canvas.GetTextBoxHeight(obj_TextBlock, Font_TextBold12, fatherText_Width, TextFormat_Left)
-            ' Horz_Row_y holds an x position here: the end of the label, where the red number
-            ' starts.
-            Horz_Row_y = Page_Margin + obj_CurrentPage.Canvas.GetTextBoxLastLineWidth(obj_TextBlock, Font_TextBold12, fatherText_Width, TextFormat_Left)
+            ' Horz_Row_x holds the end of the label here, where the red number starts.
+            Horz_Row_x = Page_Margin + obj_CurrentPage.Canvas.GetTextBoxLastLineWidth(obj_TextBlock, Font_TextBold12, fatherText_Width, TextFormat_Left)
             obj_CurrentPage.Canvas.DrawTextBox(obj_TextBlock, Font_TextBold12, Brush_Black, Page_Margin, Page_Y, Page_DX, obj_TextBlock_Height, TextFormat_Left)
             ' TitleSubjectHeight keeps the tallest box of the line, so the line advances by its
             ' tallest part.
@@ -336,19 +335,19 @@ Public Class PdfManager
             ' Appending "" turns Nothing into an empty string.
             obj_TextBlock = report.ReportNumber & ""
             obj_TextBlock_Height = obj_CurrentPage.Canvas.GetTextBoxHeight(obj_TextBlock, Font_TextBold12, fatherText_Width, TextFormat_Left)
-            obj_CurrentPage.Canvas.DrawTextBox(obj_TextBlock, Font_TextBold12, Brush_Red, Horz_Row_y, Page_Y, Page_DX, obj_TextBlock_Height, TextFormat_Left)
-            Horz_Row_y = Horz_Row_y + PdfManager.SetDim(1) + obj_CurrentPage.Canvas.GetTextBoxLastLineWidth(obj_TextBlock, Font_TextBold12, fatherText_Width, TextFormat_Left)
+            obj_CurrentPage.Canvas.DrawTextBox(obj_TextBlock, Font_TextBold12, Brush_Red, Horz_Row_x, Page_Y, Page_DX, obj_TextBlock_Height, TextFormat_Left)
+            Horz_Row_x = Horz_Row_x + PdfManager.SetDim(1) + obj_CurrentPage.Canvas.GetTextBoxLastLineWidth(obj_TextBlock, Font_TextBold12, fatherText_Width, TextFormat_Left)
             If obj_TextBlock_Height > TitleSubjectHeight Then TitleSubjectHeight = obj_TextBlock_Height
 
             obj_TextBlock = " della Direzione Lavori"
             obj_TextBlock_Height = obj_CurrentPage.Canvas.GetTextBoxHeight(obj_TextBlock, Font_TextBold12, fatherText_Width, TextFormat_Left)
-            obj_CurrentPage.Canvas.DrawTextBox(obj_TextBlock, Font_TextBold12, Brush_Black, Horz_Row_y, Page_Y, Page_DX, obj_TextBlock_Height, TextFormat_Left)
+            obj_CurrentPage.Canvas.DrawTextBox(obj_TextBlock, Font_TextBold12, Brush_Black, Horz_Row_x, Page_Y, Page_DX, obj_TextBlock_Height, TextFormat_Left)
             If obj_TextBlock_Height > TitleSubjectHeight Then TitleSubjectHeight = obj_TextBlock_Height
             ''Data
             obj_TextBlock = report.ReportDate.ToString("dd/MM/yyyy") & ""
             obj_TextBlock_Height = obj_CurrentPage.Canvas.GetTextBoxHeight(obj_TextBlock, Font_Text12, fatherText_Width, TextFormat_Left)
             obj_CurrentPage.Canvas.DrawTextBox(obj_TextBlock, Font_Text12, Brush_Black, Page_Margin, Page_Y, Page_DX, obj_TextBlock_Height, TextFormat_Right)
-            Horz_Row_y = obj_CurrentPage.Canvas.GetTextBoxLastLineWidth(obj_TextBlock, Font_Text12, fatherText_Width, TextFormat_Left)
+            Horz_Row_x = obj_CurrentPage.Canvas.GetTextBoxLastLineWidth(obj_TextBlock, Font_Text12, fatherText_Width, TextFormat_Left)
             If obj_TextBlock_Height > TitleSubjectHeight Then TitleSubjectHeight = obj_TextBlock_Height
 
             obj_TextBlock = "Data "
@@ -356,7 +355,7 @@ Public Class PdfManager
             ' Right-hand pair: the value is right-aligned across the inner width. The label is
             ' then right-aligned in a box shortened by the value's width plus 1 mm, so it ends
             ' just before the value.
-            obj_CurrentPage.Canvas.DrawTextBox(obj_TextBlock, Font_TextItalic10, Brush_Black, Page_Margin, Page_Y, Page_DX - Horz_Row_y - PdfManager.SetDim(1), obj_TextBlock_Height, TextFormat_MiddleRight)
+            obj_CurrentPage.Canvas.DrawTextBox(obj_TextBlock, Font_TextItalic10, Brush_Black, Page_Margin, Page_Y, Page_DX - Horz_Row_x - PdfManager.SetDim(1), obj_TextBlock_Height, TextFormat_MiddleRight)
             If obj_TextBlock_Height > TitleSubjectHeight Then TitleSubjectHeight = obj_TextBlock_Height
             Page_Y += TitleSubjectHeight + Horz_Margin
 
@@ -366,22 +365,22 @@ Public Class PdfManager
             obj_TextBlock = "Committente: "
             obj_TextBlock_Height = obj_CurrentPage.Canvas.GetTextBoxHeight(obj_TextBlock, Font_TextItalic10, fatherText_Width, TextFormat_Left)
             obj_CurrentPage.Canvas.DrawTextBox(obj_TextBlock, Font_TextItalic10, Brush_Black, Page_Margin, Page_Y, Page_DX, obj_TextBlock_Height, TextFormat_MiddleLeft)
-            Horz_Row_y = Page_Margin + obj_CurrentPage.Canvas.GetTextBoxLastLineWidth(obj_TextBlock, Font_TextItalic10, fatherText_Width, TextFormat_Left)
+            Horz_Row_x = Page_Margin + obj_CurrentPage.Canvas.GetTextBoxLastLineWidth(obj_TextBlock, Font_TextItalic10, fatherText_Width, TextFormat_Left)
 
             obj_TextBlock = Contact.GetBusinessNameOrEmpty(building.CustomerId)
             obj_TextBlock_Height = obj_CurrentPage.Canvas.GetTextBoxHeight(obj_TextBlock, Font_TextBold12, fatherText_Width, TextFormat_Left)
-            obj_CurrentPage.Canvas.DrawTextBox(obj_TextBlock, Font_TextBold12, Brush_Black, Horz_Row_y, Page_Y, Page_DX, obj_TextBlock_Height, TextFormat_Left)
+            obj_CurrentPage.Canvas.DrawTextBox(obj_TextBlock, Font_TextBold12, Brush_Black, Horz_Row_x, Page_Y, Page_DX, obj_TextBlock_Height, TextFormat_Left)
             building.WorkCenter.Load()
             obj_TextBlock = building.WorkCenter.Description & ""
             obj_TextBlock_Height = obj_CurrentPage.Canvas.GetTextBoxHeight(obj_TextBlock, Font_TextBold12, fatherText_Width, TextFormat_Left)
             obj_CurrentPage.Canvas.DrawTextBox(obj_TextBlock, Font_TextBold12, Brush_Black, Page_Margin, Page_Y, Page_DX, obj_TextBlock_Height, TextFormat_Right)
             ' A blank value is measured as ".", so the label still ends a dot's width plus 1 mm
             ' from the right edge.
-            Horz_Row_y = obj_CurrentPage.Canvas.GetTextBoxLastLineWidth(If((obj_TextBlock & "").Trim().Length > 0, obj_TextBlock, "."), Font_TextBold12, fatherText_Width, TextFormat_Left)
+            Horz_Row_x = obj_CurrentPage.Canvas.GetTextBoxLastLineWidth(If((obj_TextBlock & "").Trim().Length > 0, obj_TextBlock, "."), Font_TextBold12, fatherText_Width, TextFormat_Left)
 
             obj_TextBlock = "Centro: "
             obj_TextBlock_Height = obj_CurrentPage.Canvas.GetTextBoxHeight(obj_TextBlock, Font_TextItalic10, fatherText_Width, TextFormat_Left)
-            obj_CurrentPage.Canvas.DrawTextBox(obj_TextBlock, Font_TextItalic10, Brush_Black, Page_Margin, Page_Y, Page_DX - Horz_Row_y - PdfManager.SetDim(1), obj_TextBlock_Height, TextFormat_MiddleRight)
+            obj_CurrentPage.Canvas.DrawTextBox(obj_TextBlock, Font_TextItalic10, Brush_Black, Page_Margin, Page_Y, Page_DX - Horz_Row_x - PdfManager.SetDim(1), obj_TextBlock_Height, TextFormat_MiddleRight)
             Dim cliente = New Contact() With {.Id = building.CustomerId}
             ' The Sede line is added only when the customer loads and has a non-blank office.
             If cliente.Load().StatusCode = LogHelper.EnumResponseInfo_StatusCode.OK Then
@@ -390,11 +389,11 @@ Public Class PdfManager
                     obj_TextBlock = "Sede: "
                     obj_TextBlock_Height = obj_CurrentPage.Canvas.GetTextBoxHeight(obj_TextBlock, Font_TextItalic10, fatherText_Width, TextFormat_Left)
                     obj_CurrentPage.Canvas.DrawTextBox(obj_TextBlock, Font_TextItalic10, Brush_Black, Page_Margin, Page_Y, Page_DX, obj_TextBlock_Height, TextFormat_MiddleLeft)
-                    Horz_Row_y = Page_Margin + obj_CurrentPage.Canvas.GetTextBoxLastLineWidth(obj_TextBlock, Font_TextItalic10, fatherText_Width, TextFormat_Left)
+                    Horz_Row_x = Page_Margin + obj_CurrentPage.Canvas.GetTextBoxLastLineWidth(obj_TextBlock, Font_TextItalic10, fatherText_Width, TextFormat_Left)
 
                     obj_TextBlock = cliente.Office
                     obj_TextBlock_Height = obj_CurrentPage.Canvas.GetTextBoxHeight(obj_TextBlock, Font_TextBold12, fatherText_Width, TextFormat_Left)
-                    obj_CurrentPage.Canvas.DrawTextBox(obj_TextBlock, Font_TextBold12, Brush_Black, Horz_Row_y, Page_Y, Page_DX, obj_TextBlock_Height, TextFormat_Left)
+                    obj_CurrentPage.Canvas.DrawTextBox(obj_TextBlock, Font_TextBold12, Brush_Black, Horz_Row_x, Page_Y, Page_DX, obj_TextBlock_Height, TextFormat_Left)
                 End If
             End If
             ' Advances by the last box measured: the office value if it was drawn, otherwise the
@@ -406,11 +405,11 @@ Public Class PdfManager
             obj_TextBlock = "Descrizione del lavoro: "
             obj_TextBlock_Height = obj_CurrentPage.Canvas.GetTextBoxHeight(obj_TextBlock, Font_TextItalic10, fatherText_Width, TextFormat_Left)
             obj_CurrentPage.Canvas.DrawTextBox(obj_TextBlock, Font_TextItalic10, Brush_Black, Page_Margin, Page_Y, Page_DX, obj_TextBlock_Height, TextFormat_MiddleLeft)
-            Horz_Row_y = Page_Margin + obj_CurrentPage.Canvas.GetTextBoxLastLineWidth(obj_TextBlock, Font_TextItalic10, fatherText_Width, TextFormat_Left)
+            Horz_Row_x = Page_Margin + obj_CurrentPage.Canvas.GetTextBoxLastLineWidth(obj_TextBlock, Font_TextItalic10, fatherText_Width, TextFormat_Left)
 
             obj_TextBlock = building.Description & ""
-            obj_TextBlock_Height = obj_CurrentPage.Canvas.GetTextBoxHeight(obj_TextBlock, Font_TextBold12, Page_DX - Horz_Row_y, TextFormat_Left)
-            obj_CurrentPage.Canvas.DrawTextBox(obj_TextBlock, Font_TextBold12, Brush_Black, Horz_Row_y, Page_Y, Page_DX - Horz_Row_y, obj_TextBlock_Height, TextFormat_Left)
+            obj_TextBlock_Height = obj_CurrentPage.Canvas.GetTextBoxHeight(obj_TextBlock, Font_TextBold12, Page_DX - Horz_Row_x, TextFormat_Left)
+            obj_CurrentPage.Canvas.DrawTextBox(obj_TextBlock, Font_TextBold12, Brush_Black, Horz_Row_x, Page_Y, Page_DX - Horz_Row_x, obj_TextBlock_Height, TextFormat_Left)
             Page_Y += obj_TextBlock_Height + Horz_Margin
             obj_CurrentPage.Canvas.DrawLine(Pen_Green_Thin, Page_Margin, Page_Y, Page_DX + Page_Margin, Page_Y)
             Page_Y += Horz_Margin
@@ -419,22 +418,22 @@ Public Class PdfManager
             obj_TextBlock = "Impresa: "
             obj_TextBlock_Height = obj_CurrentPage.Canvas.GetTextBoxHeight(obj_TextBlock, Font_TextItalic10, fatherText_Width, TextFormat_Left)
             obj_CurrentPage.Canvas.DrawTextBox(obj_TextBlock, Font_TextItalic10, Brush_Black, Page_Margin, Page_Y, Page_DX, obj_TextBlock_Height, TextFormat_MiddleLeft)
-            Horz_Row_y = Page_Margin + obj_CurrentPage.Canvas.GetTextBoxLastLineWidth(obj_TextBlock, Font_TextItalic10, fatherText_Width, TextFormat_Left)
+            Horz_Row_x = Page_Margin + obj_CurrentPage.Canvas.GetTextBoxLastLineWidth(obj_TextBlock, Font_TextItalic10, fatherText_Width, TextFormat_Left)
             If obj_TextBlock_Height > TitleSubjectHeight Then TitleSubjectHeight = obj_TextBlock_Height
 
             obj_TextBlock = Contact.GetBusinessNameOrEmpty(building.EnterpriseId)
             ' The enterprise name wraps in Page_DX / 3 + 20 mm ≈ 232 points, keeping it clear of
             ' the contract column.
             obj_TextBlock_Height = obj_CurrentPage.Canvas.GetTextBoxHeight(obj_TextBlock, Font_TextBold12, Page_DX / 3 + PdfManager.SetDim(20), TextFormat_Left)
-            obj_CurrentPage.Canvas.DrawTextBox(obj_TextBlock, Font_TextBold12, Brush_Black, Horz_Row_y, Page_Y, Page_DX / 3 + PdfManager.SetDim(20), obj_TextBlock_Height, TextFormat_Left)
+            obj_CurrentPage.Canvas.DrawTextBox(obj_TextBlock, Font_TextBold12, Brush_Black, Horz_Row_x, Page_Y, Page_DX / 3 + PdfManager.SetDim(20), obj_TextBlock_Height, TextFormat_Left)
             If obj_TextBlock_Height > TitleSubjectHeight Then TitleSubjectHeight = obj_TextBlock_Height
             ''Contratto
             obj_TextBlock = "Contratto: "
-            Horz_Row_y = obj_CurrentPage.Canvas.GetTextBoxLastLineWidth(If((obj_TextBlock & "").Trim().Length > 0, obj_TextBlock, "."), Font_TextItalic10, fatherText_Width, TextFormat_Left)
+            Horz_Row_x = obj_CurrentPage.Canvas.GetTextBoxLastLineWidth(If((obj_TextBlock & "").Trim().Length > 0, obj_TextBlock, "."), Font_TextItalic10, fatherText_Width, TextFormat_Left)
             obj_TextBlock_Height = obj_CurrentPage.Canvas.GetTextBoxHeight(obj_TextBlock, Font_TextItalic10, fatherText_Width, TextFormat_Left)
             ' The label is right-justified against the contract column at (Page_DX + Page_Margin)
             ' / 3 × 2 = 374 points. It starts its own width to the left of that.
-            obj_CurrentPage.Canvas.DrawTextBox(obj_TextBlock, Font_TextItalic10, Brush_Black, (Page_DX + Page_Margin) / 3 * 2 - Horz_Row_y, Page_Y, Page_DX / 2, obj_TextBlock_Height, TextFormat_MiddleLeft)
+            obj_CurrentPage.Canvas.DrawTextBox(obj_TextBlock, Font_TextItalic10, Brush_Black, (Page_DX + Page_Margin) / 3 * 2 - Horz_Row_x, Page_Y, Page_DX / 2, obj_TextBlock_Height, TextFormat_MiddleLeft)
             If obj_TextBlock_Height > TitleSubjectHeight Then TitleSubjectHeight = obj_TextBlock_Height
 
             obj_TextBlock = building.ContractCode
@@ -445,12 +444,12 @@ Public Class PdfManager
             obj_TextBlock = building.ODL
             obj_TextBlock_Height = obj_CurrentPage.Canvas.GetTextBoxHeight(obj_TextBlock, Font_TextBold12, fatherText_Width, TextFormat_Left)
             obj_CurrentPage.Canvas.DrawTextBox(obj_TextBlock, Font_TextBold12, Brush_Black, Page_Margin, Page_Y, Page_DX, obj_TextBlock_Height, TextFormat_Right)
-            Horz_Row_y = obj_CurrentPage.Canvas.GetTextBoxLastLineWidth(If((obj_TextBlock & "").Trim().Length > 0, obj_TextBlock, "."), Font_TextBold12, fatherText_Width, TextFormat_Left)
+            Horz_Row_x = obj_CurrentPage.Canvas.GetTextBoxLastLineWidth(If((obj_TextBlock & "").Trim().Length > 0, obj_TextBlock, "."), Font_TextBold12, fatherText_Width, TextFormat_Left)
             If obj_TextBlock_Height > TitleSubjectHeight Then TitleSubjectHeight = obj_TextBlock_Height
 
             obj_TextBlock = "ODL: "
             obj_TextBlock_Height = obj_CurrentPage.Canvas.GetTextBoxHeight(obj_TextBlock, Font_TextItalic10, fatherText_Width, TextFormat_Left)
-            obj_CurrentPage.Canvas.DrawTextBox(obj_TextBlock, Font_TextItalic10, Brush_Black, Page_Margin, Page_Y, Page_DX - Horz_Row_y - PdfManager.SetDim(1), obj_TextBlock_Height, TextFormat_MiddleRight)
+            obj_CurrentPage.Canvas.DrawTextBox(obj_TextBlock, Font_TextItalic10, Brush_Black, Page_Margin, Page_Y, Page_DX - Horz_Row_x - PdfManager.SetDim(1), obj_TextBlock_Height, TextFormat_MiddleRight)
             If obj_TextBlock_Height > TitleSubjectHeight Then TitleSubjectHeight = obj_TextBlock_Height
             Page_Y += TitleSubjectHeight + Horz_Margin
             TitleSubjectHeight = 0
@@ -458,15 +457,15 @@ Public Class PdfManager
             obj_TextBlock = "Subappaltatori: "
             obj_TextBlock_Height = obj_CurrentPage.Canvas.GetTextBoxHeight(obj_TextBlock, Font_TextItalic10, fatherText_Width, TextFormat_Left)
             obj_CurrentPage.Canvas.DrawTextBox(obj_TextBlock, Font_TextItalic10, Brush_Black, Page_Margin, Page_Y, Page_DX, obj_TextBlock_Height, TextFormat_MiddleLeft)
-            Horz_Row_y = Page_Margin + obj_CurrentPage.Canvas.GetTextBoxLastLineWidth(If((obj_TextBlock & "").Trim().Length > 0, obj_TextBlock, "."), Font_TextItalic10, fatherText_Width, TextFormat_MiddleLeft)
+            Horz_Row_x = Page_Margin + obj_CurrentPage.Canvas.GetTextBoxLastLineWidth(If((obj_TextBlock & "").Trim().Length > 0, obj_TextBlock, "."), Font_TextItalic10, fatherText_Width, TextFormat_MiddleLeft)
             If obj_TextBlock_Height > TitleSubjectHeight Then TitleSubjectHeight = obj_TextBlock_Height
 
             building.LoadSubContractors()
             obj_TextBlock = String.Join(", ", building.SubContractors.Select(Function(k) k.BusinessName).ToList())
             ' An empty list prints "-".
             If obj_TextBlock = "" Then obj_TextBlock = "-"
-            obj_TextBlock_Height = obj_CurrentPage.Canvas.GetTextBoxHeight(obj_TextBlock, Font_TextBold12, Page_DX + Page_Margin - Horz_Row_y)
-            obj_CurrentPage.Canvas.DrawTextBox(obj_TextBlock, Font_TextBold12, Brush_Black, Horz_Row_y, Page_Y, Page_DX + Page_Margin - Horz_Row_y, obj_TextBlock_Height, TextFormat_Left)
+            obj_TextBlock_Height = obj_CurrentPage.Canvas.GetTextBoxHeight(obj_TextBlock, Font_TextBold12, Page_DX + Page_Margin - Horz_Row_x)
+            obj_CurrentPage.Canvas.DrawTextBox(obj_TextBlock, Font_TextBold12, Brush_Black, Horz_Row_x, Page_Y, Page_DX + Page_Margin - Horz_Row_x, obj_TextBlock_Height, TextFormat_Left)
             If obj_TextBlock_Height > TitleSubjectHeight Then TitleSubjectHeight = obj_TextBlock_Height
             Page_Y += obj_TextBlock_Height + Horz_Margin
             obj_CurrentPage.Canvas.DrawLine(Pen_Green_Thin, Page_Margin, Page_Y, Page_DX + Page_Margin, Page_Y)
@@ -558,10 +557,10 @@ Public Class PdfManager
             obj_TextBlock = "Condizioni meteo: "
             obj_TextBlock_Height = obj_CurrentPage.Canvas.GetTextBoxHeight(obj_TextBlock, Font_TextItalic10, fatherText_Width, TextFormat_Left)
             obj_CurrentPage.Canvas.DrawTextBox(obj_TextBlock, Font_TextItalic10, Brush_Black, Page_Margin, Page_Y, Page_DX, obj_TextBlock_Height, TextFormat_MiddleLeft)
-            Horz_Row_y = Page_Margin + obj_CurrentPage.Canvas.GetTextBoxLastLineWidth(obj_TextBlock, Font_TextItalic10, fatherText_Width, TextFormat_Left)
+            Horz_Row_x = Page_Margin + obj_CurrentPage.Canvas.GetTextBoxLastLineWidth(obj_TextBlock, Font_TextItalic10, fatherText_Width, TextFormat_Left)
             ' A missing weather entry gives "n.d.".
             obj_TextBlock = Weather.GetDescription(report.WeatherId, "n.d.")
-            obj_CurrentPage.Canvas.DrawTextBox(obj_TextBlock, Font_Text12, Brush_Black, Horz_Row_y, Page_Y, Page_DX, obj_TextBlock_Height, TextFormat_Left)
+            obj_CurrentPage.Canvas.DrawTextBox(obj_TextBlock, Font_Text12, Brush_Black, Horz_Row_x, Page_Y, Page_DX, obj_TextBlock_Height, TextFormat_Left)
             Page_Y += obj_TextBlock_Height + Horz_Margin
             obj_CurrentPage.Canvas.DrawLine(Pen_Green_Thin, Page_Margin, Page_Y, Page_DX + Page_Margin, Page_Y)
             Page_Y += Horz_Margin
@@ -668,22 +667,22 @@ Public Class PdfManager
                             ' partner fails, the error is ignored and only this cell counts.
                             If report.InspectionAttachments.Count > (attachNumber + 1) Then
                                 Try
-                                    Dim attachCaptionHeight2 As Double = 0
+                                    Dim outside_Y2 As Double = 0
                                     Dim attachImg2 = New System.Drawing.Bitmap(report.InspectionAttachments(attachNumber + 1).Attachment.StreamFile)
                                     attachImg2 = ScaleImage(attachImg2, attachOuterSpace, PdfManager.SetDim(5000000))
-                                    attachCaptionHeight2 += attachImg2.Height
+                                    outside_Y2 += attachImg2.Height
                                     If report.InspectionAttachments(attachNumber + 1).Description.Trim().Length > 0 Then
                                         Dim nextDescription As String = report.InspectionAttachments(attachNumber + 1).Description
                                         If attach_Row_y2 > 0 Then
-                                            attachCaptionHeight2 += obj_CurrentPage.Canvas.GetTextBoxHeight(nextDescription, Font_TextItalic10, attachOuterSpace, TextFormat_Center) + PdfManager.SetDim(3)
+                                            outside_Y2 += obj_CurrentPage.Canvas.GetTextBoxHeight(nextDescription, Font_TextItalic10, attachOuterSpace, TextFormat_Center) + PdfManager.SetDim(3)
                                         Else
-                                            attachCaptionHeight2 += obj_CurrentPage.Canvas.GetTextBoxHeight(nextDescription, Font_TextItalic10, attachOuterSpace, TextFormat_Center)
+                                            outside_Y2 += obj_CurrentPage.Canvas.GetTextBoxHeight(nextDescription, Font_TextItalic10, attachOuterSpace, TextFormat_Center)
                                         End If
                                     End If
-                                    attachCaptionHeight2 += Page_Y
-                                    attachCaptionHeight2 += PdfManager.SetDim(3)
-                                    If attachCaptionHeight2 > outside_Y Then
-                                        outside_Y = attachCaptionHeight2
+                                    outside_Y2 += Page_Y
+                                    outside_Y2 += PdfManager.SetDim(3)
+                                    If outside_Y2 > outside_Y Then
+                                        outside_Y = outside_Y2
                                     End If
                                 Catch ex As Exception
 
@@ -756,13 +755,13 @@ Public Class PdfManager
             obj_TextBlock_Height = obj_CurrentPage.Canvas.GetTextBoxHeight(obj_TextBlock, Font_TextBoldItalic10, fatherText_Width, TextFormat_Left)
             CheckAutoChangePage(Page_Y, obj_TextBlock_Height, Page_MaxHeigth, obj_CurrentPage, obj_MyPDF)
             obj_CurrentPage.Canvas.DrawTextBox(obj_TextBlock, Font_TextBoldItalic10, Brush_Black, Page_Margin, Page_Y, Page_DX, obj_TextBlock_Height, TextFormat_MiddleLeft)
-            Horz_Row_y = Page_Margin + obj_CurrentPage.Canvas.GetTextBoxLastLineWidth(If((obj_TextBlock & "").Trim().Length > 0, obj_TextBlock, "."), Font_TextBoldItalic10, fatherText_Width, TextFormat_Left)
+            Horz_Row_x = Page_Margin + obj_CurrentPage.Canvas.GetTextBoxLastLineWidth(If((obj_TextBlock & "").Trim().Length > 0, obj_TextBlock, "."), Font_TextBoldItalic10, fatherText_Width, TextFormat_Left)
             ' NonCompliance picks "Sì" or "No". The description, its photos and the restore note
             ' follow only for "Sì".
             obj_TextBlock = If(report.NonCompliance, "Sì", "No")
             obj_TextBlock_Height = obj_CurrentPage.Canvas.GetTextBoxHeight(obj_TextBlock, Font_TextBold12, fatherText_Width, TextFormat_Left)
             CheckAutoChangePage(Page_Y, obj_TextBlock_Height, Page_MaxHeigth, obj_CurrentPage, obj_MyPDF)
-            obj_CurrentPage.Canvas.DrawTextBox(obj_TextBlock, Font_TextBold12, Brush_Black, Horz_Row_y, Page_Y, Page_DX, obj_TextBlock_Height, TextFormat_Left)
+            obj_CurrentPage.Canvas.DrawTextBox(obj_TextBlock, Font_TextBold12, Brush_Black, Horz_Row_x, Page_Y, Page_DX, obj_TextBlock_Height, TextFormat_Left)
             Page_Y += obj_TextBlock_Height + Horz_Margin
             If report.NonCompliance Then
                 obj_TextBlock = "Descrizione inosservanze - non conformità: "
@@ -837,22 +836,22 @@ Public Class PdfManager
                             If (attachNumber + 1) Mod 2 <> 0 Then
                                 If report.NonComplianceAttachments.Count > (attachNumber + 1) Then
                                     Try
-                                        Dim attachCaptionHeight2 As Double = 0
+                                        Dim outside_Y2 As Double = 0
                                         Dim attachImg2 = New System.Drawing.Bitmap(report.NonComplianceAttachments(attachNumber + 1).Attachment.StreamFile)
                                         attachImg2 = ScaleImage(attachImg2, attachOuterSpace, PdfManager.SetDim(5000000))
-                                        attachCaptionHeight2 += attachImg2.Height
+                                        outside_Y2 += attachImg2.Height
                                         If report.NonComplianceAttachments(attachNumber + 1).Description.Trim().Length > 0 Then
                                             Dim nextDescription As String = report.NonComplianceAttachments(attachNumber + 1).Description
                                             If attach_Row_y2 > 0 Then
-                                                attachCaptionHeight2 += obj_CurrentPage.Canvas.GetTextBoxHeight(nextDescription, Font_TextItalic10, attachOuterSpace, TextFormat_Center) + PdfManager.SetDim(3)
+                                                outside_Y2 += obj_CurrentPage.Canvas.GetTextBoxHeight(nextDescription, Font_TextItalic10, attachOuterSpace, TextFormat_Center) + PdfManager.SetDim(3)
                                             Else
-                                                attachCaptionHeight2 += obj_CurrentPage.Canvas.GetTextBoxHeight(nextDescription, Font_TextItalic10, attachOuterSpace, TextFormat_Center)
+                                                outside_Y2 += obj_CurrentPage.Canvas.GetTextBoxHeight(nextDescription, Font_TextItalic10, attachOuterSpace, TextFormat_Center)
                                             End If
                                         End If
-                                        attachCaptionHeight2 += Page_Y
-                                        attachCaptionHeight2 += PdfManager.SetDim(3)
-                                        If attachCaptionHeight2 > outside_Y Then
-                                            outside_Y = attachCaptionHeight2
+                                        outside_Y2 += Page_Y
+                                        outside_Y2 += PdfManager.SetDim(3)
+                                        If outside_Y2 > outside_Y Then
+                                            outside_Y = outside_Y2
                                         End If
                                     Catch ex As Exception
 
@@ -949,24 +948,24 @@ Public Class PdfManager
                 obj_TextBlock_Height = obj_CurrentPage.Canvas.GetTextBoxHeight(obj_TextBlock, Font_Text12, fatherText_Width, TextFormat_Left)
                 CheckAutoChangePage(Page_Y, obj_TextBlock_Height, Page_MaxHeigth, obj_CurrentPage, obj_MyPDF)
                 obj_CurrentPage.Canvas.DrawTextBox(obj_TextBlock, Font_Text12, Brush_Black, Page_Margin, Page_Y, Page_DX, obj_TextBlock_Height, TextFormat_Left)
-                Horz_Row_y = obj_CurrentPage.Canvas.GetTextBoxLastLineWidth(If((obj_TextBlock & "").Trim().Length > 0, obj_TextBlock, "."), Font_TextBold12, fatherText_Width, TextFormat_Left)
+                Horz_Row_x = obj_CurrentPage.Canvas.GetTextBoxLastLineWidth(If((obj_TextBlock & "").Trim().Length > 0, obj_TextBlock, "."), Font_TextBold12, fatherText_Width, TextFormat_Left)
                 Page_Y += obj_TextBlock_Height
                 obj_TextBlock = "n° "
                 obj_TextBlock_Height = obj_CurrentPage.Canvas.GetTextBoxHeight(obj_TextBlock, Font_Text12, fatherText_Width, TextFormat_Left)
                 CheckAutoChangePage(Page_Y, obj_TextBlock_Height, Page_MaxHeigth, obj_CurrentPage, obj_MyPDF)
                 obj_CurrentPage.Canvas.DrawTextBox(obj_TextBlock, Font_Text12, Brush_Black, Page_Margin, Page_Y, Page_DX, obj_TextBlock_Height, TextFormat_Left)
-                Horz_Row_y = obj_CurrentPage.Canvas.GetTextBoxLastLineWidth(If((obj_TextBlock & "").Trim().Length > 0, obj_TextBlock, "."), Font_TextBold12, fatherText_Width, TextFormat_Left)
+                Horz_Row_x = obj_CurrentPage.Canvas.GetTextBoxLastLineWidth(If((obj_TextBlock & "").Trim().Length > 0, obj_TextBlock, "."), Font_TextBold12, fatherText_Width, TextFormat_Left)
                 obj_TextBlock = report.VerificationCardNumber
                 obj_TextBlock_Height = obj_CurrentPage.Canvas.GetTextBoxHeight(obj_TextBlock, Font_TextBold12, fatherText_Width, TextFormat_Left)
                 CheckAutoChangePage(Page_Y, obj_TextBlock_Height, Page_MaxHeigth, obj_CurrentPage, obj_MyPDF)
                 ' The card number is drawn in red right after "n° ".
-                obj_CurrentPage.Canvas.DrawTextBox(obj_TextBlock, Font_TextBold12, Brush_Red, Page_Margin + Horz_Row_y, Page_Y, Page_DX, obj_TextBlock_Height, TextFormat_Left)
-                Horz_Row_y += obj_CurrentPage.Canvas.GetTextBoxLastLineWidth(If((obj_TextBlock & "").Trim().Length > 0, obj_TextBlock, "."), Font_TextBold12, fatherText_Width, TextFormat_Left) + PdfManager.SetDim(1)
+                obj_CurrentPage.Canvas.DrawTextBox(obj_TextBlock, Font_TextBold12, Brush_Red, Page_Margin + Horz_Row_x, Page_Y, Page_DX, obj_TextBlock_Height, TextFormat_Left)
+                Horz_Row_x += obj_CurrentPage.Canvas.GetTextBoxLastLineWidth(If((obj_TextBlock & "").Trim().Length > 0, obj_TextBlock, "."), Font_TextBold12, fatherText_Width, TextFormat_Left) + PdfManager.SetDim(1)
 
                 obj_TextBlock = "della Direzione Lavori che viene allegata la presente verbale. "
                 obj_TextBlock_Height = obj_CurrentPage.Canvas.GetTextBoxHeight(obj_TextBlock, Font_Text12, fatherText_Width, TextFormat_Left)
                 CheckAutoChangePage(Page_Y, obj_TextBlock_Height, Page_MaxHeigth, obj_CurrentPage, obj_MyPDF)
-                obj_CurrentPage.Canvas.DrawTextBox(obj_TextBlock, Font_Text12, Brush_Black, Page_Margin + Horz_Row_y, Page_Y, Page_DX, obj_TextBlock_Height, TextFormat_Left)
+                obj_CurrentPage.Canvas.DrawTextBox(obj_TextBlock, Font_Text12, Brush_Black, Page_Margin + Horz_Row_x, Page_Y, Page_DX, obj_TextBlock_Height, TextFormat_Left)
                 Page_Y += obj_TextBlock_Height + Horz_Margin
             End If
             ''Firme
@@ -1102,9 +1101,9 @@ Public Class PdfManager
     ''' Starts a new page when a block of toWriteHeight would pass maxPageSize, and sets y to the
     ''' content start, 93.5. It does not check that the block fits on the new page.
     ''' </summary>
-    Private Sub CheckAutoChangePage(ByRef y As Double, toWriteHeight As Double, maxPageSize As Double, ByRef myPage As PDFPage, ByRef myPfd As PDFDocument)
+    Private Sub CheckAutoChangePage(ByRef y As Double, toWriteHeight As Double, maxPageSize As Double, ByRef myPage As PDFPage, ByRef myPdf As PDFDocument)
         If y + toWriteHeight > maxPageSize Then
-            myPage = AddPage(myPfd, "", y)
+            myPage = AddPage(myPdf, "", y)
             y = PdfManager.SetDim(33)
         End If
     End Sub
