@@ -48,7 +48,7 @@ Public Class NewspaperWorksReport
             wb.ShowGridLines = True
             Dim rowIndex As Integer = 0
             Dim colIndex As Integer = 0
-            Dim columnsOnTitleCount = 0
+            Dim lastTitleColumn = 0
             wb.setText(rowIndex, colIndex, "Data")
             colIndex += 1
             wb.setText(rowIndex, colIndex, "Meteo")
@@ -87,7 +87,7 @@ Public Class NewspaperWorksReport
             colIndex += 1
             ' This equals 18, the index of the last header, and it is the right-hand bound of
             ' every style range below.
-            columnsOnTitleCount = colIndex
+            lastTitleColumn = colIndex
             wb.setText(rowIndex, colIndex, "Osservazioni ed istruzioni del Direttore dei Lavori")
             rowIndex += 1
             Dim rowsIndexBound As Integer
@@ -144,16 +144,16 @@ Public Class NewspaperWorksReport
                 ' With no reports this stays 0, so the body style covers only the header row.
                 rowsIndexBound = rowIndex
             Next
-            Dim cstyle As SmartXLS.RangeStyle = wb.getRangeStyle(0, 0, rowsIndexBound, columnsOnTitleCount)
+            Dim cstyle As SmartXLS.RangeStyle = wb.getRangeStyle(0, 0, rowsIndexBound, lastTitleColumn)
             cstyle.WordWrap = True
             cstyle.HorizontalAlignment = 1
             cstyle.VerticalAlignment = 1
             cstyle.VerticalInsideBorder = 1
             cstyle.HorizontalInsideBorder = 1
-            wb.setRangeStyle(cstyle, 0, 0, rowsIndexBound, columnsOnTitleCount)
+            wb.setRangeStyle(cstyle, 0, 0, rowsIndexBound, lastTitleColumn)
 
             'titolo
-            cstyle = wb.getRangeStyle(0, 0, 0, columnsOnTitleCount)
+            cstyle = wb.getRangeStyle(0, 0, 0, lastTitleColumn)
 
             ' Applied after the body style so the header row ends up bold, with a grey fill and a
             ' bottom border.
@@ -161,7 +161,7 @@ Public Class NewspaperWorksReport
             cstyle.Pattern = 1
             cstyle.PatternFG = Drawing.Color.FromArgb(196, 196, 196).ToArgb
             cstyle.BottomBorder = 2
-            wb.setRangeStyle(cstyle, 0, 0, 0, columnsOnTitleCount)
+            wb.setRangeStyle(cstyle, 0, 0, 0, lastTitleColumn)
             'width
             wb.setColWidth(0, 3000)
             wb.setColWidth(1, 3000)
