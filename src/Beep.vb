@@ -1,4 +1,4 @@
-' Stand-in for the runtime's Beep, which throws off Windows: PdfManager's unqualified Beep() binds here and makes no sound.
+' The runtime's Beep throws off Windows, so PdfManager's unqualified Beep() binds to this one, which makes no sound.
 Friend Module Sound
     Friend Sub Beep()
     End Sub
