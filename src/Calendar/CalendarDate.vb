@@ -1,5 +1,4 @@
 Option Explicit On
-Imports CALTADEX.Engine.CalendarDatesList_SearchParameters
 Imports System.Runtime.Serialization
 Imports SSTools
 Namespace Calendar
