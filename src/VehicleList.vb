@@ -81,11 +81,11 @@ Public Class VehicleList
                             Do While dr.Read
                                 Dim x As New Vehicle
                                 response = x.Compile(dr)
-                                If CType(response.StatusCode, SSTools.LogHelper.EnumResponseInfo_StatusCode) <> SSTools.LogHelper.EnumResponseInfo_StatusCode.OK Then Return response
+                                If response.StatusCode <> SSTools.LogHelper.EnumResponseInfo_StatusCode.OK Then Return response
 
                                 x.pageOrder = pagination
                                 response = x.LoadSubVehicles
-                                If CType(response.StatusCode, SSTools.LogHelper.EnumResponseInfo_StatusCode) <> SSTools.LogHelper.EnumResponseInfo_StatusCode.OK Then Return response
+                                If response.StatusCode <> SSTools.LogHelper.EnumResponseInfo_StatusCode.OK Then Return response
 
                                 Me.Items.Add(x)
 

@@ -60,7 +60,7 @@ Public Class WeatherList
                             Do While dr.Read
                                 Dim x As New Weather
                                 response = x.Compile(dr)
-                                If CType(response.StatusCode, SSTools.LogHelper.EnumResponseInfo_StatusCode) <> SSTools.LogHelper.EnumResponseInfo_StatusCode.OK Then Return response
+                                If response.StatusCode <> SSTools.LogHelper.EnumResponseInfo_StatusCode.OK Then Return response
                                 Me.Items.Add(x)
 
                                 ' Same "0" prefix rule: a null totalRecords becomes 0, and "17"

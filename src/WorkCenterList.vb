@@ -68,7 +68,7 @@ Public Class WorkCenterList
                             Do While dr.Read
                                 Dim x As New WorkCenter
                                 response = x.Compile(dr)
-                                If CType(response.StatusCode, SSTools.LogHelper.EnumResponseInfo_StatusCode) <> SSTools.LogHelper.EnumResponseInfo_StatusCode.OK Then Return response
+                                If response.StatusCode <> SSTools.LogHelper.EnumResponseInfo_StatusCode.OK Then Return response
                                 Me.Items.Add(x)
 
                                 ' The last row's totalRecords sets the total, and the "0" prefix
