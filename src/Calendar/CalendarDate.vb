@@ -163,7 +163,7 @@ where buildingsiteid = @bsid
                     Else
                         Me.CanEdit = False
                         svar.Text = "Non hai i permessi per modificare un'attività futura."
-                        If Not IsNothing(Type) AndAlso Type.Id = 1 AndAlso DateFrom.Value.Date > Now.Date Then 'ferie futura
+                        If Not IsNothing(Type) AndAlso Type.Id = CalendarDateType.DateTypeEnum.Permit AndAlso DateFrom.Value.Date > Now.Date Then 'ferie futura
                             'permetto modifica ad utenti per la richiesta delle ferie
                             Me.CanEdit = True
                         End If
@@ -180,7 +180,7 @@ where buildingsiteid = @bsid
         Dim svar As SSToolsVariable = CheckEditDate(token)
         If svar.Status.StatusCode = LogHelper.EnumResponseInfo_StatusCode.OK Then
             If Me.CanEdit Then
-                If Category.Id = 10 Then 'conta nel limite di 2 attività per volta.
+                If Category.Id = CalendarDateCategory.CategoryEnum.Counted Then 'conta nel limite di 2 attività per volta.
                     Dim clist As New CalendarDatesList
                     clist.Load(New CalendarDatesList_SearchParameters With
                            {
@@ -188,7 +188,7 @@ where buildingsiteid = @bsid
                                 .DateTo = DateTo.Value.Date.AddHours(23).AddMinutes(59),
                                 .UserIds = {UserId}.ToList
                            })
-                    Dim lst = clist.Items.Where(Function(x) x.Category.Id = 10).ToList
+                    Dim lst = clist.Items.Where(Function(x) x.Category.Id = CalendarDateCategory.CategoryEnum.Counted).ToList
                     Dim half As Integer = lst.Count
                     Dim full As Integer = 0
                     ' Other sites booked that day: an entry for a site already booked keeps the count.

@@ -51,7 +51,7 @@ Namespace Calendar
                         ' Category 10 feeds the counted totals. Category 20 sends activity on any
                         ' site to otherNC. Permits add to permit in both categories. Other
                         ' categories and other type ids add nothing.
-                        If dateItem.Category.Id = 10 Then
+                        If dateItem.Category.Id = CalendarDateCategory.CategoryEnum.Counted Then
                             Select Case dateItem.Duration
                                 Case CalendarDate.DurationEnum.NA
                                     dayCount += 0
@@ -69,7 +69,7 @@ Namespace Calendar
                             ElseIf dateItem.Type.Id = CalendarDateType.DateTypeEnum.Permit Then
                                 permit += dayCount
                             End If
-                        ElseIf dateItem.Category.Id = 20 Then
+                        ElseIf dateItem.Category.Id = CalendarDateCategory.CategoryEnum.NotCounted Then
                             Select Case dateItem.Duration
                                 Case CalendarDate.DurationEnum.NA
                                     dayCount += 0
