@@ -179,8 +179,7 @@ Public Class BuildingSiteGeo
     ''' </summary>
     Private Function ConvertDegrees_v2(degree As Double, format As String) As String
         Try
-            Dim result As GeoAngle = GeoAngle.FromDouble(degree)
-            Return result.ToString(format)
+            Return GeoAngle.FromDouble(degree).ToString(format)
         Catch ex As Exception
             Return degree
         End Try

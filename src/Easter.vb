@@ -17,8 +17,7 @@ Public NotInheritable Class Easter
         Dim r As Integer = (32 + 2 * e + 2 * p - day - q) Mod 7
         Dim s As Integer = (a + 11 * day + 22 * r) \ 451
         month = (day + r - 7 * s + 114) \ 31
-        Dim d2 As Integer = (day + r - 7 * s + 114) Mod 31
-        day = d2 + 1
+        day = (day + r - 7 * s + 114) Mod 31 + 1
 
         GetEasterDate = DateSerial(Year, month, day)
     End Function
