@@ -163,11 +163,11 @@ Public Class BuildingSiteGeo
 
     Private Function ConvertDegrees(degree As Double) As String
         Try
-            Dim currentDegree = (degree - Math.Floor(degree)) * 60
-            Dim currentMinutes = (currentDegree - Math.Floor(currentDegree)) * 60
-            Dim currentSeconds = (currentMinutes - Math.Floor(currentMinutes)) * 10
-            currentMinutes = Math.Floor(currentMinutes)
-            Return Math.Floor(degree) & "°" & Decimal.Round(Decimal.Parse(currentDegree), 0).ToString.Replace(",", ".") & "'" & currentMinutes & """"
+            Dim minutes = (degree - Math.Floor(degree)) * 60
+            Dim seconds = (minutes - Math.Floor(minutes)) * 60
+            Dim tenths = (seconds - Math.Floor(seconds)) * 10
+            seconds = Math.Floor(seconds)
+            Return Math.Floor(degree) & "°" & Decimal.Round(Decimal.Parse(minutes), 0).ToString.Replace(",", ".") & "'" & seconds & """"
         Catch ex As Exception
             Return degree
         End Try

@@ -49,14 +49,14 @@ Public Class BuildingSiteList
                     Using reader As SqlClient.SqlDataReader = command.ExecuteReader()
                         If reader.HasRows Then
                             While reader.Read()
-                                Dim tmp As New BuildingSite
-                                result = tmp.Compile(reader)
+                                Dim bs As New BuildingSite
+                                result = bs.Compile(reader)
                                 If result.StatusCode <> Net.HttpStatusCode.OK Then
                                     Return result
                                 End If
 
-                                result = tmp.LoadStatusDescription
-                                Items.Add(tmp)
+                                result = bs.LoadStatusDescription
+                                Items.Add(bs)
 
                             End While
                             TotalItems = Items.Count
@@ -239,17 +239,17 @@ Public Class BuildingSiteList
                     Using reader As SqlClient.SqlDataReader = command.ExecuteReader()
                         If reader.HasRows Then
                             While reader.Read()
-                                Dim tmp As New BuildingSite
-                                result = tmp.Compile(reader)
+                                Dim bs As New BuildingSite
+                                result = bs.Compile(reader)
                                 If result.StatusCode <> Net.HttpStatusCode.OK Then
                                     Return result
                                 End If
 
-                                result = tmp.LoadStatusDescription
+                                result = bs.LoadStatusDescription
                                 ' Operators are loaded only on request, at the cost of one extra
                                 ' load per row.
-                                If IsNothing(searchParams) = False AndAlso searchParams.LoadOperators = True Then result = tmp.LoadOperators()
-                                Items.Add(tmp)
+                                If IsNothing(searchParams) = False AndAlso searchParams.LoadOperators = True Then result = bs.LoadOperators()
+                                Items.Add(bs)
                                 ' totalRecords is read on every row, so the SQL returned by
                                 ' AddPagination must expose that column. Prefixing "0" and
                                 ' converting back to Integer turns 57 into "057" and so 57, and a
@@ -401,33 +401,33 @@ Public Class BuildingSiteList
                     Using reader As SqlClient.SqlDataReader = command.ExecuteReader()
                         If reader.HasRows Then
                             While reader.Read()
-                                Dim tmp As New BuildingSite
-                                result = tmp.Compile(reader)
+                                Dim bs As New BuildingSite
+                                result = bs.Compile(reader)
                                 If result.StatusCode <> Net.HttpStatusCode.OK Then
                                     Return result
                                 End If
 
                                 ' In the operator list, any failing sub-load stops the loop and
                                 ' returns that result, with the rows already added left in Items.
-                                result = tmp.LoadStatusDescription
+                                result = bs.LoadStatusDescription
                                 If result.StatusCode <> Net.HttpStatusCode.OK Then
                                     Return result
                                 End If
-                                result = tmp.LoadWorkcenter
+                                result = bs.LoadWorkcenter
                                 If result.StatusCode <> Net.HttpStatusCode.OK Then
                                     Return result
                                 End If
                                 ' Operators are loaded for this user and only for the role this
                                 ' row carries.
-                                result = tmp.LoadOperators(usrId, New List(Of Integer) From {CInt(reader("RoleId"))})
+                                result = bs.LoadOperators(usrId, New List(Of Integer) From {CInt(reader("RoleId"))})
                                 If result.StatusCode <> Net.HttpStatusCode.OK Then
                                     Return result
                                 End If
-                                tmp.CalendarDatesCounter = CInt(reader("CalendarDatesCounter"))
+                                bs.CalendarDatesCounter = CInt(reader("CalendarDatesCounter"))
                                 ' The subquery returns a count, so any count above zero becomes
                                 ' True. Example: two in-progress entries for this user give True.
-                                tmp.InProgressCalendarDateActivity = CBool(reader("InProgressCalendarDateActivity"))
-                                Items.Add(tmp)
+                                bs.InProgressCalendarDateActivity = CBool(reader("InProgressCalendarDateActivity"))
+                                Items.Add(bs)
                                 TotalItems = "0" & reader("totalRecords")
                             End While
                         Else
@@ -486,16 +486,16 @@ Public Class BuildingSiteList
                             ' lifted last and ends on top. Example: newest A, then B, becomes [B,
                             ' A]; after B the list is B, …; after A it is A, B, …. A site that is
                             ' not on this page is left where it is.
-                            For Each db In lastActivity
+                            For Each activity In lastActivity
 
                                 'MOVE FIRST LAST BS AS FIRST POSITION
-                                Items = Items.OrderBy(Function(x) x.Id <> db.Item1).ToList
+                                Items = Items.OrderBy(Function(x) x.Id <> activity.Item1).ToList
 
 
                                 ' The flag is only ever set to True here, never cleared.
-                                If db.Item2 = True Then 'IN PROGRESS
+                                If activity.Item2 = True Then 'IN PROGRESS
                                     'MarkAs INCONTEXT Last BS
-                                    Dim last As BuildingSite = Items.Find(Function(ffff As BuildingSite) ffff.Id = db.Item1)
+                                    Dim last As BuildingSite = Items.Find(Function(x As BuildingSite) x.Id = activity.Item1)
                                     If last IsNot Nothing Then
                                         last.InProgressCalendarDateActivity = True
                                     End If

@@ -249,9 +249,9 @@ Public Class Vehicle
                             .Parameters.AddWithValue("@FatherVehicle", Me.Id)
                             .Parameters.AddWithValue("@statusDeleted", StatusEnum.Deleted)
                             .CommandText = "update Vehicles set status = @statusDeleted where FatherVehicle = @FatherVehicle "
-                            Dim objExistingVehichleIds = Me.SubVehicles.Where(Function(x) x.Id > 0).ToList
-                            If objExistingVehichleIds.Count > 0 Then
-                                .CommandText &= "and VehicleId not in (" & String.Join(",", objExistingVehichleIds.Select(Function(s) s.Id).ToList) & ")"
+                            Dim existingSubVehicles = Me.SubVehicles.Where(Function(x) x.Id > 0).ToList
+                            If existingSubVehicles.Count > 0 Then
+                                .CommandText &= "and VehicleId not in (" & String.Join(",", existingSubVehicles.Select(Function(s) s.Id).ToList) & ")"
                             End If
                             .ExecuteNonQuery()
                         End With

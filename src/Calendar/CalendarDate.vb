@@ -192,7 +192,7 @@ where buildingsiteid = @bsid
                     Dim half As Integer = lst.Count
                     Dim full As Integer = 0
                     ' Other sites booked that day: an entry for a site already booked keeps the count.
-                    Dim gg = lst.Where(Function(x) x.BuildingSite.Id <> BuildingSite.Id).GroupBy(Function(x) x.BuildingSite.Id).ToList.Count
+                    Dim otherSites = lst.Where(Function(x) x.BuildingSite.Id <> BuildingSite.Id).GroupBy(Function(x) x.BuildingSite.Id).ToList.Count
                     If Me.Id > 0 Then
                         For Each d In lst
                             If d.Id = Me.Id Then
@@ -200,7 +200,7 @@ where buildingsiteid = @bsid
                             End If
                         Next
                         'nuova data da inserire
-                        If gg >= 2 Or full >= 8 Then
+                        If otherSites >= 2 Or full >= 8 Then
                             ri.StatusCode = LogHelper.EnumResponseInfo_StatusCode.InternalServerError
                             ri.StatusDescription = "In questa giornata è stato raggiunto il limite di attività conteggiate"
                         Else
@@ -208,7 +208,7 @@ where buildingsiteid = @bsid
                         End If
 
                     Else 'nuova data da inserire
-                        If gg >= 2 Or full >= 8 Then 'max 2 commesse in giornata
+                        If otherSites >= 2 Or full >= 8 Then 'max 2 commesse in giornata
 
                             ri.StatusCode = LogHelper.EnumResponseInfo_StatusCode.InternalServerError
                             ri.StatusDescription = "In questa giornata è stato raggiunto il limite di attività conteggiate"

@@ -35,16 +35,16 @@ Namespace Calendar
                         Using reader As SqlClient.SqlDataReader = Command.ExecuteReader()
 
                             While reader.Read()
-                                Dim classInstance As New CalendarDateType
+                                Dim dateType As New CalendarDateType
 
-                                With classInstance
+                                With dateType
                                     ' Concatenating with "" turns a NULL column into an empty
                                     ' string. If parsing fails, Id ends as 0.
                                     Integer.TryParse("" & reader("DateTypeId"), .Id)
                                     .Description = "" & reader("Description")
                                 End With
 
-                                Me.Items.Add(classInstance)
+                                Me.Items.Add(dateType)
                             End While
 
                         End Using
