@@ -1,5 +1,4 @@
 Option Explicit On
-Imports CALTADEX.Engine.CalendarDatesList_SearchParameters
 Imports System.Runtime.Serialization
 Imports SSTools
 Namespace Calendar
@@ -164,7 +163,7 @@ where buildingsiteid = @bsid
                     Else
                         Me.CanEdit = False
                         svar.Text = "Non hai i permessi per modificare un'attività futura."
-                        If Not IsNothing(Type) AndAlso Type.Id = 1 AndAlso DateFrom.Value.Date > Now.Date Then 'ferie futura
+                        If Not IsNothing(Type) AndAlso Type.Id = CalendarDateType.DateTypeEnum.Permit AndAlso DateFrom.Value.Date > Now.Date Then 'ferie futura
                             'permetto modifica ad utenti per la richiesta delle ferie
                             Me.CanEdit = True
                         End If
@@ -181,7 +180,7 @@ where buildingsiteid = @bsid
         Dim svar As SSToolsVariable = CheckEditDate(token)
         If svar.Status.StatusCode = LogHelper.EnumResponseInfo_StatusCode.OK Then
             If Me.CanEdit Then
-                If Category.Id = 10 Then 'conta nel limite di 2 attività per volta.
+                If Category.Id = CalendarDateCategory.CategoryEnum.Counted Then 'conta nel limite di 2 attività per volta.
                     Dim clist As New CalendarDatesList
                     clist.Load(New CalendarDatesList_SearchParameters With
                            {
@@ -189,11 +188,11 @@ where buildingsiteid = @bsid
                                 .DateTo = DateTo.Value.Date.AddHours(23).AddMinutes(59),
                                 .UserIds = {UserId}.ToList
                            })
-                    Dim lst = clist.Items.Where(Function(x) x.Category.Id = 10).ToList
+                    Dim lst = clist.Items.Where(Function(x) x.Category.Id = CalendarDateCategory.CategoryEnum.Counted).ToList
                     Dim half As Integer = lst.Count
                     Dim full As Integer = 0
                     ' Other sites booked that day: an entry for a site already booked keeps the count.
-                    Dim gg = lst.Where(Function(x) x.BuildingSite.Id <> BuildingSite.Id).GroupBy(Function(x) x.BuildingSite.Id).ToList.Count
+                    Dim otherSites = lst.Where(Function(x) x.BuildingSite.Id <> BuildingSite.Id).GroupBy(Function(x) x.BuildingSite.Id).ToList.Count
                     If Me.Id > 0 Then
                         For Each d In lst
                             If d.Id = Me.Id Then
@@ -201,7 +200,7 @@ where buildingsiteid = @bsid
                             End If
                         Next
                         'nuova data da inserire
-                        If gg >= 2 Or full >= 8 Then
+                        If otherSites >= 2 Or full >= 8 Then
                             ri.StatusCode = LogHelper.EnumResponseInfo_StatusCode.InternalServerError
                             ri.StatusDescription = "In questa giornata è stato raggiunto il limite di attività conteggiate"
                         Else
@@ -209,7 +208,7 @@ where buildingsiteid = @bsid
                         End If
 
                     Else 'nuova data da inserire
-                        If gg >= 2 Or full >= 8 Then 'max 2 commesse in giornata
+                        If otherSites >= 2 Or full >= 8 Then 'max 2 commesse in giornata
 
                             ri.StatusCode = LogHelper.EnumResponseInfo_StatusCode.InternalServerError
                             ri.StatusDescription = "In questa giornata è stato raggiunto il limite di attività conteggiate"
