@@ -1,5 +1,3 @@
-Imports CALTADEX.Engine.Config
-Imports CALTADEX.Engine.Serialization
 Imports SSTools
 Imports System.Runtime.Serialization
 
