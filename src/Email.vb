@@ -77,7 +77,7 @@ Public Class Email
 
                 msg.DeliveryMethod = Net.Mail.SmtpDeliveryMethod.Network
                 msg.UseDefaultCredentials = False
-                msg.Credentials = CType(msgCredential, System.Net.ICredentialsByHost)
+                msg.Credentials = msgCredential
                 msg.Send(messaggio)
                 msg.Dispose()
 
@@ -145,7 +145,7 @@ Public Class Email
 
                 msg.DeliveryMethod = Net.Mail.SmtpDeliveryMethod.Network
                 msg.UseDefaultCredentials = False
-                msg.Credentials = CType(msgCredential, System.Net.ICredentialsByHost)
+                msg.Credentials = msgCredential
                 msg.Send(messaggio)
                 msg.Dispose()
 

@@ -43,7 +43,7 @@ Public Class Notify
                             tRequest.Headers.Add(String.Format("Authorization: key={0}", SettingsManager.PushNotificationKeys.PushApplicationId))
                             tRequest.Headers.Add(String.Format("Sender: id={0}", SettingsManager.PushNotificationKeys.PushSenderId))
                             Dim mex = New With {.to = subs.Key, .data = New With {.body = ms, .title = title, .badge = 0, .page = page, .page_params = pageParams}}
-                            Dim strNJson As String = JsonConvert.SerializeObject(mex).ToString
+                            Dim strNJson As String = JsonConvert.SerializeObject(mex)
                             Dim byteNArray As Byte() = Encoding.UTF8.GetBytes(strNJson)
                             tRequest.ContentLength = byteNArray.Length
                             Dim dataStream As IO.Stream = tRequest.GetRequestStream()
