@@ -159,9 +159,8 @@ Public Class FileCloud
                 ris.StatusDescription = response.Content
                 Return ris
             End If
-            Dim datas = response.RawBytes
 
-            StreamDownloadFile = New MemoryStream(datas)
+            StreamDownloadFile = New MemoryStream(response.RawBytes)
             StreamDownloadFile.Position = 0
 
         Catch ex As Exception

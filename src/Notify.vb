@@ -54,15 +54,13 @@ Public Class Notify
                             dataStream = tResponse.GetResponseStream()
 
                             Using tReader As New IO.StreamReader(dataStream)
-                                Dim sResponseFromServer As String = tReader.ReadToEnd()
-                                ris &= sResponseFromServer & " ## "
+                                ris &= tReader.ReadToEnd() & " ## "
                             End Using
                             dataStream.Close()
                             tResponse.Close()
                         Case SSTools.PhoneSubscriptionsTypeEnum.Ios
                         Case SSTools.PhoneSubscriptionsTypeEnum.Windows
-                            Dim serviceUri As String = subs.Key
-                            Dim request As HttpWebRequest = CType(WebRequest.Create(serviceUri), HttpWebRequest)
+                            Dim request As HttpWebRequest = CType(WebRequest.Create(subs.Key), HttpWebRequest)
                             Dim Titolo As String = System.Security.SecurityElement.Escape(title)
                             Dim NMessage As String = System.Security.SecurityElement.Escape(message)
 
