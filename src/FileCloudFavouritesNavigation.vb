@@ -56,7 +56,6 @@ Public Class FileCloudFavouritesNavigation
 
     Private Function createHtmlFromXml(xmlobj As Object) As ResponseInfo
         Dim ri As New ResponseInfo
-        Dim strReturn As String = ""
 
         Try
             Dim nList As System.Xml.XmlElement = xmlobj.SelectSingleNode("favoritelists/favoritelist")

@@ -100,7 +100,6 @@ Public Class FileCloudNavigation
 
     Private Function createHtmlFromXml(xmlobj As Object) As ResponseInfo
         Dim ri As New ResponseInfo
-        Dim strReturn As String = ""
 
         Try
             Dim nList As System.Xml.XmlElement = xmlobj.SelectSingleNode("entries/entry")

@@ -13,7 +13,6 @@ Public Class Notify
         Dim lst As New List(Of PushMessageDeviceTypeKey)
         Dim ms As String = If(message, "")
         If ms.Length > 100 Then ms = ms.Substring(0, 90) & " [...]"
-        Dim t As String = "caltadexCollKey"
 
         Dim ris As String = ""
         Try
