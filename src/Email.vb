@@ -43,11 +43,11 @@ Public Class Email
             If eMailFrom <> "" And SMTP <> "" Then
                 'apro la casella di invio
                 Dim messaggio As New System.Net.Mail.MailMessage
-                Dim msg As New System.Net.Mail.SmtpClient(SMTP)
+                Dim smtpClient As New System.Net.Mail.SmtpClient(SMTP)
                 Dim msgCredential As New Net.NetworkCredential(eMailUsername, eMailPassword)
 
-                msg.EnableSsl = True
-                If Porta <> "" Then msg.Port = CInt(Porta)
+                smtpClient.EnableSsl = True
+                If Porta <> "" Then smtpClient.Port = CInt(Porta)
 
                 messaggio.From = New System.Net.Mail.MailAddress(eMailFrom, eMailFrom)
 
@@ -71,17 +71,17 @@ Public Class Email
                 messaggio.Body = testo
 
                 'Aggiunge gli eventuali allegati
-                For Each dr As System.Net.Mail.Attachment In Attachments
-                    messaggio.Attachments.Add(dr)
+                For Each allegato As System.Net.Mail.Attachment In Attachments
+                    messaggio.Attachments.Add(allegato)
                 Next
 
-                msg.DeliveryMethod = Net.Mail.SmtpDeliveryMethod.Network
-                msg.UseDefaultCredentials = False
-                msg.Credentials = msgCredential
-                msg.Send(messaggio)
-                msg.Dispose()
+                smtpClient.DeliveryMethod = Net.Mail.SmtpDeliveryMethod.Network
+                smtpClient.UseDefaultCredentials = False
+                smtpClient.Credentials = msgCredential
+                smtpClient.Send(messaggio)
+                smtpClient.Dispose()
 
-                msg = Nothing
+                smtpClient = Nothing
                 messaggio = Nothing
 
             Else
@@ -111,11 +111,11 @@ Public Class Email
             If username <> "" And SMTP <> "" Then
                 'apro la casella di invio
                 Dim messaggio As New System.Net.Mail.MailMessage
-                Dim msg As New System.Net.Mail.SmtpClient(SMTP)
+                Dim smtpClient As New System.Net.Mail.SmtpClient(SMTP)
                 Dim msgCredential As New Net.NetworkCredential(username, password)
 
-                msg.EnableSsl = True
-                If Porta <> "" Then msg.Port = CInt(Porta)
+                smtpClient.EnableSsl = True
+                If Porta <> "" Then smtpClient.Port = CInt(Porta)
 
                 messaggio.From = New System.Net.Mail.MailAddress(username, username)
 
@@ -139,17 +139,17 @@ Public Class Email
                 messaggio.Body = testo
 
                 'Aggiunge gli eventuali allegati
-                For Each dr As System.Net.Mail.Attachment In Attachments
-                    messaggio.Attachments.Add(dr)
+                For Each allegato As System.Net.Mail.Attachment In Attachments
+                    messaggio.Attachments.Add(allegato)
                 Next
 
-                msg.DeliveryMethod = Net.Mail.SmtpDeliveryMethod.Network
-                msg.UseDefaultCredentials = False
-                msg.Credentials = msgCredential
-                msg.Send(messaggio)
-                msg.Dispose()
+                smtpClient.DeliveryMethod = Net.Mail.SmtpDeliveryMethod.Network
+                smtpClient.UseDefaultCredentials = False
+                smtpClient.Credentials = msgCredential
+                smtpClient.Send(messaggio)
+                smtpClient.Dispose()
 
-                msg = Nothing
+                smtpClient = Nothing
                 messaggio = Nothing
 
             Else

@@ -58,24 +58,24 @@ Public Class FileCloudFavouritesNavigation
         Dim ri As New ResponseInfo
 
         Try
-            Dim nList As System.Xml.XmlElement = xmlobj.SelectSingleNode("favoritelists/favoritelist")
+            Dim favouriteListNode As System.Xml.XmlElement = xmlobj.SelectSingleNode("favoritelists/favoritelist")
             ' Favourite lists have no parent path, so this is always empty.
             parentPath = ""
 
             ' If the reply has no favoritelists node, the loop throws. The error comes back
             ' through the catch.
-            For Each nList In xmlobj.SelectSingleNode("favoritelists")
-                Dim nodeType As XmlNode = nList.SelectSingleNode("type")
+            For Each favouriteListNode In xmlobj.SelectSingleNode("favoritelists")
+                Dim nodeType As XmlNode = favouriteListNode.SelectSingleNode("type")
                 If Not IsNothing(nodeType) Then
                     ' Children without a type node, or with type "meta", are not added.
-                    If nList.SelectSingleNode("type").InnerText = "meta" Then Continue For
+                    If favouriteListNode.SelectSingleNode("type").InnerText = "meta" Then Continue For
                     Dim fcFavLst As New FileCloudFavouriteXmlResult
-                    fcFavLst.name = nList.SelectSingleNode("name").InnerText
-                    fcFavLst.type = nList.SelectSingleNode("type").InnerText
-                    fcFavLst.id = nList.SelectSingleNode("id").InnerText
+                    fcFavLst.name = favouriteListNode.SelectSingleNode("name").InnerText
+                    fcFavLst.type = favouriteListNode.SelectSingleNode("type").InnerText
+                    fcFavLst.id = favouriteListNode.SelectSingleNode("id").InnerText
                     ' Count is stored as text and never converted to a number.
-                    fcFavLst.count = nList.SelectSingleNode("count").InnerText
-                    fcFavLst.parentid = nList.SelectSingleNode("parentid").InnerText
+                    fcFavLst.count = favouriteListNode.SelectSingleNode("count").InnerText
+                    fcFavLst.parentid = favouriteListNode.SelectSingleNode("parentid").InnerText
                     itemlist.Add(fcFavLst)
                 End If
             Next

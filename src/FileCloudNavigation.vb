@@ -102,7 +102,7 @@ Public Class FileCloudNavigation
         Dim ri As New ResponseInfo
 
         Try
-            Dim nList As System.Xml.XmlElement = xmlobj.SelectSingleNode("entries/entry")
+            Dim entryNode As System.Xml.XmlElement = xmlobj.SelectSingleNode("entries/entry")
             Dim ParentPathNode As System.Xml.XmlElement
             Try
                 ' When meta/parentpath is absent, the node is Nothing and reading InnerText
@@ -113,20 +113,20 @@ Public Class FileCloudNavigation
                 Me.parentPath = ""
             End Try
 
-            For Each nList In xmlobj.SelectSingleNode("entries")
-                Dim nodeType As XmlNode = nList.SelectSingleNode("type")
+            For Each entryNode In xmlobj.SelectSingleNode("entries")
+                Dim nodeType As XmlNode = entryNode.SelectSingleNode("type")
                 If Not IsNothing(nodeType) Then
                     ' Children without a type node are skipped, and so are children whose type is
                     ' "meta".
-                    If nList.SelectSingleNode("type").InnerText = "meta" Then Continue For
+                    If entryNode.SelectSingleNode("type").InnerText = "meta" Then Continue For
                     Dim fcxml As New FileCloudXmlResult
                     ' A missing child node throws and ends the loop. Items added before the
                     ' failure stay in itemlist.
-                    fcxml.name = nList.SelectSingleNode("name").InnerText
-                    fcxml.type = nList.SelectSingleNode("type").InnerText
-                    fcxml.modified = nList.SelectSingleNode("modified").InnerText
-                    fcxml.dirpath = nList.SelectSingleNode("dirpath").InnerText
-                    fcxml.fullfilename = nList.SelectSingleNode("fullfilename").InnerText
+                    fcxml.name = entryNode.SelectSingleNode("name").InnerText
+                    fcxml.type = entryNode.SelectSingleNode("type").InnerText
+                    fcxml.modified = entryNode.SelectSingleNode("modified").InnerText
+                    fcxml.dirpath = entryNode.SelectSingleNode("dirpath").InnerText
+                    fcxml.fullfilename = entryNode.SelectSingleNode("fullfilename").InnerText
                     itemlist.Add(fcxml)
                 End If
             Next

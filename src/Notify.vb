@@ -11,8 +11,8 @@ Public Class Notify
     Public Shared Function SendPush(userId As Integer, title As String, message As String, page As String, pageParams As String) As LogHelper.ResponseInfo
         Dim r As New LogHelper.ResponseInfo
         Dim lst As New List(Of PushMessageDeviceTypeKey)
-        Dim ms As String = If(message, "")
-        If ms.Length > 100 Then ms = ms.Substring(0, 90) & " [...]"
+        Dim shortMessage As String = If(message, "")
+        If shortMessage.Length > 100 Then shortMessage = shortMessage.Substring(0, 90) & " [...]"
 
         Dim ris As String = ""
         Try
@@ -41,7 +41,7 @@ Public Class Notify
                             tRequest.ContentType = "application/json"
                             tRequest.Headers.Add(String.Format("Authorization: key={0}", SettingsManager.PushNotificationKeys.PushApplicationId))
                             tRequest.Headers.Add(String.Format("Sender: id={0}", SettingsManager.PushNotificationKeys.PushSenderId))
-                            Dim mex = New With {.to = subs.Key, .data = New With {.body = ms, .title = title, .badge = 0, .page = page, .page_params = pageParams}}
+                            Dim mex = New With {.to = subs.Key, .data = New With {.body = shortMessage, .title = title, .badge = 0, .page = page, .page_params = pageParams}}
                             Dim strNJson As String = JsonConvert.SerializeObject(mex)
                             Dim byteNArray As Byte() = Encoding.UTF8.GetBytes(strNJson)
                             tRequest.ContentLength = byteNArray.Length
@@ -129,8 +129,8 @@ Public Class Notify
     Private Class PushMessageDeviceTypeKey
         Property Key As String
         Property DeviceType As Integer
-        Public Sub New(senderKey As String, devType As Integer)
-            Key = senderKey
+        Public Sub New(deviceKey As String, devType As Integer)
+            Key = deviceKey
             DeviceType = devType
         End Sub
     End Class
