@@ -45,7 +45,7 @@ Public Class FileCloudFavouritesNavigation
             Dim xmlReturn As New XmlDocument()
             xmlReturn.LoadXml(response.Content)
 
-            ri = createHtmlFromXml(xmlReturn)
+            ri = readItemsFromXml(xmlReturn)
 
         Catch ex As Exception
             ri.SetFromException(ex)
@@ -54,7 +54,7 @@ Public Class FileCloudFavouritesNavigation
 
     End Function
 
-    Private Function createHtmlFromXml(xmlobj As Object) As ResponseInfo
+    Private Function readItemsFromXml(xmlobj As Object) As ResponseInfo
         Dim ri As New ResponseInfo
 
         Try

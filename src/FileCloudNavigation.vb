@@ -52,7 +52,7 @@ Public Class FileCloudNavigation
             xmlReturn.LoadXml(response.Content)
 
             ' The returned status comes from parsing alone.
-            ri = createHtmlFromXml(xmlReturn)
+            ri = readItemsFromXml(xmlReturn)
 
         Catch ex As Exception
             ri.SetFromException(ex)
@@ -89,7 +89,7 @@ Public Class FileCloudNavigation
             Dim xmlReturn As New XmlDocument()
             xmlReturn.LoadXml(response.Content)
 
-            ri = createHtmlFromXml(xmlReturn)
+            ri = readItemsFromXml(xmlReturn)
 
         Catch ex As Exception
             ri.SetFromException(ex)
@@ -98,7 +98,7 @@ Public Class FileCloudNavigation
 
     End Function
 
-    Private Function createHtmlFromXml(xmlobj As Object) As ResponseInfo
+    Private Function readItemsFromXml(xmlobj As Object) As ResponseInfo
         Dim ri As New ResponseInfo
 
         Try
