@@ -51,7 +51,7 @@ Public Class BuildingSiteList
                             While reader.Read()
                                 Dim bs As New BuildingSite
                                 result = bs.Compile(reader)
-                                If result.StatusCode <> Net.HttpStatusCode.OK Then
+                                If result.StatusCode <> LogHelper.EnumResponseInfo_StatusCode.OK Then
                                     Return result
                                 End If
 
@@ -222,8 +222,8 @@ Public Class BuildingSiteList
                     End If
                     ' User id and permissions are fetched again here. The own-sites filter is
                     ' added only when both calls succeed.
-                    If usr.GetUserId(outvalue.ToString()).StatusCode = Net.HttpStatusCode.OK Then
-                        If usr.LoadPermissions().StatusCode = Net.HttpStatusCode.OK Then
+                    If usr.GetUserId(outvalue.ToString()).StatusCode = LogHelper.EnumResponseInfo_StatusCode.OK Then
+                        If usr.LoadPermissions().StatusCode = LogHelper.EnumResponseInfo_StatusCode.OK Then
                             If Not usr.HasPermission("MANAGE_BUILDINGSITE_ALL") Then
                                 If usr.HasPermission("MANAGE_BUILDSITE_MY") Then
                                     strSQL.AppendLine("and UsersBuildingSiteRoles.UserId = @usrId ")
@@ -241,7 +241,7 @@ Public Class BuildingSiteList
                             While reader.Read()
                                 Dim bs As New BuildingSite
                                 result = bs.Compile(reader)
-                                If result.StatusCode <> Net.HttpStatusCode.OK Then
+                                If result.StatusCode <> LogHelper.EnumResponseInfo_StatusCode.OK Then
                                     Return result
                                 End If
 
@@ -388,7 +388,6 @@ Public Class BuildingSiteList
                     End If
                     Dim outvalue As New Guid
                     Guid.TryParse(If(token, ""), outvalue)
-                    Dim usr As New User
                     Dim usrId As Integer = GetUserId(outvalue)
                     ' Always appended after the optional filters, so an operator only ever sees
                     ' sites they hold a role on.
@@ -403,24 +402,24 @@ Public Class BuildingSiteList
                             While reader.Read()
                                 Dim bs As New BuildingSite
                                 result = bs.Compile(reader)
-                                If result.StatusCode <> Net.HttpStatusCode.OK Then
+                                If result.StatusCode <> LogHelper.EnumResponseInfo_StatusCode.OK Then
                                     Return result
                                 End If
 
                                 ' In the operator list, any failing sub-load stops the loop and
                                 ' returns that result, with the rows already added left in Items.
                                 result = bs.LoadStatusDescription
-                                If result.StatusCode <> Net.HttpStatusCode.OK Then
+                                If result.StatusCode <> LogHelper.EnumResponseInfo_StatusCode.OK Then
                                     Return result
                                 End If
                                 result = bs.LoadWorkcenter
-                                If result.StatusCode <> Net.HttpStatusCode.OK Then
+                                If result.StatusCode <> LogHelper.EnumResponseInfo_StatusCode.OK Then
                                     Return result
                                 End If
                                 ' Operators are loaded for this user and only for the role this
                                 ' row carries.
                                 result = bs.LoadOperators(usrId, New List(Of Integer) From {CInt(reader("RoleId"))})
-                                If result.StatusCode <> Net.HttpStatusCode.OK Then
+                                If result.StatusCode <> LogHelper.EnumResponseInfo_StatusCode.OK Then
                                     Return result
                                 End If
                                 bs.CalendarDatesCounter = CInt(reader("CalendarDatesCounter"))

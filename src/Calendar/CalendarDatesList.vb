@@ -273,12 +273,12 @@ Namespace Calendar
                                 res = dateItem.CompileDateAndType(dr)
                                 ' Reading stops at the first row that fails to compile, and that
                                 ' error is returned. Items keeps the rows read before it.
-                                If res.StatusCode <> Net.HttpStatusCode.OK Then Return res
+                                If res.StatusCode <> LogHelper.EnumResponseInfo_StatusCode.OK Then Return res
                                 ' A building site is loaded only when the row has an Id above
                                 ' zero. This costs one extra load per such row.
                                 If dateItem.BuildingSite.Id > 0 Then
                                     res = dateItem.BuildingSite.LoadBuildingSite(BuildingSite.LoadType.DataBaseFields)
-                                    If res.StatusCode <> Net.HttpStatusCode.OK Then Return res
+                                    If res.StatusCode <> LogHelper.EnumResponseInfo_StatusCode.OK Then Return res
                                 End If
                                 Items.Add(dateItem)
                             End While
