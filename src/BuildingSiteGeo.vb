@@ -165,7 +165,6 @@ Public Class BuildingSiteGeo
         Try
             Dim minutes = (degree - Math.Floor(degree)) * 60
             Dim seconds = (minutes - Math.Floor(minutes)) * 60
-            Dim tenths = (seconds - Math.Floor(seconds)) * 10
             seconds = Math.Floor(seconds)
             Return Math.Floor(degree) & "°" & Decimal.Round(Decimal.Parse(minutes), 0).ToString.Replace(",", ".") & "'" & seconds & """"
         Catch ex As Exception

@@ -75,7 +75,6 @@ Public Class PdfManager
         ' Convert the allowed characters to an array of characters.
         Dim chars() As Char = strAllowedCharacters.ToCharArray
         Dim sbNewString As New Text.StringBuilder
-        Dim rndGen As New Random
         Dim int_Character As Integer
 
         Do Until Len(sbNewString.ToString) = intLength
@@ -117,7 +116,6 @@ Public Class PdfManager
         obj_MyPDF.DocumentInformation.Creator = "Example Company"
         obj_MyPDF.DocumentInformation.CreationDate = Now
 
-        Dim myencoding As System.Text.UTF8Encoding = New System.Text.UTF8Encoding()
         obj_MyPDF.ViewerPreferences = New PDFViewerPreferences
         obj_MyPDF.ViewerPreferences.HideToolbar = True
         obj_MyPDF.ViewerPreferences.HideMenubar = True
@@ -143,7 +141,6 @@ Public Class PdfManager
 
                     Dim Dim_TextHeight As Single
                     Dim Item_TextBlock As String = ""
-                    Dim leftMargin As Integer = 7
                     Dim topMargin As Integer = 53
                     ' This page is only used to measure text and is never added to a document.
                     Dim obj_NewPage As New PDFPage
@@ -151,7 +148,6 @@ Public Class PdfManager
                     Item_TextBlock = performed
                     Item_TextBlock = Item_TextBlock.Replace("<h1>", "")
                     Item_TextBlock = Item_TextBlock.Replace("</h1>", "")
-                    Dim Item_Bottom As Double = PdfManager.SetDim(topMargin + 40)
                     Dim_TextHeight = PdfManager.SetDim(55)
                     Dim Item_Row As String = Left(Item_TextBlock, obj_NewPage.Canvas.FitText(Item_TextBlock, Font_TextSmall, Item_MaxWidth, Dim_TextHeight, TextFormat_Left))
                     ' Trimming after each cut keeps the next box from starting with whitespace.

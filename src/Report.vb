@@ -884,7 +884,6 @@ Select @@IDENTITY;
         Dim response As New SSToolsVariable
         response.Boolean = False
 
-        Dim query As New Text.StringBuilder
 
         ' Or evaluates both sides; either id being 0 or less rejects the request before any
         ' database call.
@@ -952,7 +951,6 @@ Select @@IDENTITY;
         Dim response As New SSToolsVariable
         response.Boolean = False
 
-        Dim query As New Text.StringBuilder
 
         If sessionUserId <= 0 Or reportId <= 0 Then
             response.Status.StatusCode = LogHelper.EnumResponseInfo_StatusCode.InternalServerError

@@ -196,8 +196,6 @@ Public Class ReportList
                 ' date's first appearance.
                 Dim reportGroups = Me.Items.GroupBy(Function(_r) _r.ReportDate, Function(ReportDate, reports) New With {.ReportDate = ReportDate, .Group = reports}).ToList
 
-                Dim hasMoreDates As Boolean = False
-                If reportGroups.Count > 1 Then hasMoreDates = True
 
                 'ho solo una data o più date: devo inserire le cartelle nel file zip?
                 tempDir = SettingsManager.CustomPaths.Attachment

@@ -252,7 +252,6 @@ Public Class TimeScheduler
             Next
 
             Dim Book As New WorkBook
-            Dim sheetNum As Integer = 0
             Book.NumSheets = 1
             Book.Sheet = 0
 

@@ -189,7 +189,6 @@ where buildingsiteid = @bsid
                                 .UserIds = {UserId}.ToList
                            })
                     Dim lst = clist.Items.Where(Function(x) x.Category.Id = CalendarDateCategory.CategoryEnum.Counted).ToList
-                    Dim half As Integer = lst.Count
                     Dim full As Integer = 0
                     ' Other sites booked that day: an entry for a site already booked keeps the count.
                     Dim otherSites = lst.Where(Function(x) x.BuildingSite.Id <> BuildingSite.Id).GroupBy(Function(x) x.BuildingSite.Id).ToList.Count
