@@ -20,7 +20,7 @@ Module FunzioniExcel
             Pagina.setRangeStyle(stile, rigaI, colonnaI, rigaF, colonnaF)
         End With
     End Sub
-    Sub Grossetto(ByRef Pagina As WorkBook, rigaI As Integer, colonnaI As Integer, rigaF As Integer, colonnaF As Integer, centrato As Boolean)
+    Sub Grassetto(ByRef Pagina As WorkBook, rigaI As Integer, colonnaI As Integer, rigaF As Integer, colonnaF As Integer, centrato As Boolean)
         Dim stile As RangeStyle = Pagina.getRangeStyle(rigaI, colonnaI, rigaF, colonnaF)
         With stile
             ' This is the same horizontal alignment value that formattazioneCentrale and

@@ -103,7 +103,7 @@ Public Class UserList_SearchParameters
     Public Property PermissionGroupId() As Integer
 
     ''' <summary>
-    ''' Id della biblioteca
+    ''' Id del cantiere
     ''' </summary>
     <DataMember()>
     Public Property BuildingSiteId As Integer
