@@ -21,7 +21,7 @@ Public Class CalendarTests
     End Function
 
     ''' <summary>
-    ''' Saves an entry without the edit checks, as the calendar jobs do.
+    ''' Saves an entry through SetCalendarDate(), which skips the edit checks of the token form.
     ''' </summary>
     Private Shared Function Saved(userId As Integer, siteId As Integer, typeId As Integer, categoryId As Integer, from As Date, hours As Double) As CalendarDate
         Dim d = Entry(userId, siteId, typeId, categoryId, from, hours)

@@ -7,7 +7,7 @@ Imports W = DocumentFormat.OpenXml.Wordprocessing
 
 ''' <summary>
 ''' The Word and Excel documents: weekly and summary reports, time schedule and works journal,
-''' read back from the files the jobs write. The jobs run as on an Italian host.
+''' read back from the files they are written to, on an Italian host.
 ''' </summary>
 Public Class DocumentTests
     Implements IClassFixture(Of DatabaseFixture), IDisposable
