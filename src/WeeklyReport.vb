@@ -841,7 +841,7 @@ Public Class WeeklyReport
             cellStateScheduler.Width = sizePhase
             cellStateScheduler.CellFormat.VerticalAlignment = VerticalAlignment.Middle
 
-            ' Status 4 is drawn as an uncoloured cell with an X, which the legend's last pair
+            ' Status NA is drawn as an uncoloured cell with an X, which the legend's last pair
             ' labels "N.A.". Every other status is filled with its own Color.
             If (phase.Status.Id = PhaseStatus.StatusEnum.NA) Then
 
