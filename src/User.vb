@@ -410,6 +410,7 @@ Public Class User
                 sqlCmd.AppendLine(" SELECT dbo.Roles.RoleId") _
                     .AppendLine(" ,dbo.Roles.Description") _
                     .AppendLine(" ,dbo.Roles.Cost") _
+                    .AppendLine(" ,dbo.Roles.CalendarDateCategoryId") _
                     .AppendLine(" FROM dbo.UsersRoles INNER JOIN") _
                     .AppendLine(" dbo.Roles ON dbo.UsersRoles.RoleId = dbo.Roles.RoleId") _
                     .AppendLine(" WHERE (dbo.UsersRoles.UserId = @UserId)")
@@ -427,6 +428,7 @@ Public Class User
                                 Integer.TryParse("" & rd("RoleId"), .Id)
                                 .Description = "" & rd("Description")
                                 Double.TryParse("" & rd("Cost"), .Cost)
+                                .CalendarDateCategoryId = rd("CalendarDateCategoryId")
                             End With
                             Me.Roles.Items.Add(rl)
                         End While

@@ -136,6 +136,7 @@ Public Class UserTests
         Assert.False(u.HasPermission("APP_ADMIN"))
         Assert.Equal({"CLOSE_JOB", "MANAGE_REPORTS_MY"}, u.Permissions.Select(Function(p) p.Code).OrderBy(Function(c) c))
         Assert.Equal({2, 7}, u.Roles.Items.Select(Function(x) x.Id).OrderBy(Function(x) x))
+        Assert.Equal({2, 7}, ThroughService(u).Roles.Items.Select(Function(x) x.Id).OrderBy(Function(x) x))
         Assert.Equal("G_verdi", u.Groups.Items.Single().Code)
         Assert.Equal("L_verdi", u.Groups.Items.Single().Levels.Single().Description)
         Assert.Equal(Convert.ToBase64String(png), u.SignatureBase64)
